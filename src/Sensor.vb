@@ -1,0 +1,502 @@
+''' <summary>
+''' Holds the state of one sensor on a host board. Each of the 17 channel arrays runs from 0 to 16,
+''' and several properties below read and write fixed slots of sValue.
+''' </summary>
+Friend Class Sensor
+
+    Private sROM As String
+    Private iDeltaSeconds As Integer
+    Private bPresent As Boolean
+    Private dSampleDate As Date
+    Private sHostIP As String
+    Private sSerialNumber As String
+    Private nRate As Single
+    Private iCum As Integer
+    Private nHistory As Single
+    Private iWebModule As Short
+    Private sName As String
+    Private sVersion As String
+    Private iFunctionType(16) As Short
+    Private sValue(16) As String
+    Private dLastChange(16) As Date
+    Private dLastChangeLocal(16) As Date
+    Private sDisplay(16) As String
+    Private bReject(16) As Boolean
+    Private bAccept(16) As Boolean
+    Private iIndex(16) As Short
+    Private nReportedValue(16) As Single
+
+    Private bPLC As Boolean
+
+    Public Sub New(ByVal iHost As Short, ByVal sHost As String, ByVal iModule As Short, ByVal iSensor As Short)
+
+        ' The module and sensor numbers are appended as decimal text, so the length of the key
+        ' varies with them.
+        sSerialNumber = CommPort.KeyFromIP(sHost) & CStr(iModule) & CStr(iSensor)
+        sROM = "000000000000"
+        sVersion = ""
+        bPresent = False
+        sHostIP = sHost
+        ' -1 marks that no sample has been taken, so the first SampleDate assignment records a
+        ' delta of 0.
+        iDeltaSeconds = -1
+        dSampleDate = dDefaultDate
+        iCum = 0
+        nRate = 0
+        nHistory = 0
+        bPLC = False
+
+        iWebModule = iHost
+
+        Dim iChannel As Short
+        Dim iNewType As Short
+        Dim sLastChar As String
+        Dim sModule As String
+
+        sModule = CStr(iModule)
+
+        For iChannel = 0 To 16
+            iFunctionType(iChannel) = -1
+            ' Packs the host, module, sensor and channel into one number. For example, host 0,
+            ' module 2, sensor 3 and channel 5 give 4096 + 512 + 48 + 5 = 4661.
+            iIndex(iChannel) = (iHost + 1) * 4096 + iModule * 256 + iSensor * 16 + iChannel
+            sValue(iChannel) = ""
+            nReportedValue(iChannel) = 0
+            ' Starts one day in the past rather than at the default date. dLastChangeLocal is left
+            ' at the default until LastChange is set.
+            dLastChange(iChannel) = DateAdd(DateInterval.DayOfYear, -1, Now)
+            bAccept(iChannel) = False
+            bReject(iChannel) = False
+
+            ' Every channel starts as "0", so Present, IsOn, ReversePolarity and EmailEnable all
+            ' read False on a new sensor.
+            sValue(iChannel) = "0"
+
+        Next iChannel
+
+        sLastChar = Mid$(sSerialNumber, 15, 1)
+
+        ' Sensor 0 is always type 25, whatever the module. Otherwise the module number picks the
+        ' type, and any module other than 0 to 6 gives 15.
+        If iSensor = 0 Then
+            iNewType = 25
+        Else
+            Select Case sModule
+                Case "0"
+                    iNewType = 0
+                Case "1"
+                    iNewType = 6
+                Case "2"
+                    iNewType = 20
+                Case "3"
+                    iNewType = 11
+                Case "4"
+                    iNewType = 12
+                Case "5"
+                    iNewType = 50
+                Case "6"
+                    iNewType = 13
+                Case Else
+                    iNewType = 15
+            End Select
+        End If
+        ' Channel 0 holds the sensor's own type. Channels with no default mapping below keep -1.
+        iFunctionType(0) = iNewType
+
+        'Default...
+
+        If iNewType = 0 Then
+            iFunctionType(1) = 36
+            iFunctionType(2) = 51
+            iFunctionType(3) = 11
+            iFunctionType(4) = 38
+            iFunctionType(5) = 39
+            iFunctionType(7) = 41
+            iFunctionType(8) = 42
+            iFunctionType(9) = 43
+            iFunctionType(10) = 44
+            iFunctionType(11) = 45
+        ElseIf iNewType = 6 Then
+            iFunctionType(1) = 7
+            iFunctionType(2) = 51
+            iFunctionType(3) = 11
+            iFunctionType(4) = 38
+            iFunctionType(5) = 39
+            iFunctionType(7) = 41
+            iFunctionType(8) = 42
+            iFunctionType(9) = 43
+            iFunctionType(10) = 44
+            iFunctionType(11) = 45
+        ElseIf iNewType = 20 Then
+            iFunctionType(1) = 37
+            iFunctionType(2) = 51
+            iFunctionType(3) = 11
+            iFunctionType(4) = 38
+            iFunctionType(5) = 39
+            iFunctionType(7) = 41
+            iFunctionType(8) = 42
+            iFunctionType(9) = 43
+            iFunctionType(10) = 44
+            iFunctionType(11) = 45
+        ElseIf iNewType = 11 Then   'WattNode
+            iFunctionType(8) = 28
+            iFunctionType(12) = 46
+        ElseIf iNewType = 12 Then   'CAI
+            iFunctionType(10) = 44
+            iFunctionType(11) = 45
+            iFunctionType(12) = 46
+            iFunctionType(13) = 47
+            iFunctionType(14) = 48
+            iFunctionType(15) = 49
+        ElseIf iNewType = 50 Then
+            iFunctionType(3) = 52
+            iFunctionType(2) = 53
+        End If
+    End Sub
+
+#Region "Pass Through Calibration"
+
+    Public Property Name() As String
+        Get
+            Return sName
+        End Get
+        Set(ByVal Value As String)
+            sName = Value
+        End Set
+    End Property
+
+    Public Property isPLC() As Boolean
+        Get
+            Return bPLC
+        End Get
+        Set(ByVal Value As Boolean)
+            bPLC = Value
+        End Set
+    End Property
+
+    Public Property Version() As String
+        Get
+            Return sVersion
+        End Get
+        Set(ByVal Value As String)
+            sVersion = Value
+        End Set
+    End Property
+
+    Public Property Save() As String
+        Get
+            ' The format is "DeltaSeconds;SampleDate;Cum;Rate;History". The date and the numbers
+            ' are written in the current culture, so a snapshot should be read back under the same
+            ' culture.
+            Return CStr(iDeltaSeconds) & ";" & CStr(dSampleDate) & ";" & CStr(iCum) & ";" & CStr(nRate) & ";" & CStr(nHistory)
+        End Get
+        Set(ByVal Value As String)
+            Dim aSnapShot() As String
+
+            aSnapShot = Split(Value, ";")
+            ' Padding to five fields prevents an index error when a snapshot has fewer fields. Any
+            ' fields past the fifth are dropped.
+            ReDim Preserve aSnapShot(4)
+
+            iDeltaSeconds = MakeNumber(aSnapShot(0))
+            dSampleDate = CDate(aSnapShot(1))
+            iCum = CInt(MakeNumber(aSnapShot(2)))
+            nRate = MakeNumber(aSnapShot(3))
+            nHistory = MakeNumber(aSnapShot(4))
+        End Set
+    End Property
+
+    Public Property Email() As String
+        Get
+            Return sValue(15)
+        End Get
+        Set(ByVal Value As String)
+            sValue(15) = Value
+        End Set
+    End Property
+
+    Public Property Delay() As String
+        Get
+            Return sValue(13)
+        End Get
+        Set(ByVal Value As String)
+            sValue(13) = Value
+        End Set
+    End Property
+
+    Public Property ROM() As String
+        Get
+            Return sROM
+        End Get
+        Set(ByVal Value As String)
+            sROM = Value
+        End Set
+    End Property
+
+    Default Public Property LastChange(ByVal iChannel As Short) As Date
+        Get
+            Return dLastChange(iChannel)
+        End Get
+        Set(ByVal Value As Date)
+            ' Only the upper bound is checked. The getter has no check, so an index outside 0 to
+            ' 16 throws there.
+            If iChannel <= 16 Then
+                dLastChange(iChannel) = Value
+                ' Records when this process received the change, next to the time that was passed
+                ' in.
+                dLastChangeLocal(iChannel) = Now
+            End If
+        End Set
+    End Property
+
+    Public ReadOnly Property LastChangeLocal(ByVal iChannel As Short) As Date
+        Get
+            Return dLastChangeLocal(iChannel)
+        End Get
+    End Property
+
+    Public Property SampleDate() As Date
+        Get
+            Return dSampleDate
+        End Get
+        Set(ByVal Value As Date)
+            Dim iNewSeconds As Integer
+
+            ' For types 11 and 12, the rate is reset when the current hour differs from the
+            ' previous sample's hour. Only the hour is compared, so the same hour on a different
+            ' day does not reset it.
+            If (iFunctionType(0) = 12) Or (iFunctionType(0) = 11) Then
+                If Hour(Now) <> Hour(dSampleDate) Then
+                    nRate = 0
+                End If
+            End If
+
+            If iDeltaSeconds >= 0 Then
+                ' For example, going from 10:00:00 to 10:01:30 gives 90. If a delta comes out
+                ' negative, the next sample records 0.
+                iNewSeconds = CInt(DateDiff("s", dSampleDate, Value))
+            Else
+                iNewSeconds = 0
+            End If
+            iDeltaSeconds = iNewSeconds
+            dSampleDate = Value
+        End Set
+    End Property
+
+    Public Property EmailEnable() As Boolean
+        Get
+            Return (sValue(14) = "1")
+        End Get
+        Set(ByVal Value As Boolean)
+            sValue(14) = BooleanTo01(Value)
+        End Set
+    End Property
+
+    Public Property Accept(ByVal iChannel As Short) As Boolean
+        Get
+            Return bAccept(iChannel)
+        End Get
+        Set(ByVal Value As Boolean)
+            bAccept(iChannel) = Value
+        End Set
+    End Property
+
+    Public Property Reject(ByVal iChannel As Short) As Boolean
+        Get
+            Return bReject(iChannel)
+        End Get
+        Set(ByVal Value As Boolean)
+            bReject(iChannel) = Value
+        End Set
+    End Property
+
+    Public Property serialNumber() As String
+        Get
+            Return sSerialNumber
+        End Get
+        Set(ByVal Value As String)
+            sSerialNumber = Value
+        End Set
+    End Property
+
+
+    Public Property FunctionType(ByVal iChannel As Short) As Short
+        Get
+            Return iFunctionType(iChannel)
+        End Get
+        Set(ByVal Value As Short)
+            If iChannel <= 16 Then
+                iFunctionType(iChannel) = Value
+            End If
+        End Set
+    End Property
+
+    Public ReadOnly Property DeltaSeconds() As Integer
+        Get
+            Return iDeltaSeconds
+        End Get
+    End Property
+
+    Public Property Value(ByVal iChannel As Short) As String
+        Get
+            Return sValue(iChannel)
+        End Get
+        Set(ByVal Value As String)
+            If iChannel <= 16 Then
+                sValue(iChannel) = Value
+                ' For type 50, channel 7 is copied into channel 0. That is also the slot Present
+                ' reads.
+                If (iFunctionType(0) = 50) And (iChannel = 7) Then
+                    sValue(0) = Value
+                End If
+            End If
+        End Set
+    End Property
+    Public Property ReportedValue(ByVal iChannel As Short) As Single
+        Get
+            Return nReportedValue(iChannel)
+        End Get
+        Set(ByVal Value As Single)
+            If iChannel <= 16 Then
+                nReportedValue(iChannel) = Value
+            End If
+        End Set
+    End Property
+
+
+    Public Property Display(ByVal iChannel As Short) As String
+        Get
+            ' This is built on every read from the channel's type and value. The string given to
+            ' the setter is not what gets returned.
+            Return xAPModule.FormatHTML(iFunctionType(iChannel), sValue(iChannel), "")
+        End Get
+        Set(ByVal Value As String)
+            If iChannel <= 16 Then
+                sDisplay(iChannel) = Value
+            End If
+        End Set
+    End Property
+
+    Public Property Calibration(ByVal iChannel As Short) As String
+        Get
+            ' This uses the same storage as Value, but it has no bounds check and skips the type
+            ' 50 copy.
+            Return sValue(iChannel)
+        End Get
+        Set(ByVal Value As String)
+            sValue(iChannel) = Value
+        End Set
+    End Property
+
+    Public Property Index(ByVal iChannel As Short) As Short
+        Get
+            Return iIndex(iChannel)
+        End Get
+        Set(ByVal Value As Short)
+            iIndex(iChannel) = Value
+        End Set
+    End Property
+
+    Public Property WebModule() As Short
+        Get
+            Return iWebModule
+        End Get
+        Set(ByVal Value As Short)
+            iWebModule = Value
+        End Set
+    End Property
+
+    Public Property HostIP() As String
+        Get
+            Return sHostIP
+        End Get
+        Set(ByVal Value As String)
+            sHostIP = Value
+        End Set
+    End Property
+
+    Public Property Delta() As String
+        Get
+            ' This shares slot 2 with IsOn for any stage other than 0.
+            Return sValue(2)
+        End Get
+        Set(ByVal Value As String)
+            sValue(2) = Value
+        End Set
+    End Property
+
+    Public Property RateWeight() As Single
+        Get
+            ' This is stored as text in slot 9, so the setter's output depends on the current
+            ' culture.
+            Return CSng(MakeNumber(sValue(9)))
+        End Get
+        Set(ByVal Value As Single)
+            sValue(9) = CStr(Value)
+        End Set
+    End Property
+
+    Public Property History() As Single
+        Get
+            Return nHistory
+        End Get
+        Set(ByVal Value As Single)
+            nHistory = Value
+        End Set
+    End Property
+
+    Public Property Rate() As Single
+        Get
+            Return nRate
+        End Get
+        Set(ByVal Value As Single)
+            nRate = Value
+        End Set
+    End Property
+
+    Public Property Cum() As Integer
+        Get
+            Return iCum
+        End Get
+        Set(ByVal Value As Integer)
+            iCum = Value
+        End Set
+    End Property
+
+    Public Property ReversePolarity() As Boolean
+        Get
+            Return (sValue(12) = "1")
+        End Get
+        Set(ByVal Value As Boolean)
+            sValue(12) = BooleanTo01(Value)
+        End Set
+    End Property
+
+    Public Property Present() As Boolean
+        Get
+            Return (sValue(0) = "1")
+        End Get
+        Set(ByVal Value As Boolean)
+            sValue(0) = BooleanTo01(Value)
+        End Set
+    End Property
+
+    Public Property IsOn(ByVal iStage As Short) As Boolean
+        Get
+            If iStage = 0 Then
+                Return (sValue(3) = "1")
+            Else
+                Return (sValue(2) = "1")
+            End If
+        End Get
+        Set(ByVal Value As Boolean)
+            If iStage = 0 Then
+                sValue(3) = BooleanTo01(Value)
+            Else
+                sValue(2) = BooleanTo01(Value)
+            End If
+        End Set
+    End Property
+#End Region
+
+End Class
