@@ -16,6 +16,16 @@ Module CommPort
     ''' before and after each wait.
     ''' </summary>
     Private bAcknowledgeEditRequest As Boolean
+
+    ''' <summary>
+    ''' The channel types the handlers below tell apart; discrete inputs and outputs count pulses.
+    ''' </summary>
+    Public Enum FunctionType As Short
+        Temperature = jTemperature
+        Humidity = jHumidity
+        Pulse = jSwitch
+        Pulse_Output = jRelay
+    End Enum
 #End Region
 
 #Region "Routines"
@@ -141,17 +151,17 @@ LocalError:
                     ' until it exceeds the threshold, and is then reported in one step.
                     If Math.Abs(.ReportedValue(0) - nValue) > gTemperatureDelta Then
                         .ReportedValue(0) = nValue
-                        .DateOfChange(0) = dTime
+                        .LastChange(0) = dTime
                         FormatAnalog(oSensor, 0, "")
                     End If
                     If Math.Abs(.ReportedValue(1) - .Rate) > gTemperatureRateDelta Then
                         .ReportedValue(1) = .Rate
-                        .DateOfChange(1) = dTime
+                        .LastChange(1) = dTime
                         FormatAnalog(oSensor, 1, "")
                     End If
                     If Math.Abs(.ReportedValue(2) - CType(.Value(2), Single)) > gTemperatureDeltaDelta Then
                         .ReportedValue(2) = .Value(2)
-                        .DateOfChange(2) = dTime
+                        .LastChange(2) = dTime
                         FormatAnalog(oSensor, 2, "")
                     End If
                 End If
@@ -206,7 +216,7 @@ localerror:
                 'turn on/off check
                 If iTrip = 0 Then
                 Else
-                    .DateOfChange(3) = dTime
+                    .LastChange(3) = dTime
                     If iTrip = 1 Then
                         .IsOn(0) = False
                         FormatDiscrete(oSensor, 3, "")
@@ -381,17 +391,17 @@ LocalError:
                     .Value(1) = .Rate
                     If Math.Abs(.ReportedValue(0) - nValue) > gHumidityDelta Then
                         .ReportedValue(0) = nValue
-                        .DateOfChange(0) = dTime
+                        .LastChange(0) = dTime
                         FormatAnalog(oSensor, 0, "")
                     End If
                     If Math.Abs(.ReportedValue(1) - .Rate) > gHumidityRateDelta Then
                         .ReportedValue(1) = .Rate
-                        .DateOfChange(1) = dTime
+                        .LastChange(1) = dTime
                         FormatAnalog(oSensor, 1, "")
                     End If
                     If Math.Abs(.ReportedValue(2) - CType(.Value(2), Single)) > gHumidityDeltaDelta Then
                         .ReportedValue(2) = .Value(2)
-                        .DateOfChange(2) = dTime
+                        .LastChange(2) = dTime
                         FormatAnalog(oSensor, 2, "")
                     End If
                 End If
@@ -432,17 +442,17 @@ LocalError:
             .Value(0) = nValue
             .Value(1) = .Rate
             If Math.Abs(.ReportedValue(0) - nValue) > gAnalogDelta Then
-                .DateOfChange(0) = dTime
+                .LastChange(0) = dTime
                 .ReportedValue(0) = nValue
                 FormatAnalog(oSensor, 0, "")
             End If
             If Math.Abs(.ReportedValue(1) - .Rate) > gAnalogRateDelta Then
-                .DateOfChange(1) = dTime
+                .LastChange(1) = dTime
                 .ReportedValue(1) = .Rate
                 FormatAnalog(oSensor, 1, "")
             End If
             If Math.Abs(.ReportedValue(2) - CType(.Value(2), Single)) > gAnalogDeltaDelta Then
-                .DateOfChange(2) = dTime
+                .LastChange(2) = dTime
                 .ReportedValue(2) = .Value(2)
                 FormatAnalog(oSensor, 2, "")
             End If
@@ -610,11 +620,12 @@ LocalError:
                     If HostDictionary.ContainsKey(sHost) Then
                         Dim oSensor As Sensor = HostDictionary.Item(sHost)
                         With oSensor
-                            ' On the first good reply the host is marked present and one xAP
-                            ' input.state event is sent. Later polls do not repeat it.
+                            ' Every good reply stamps the host's time, which PollTimer reads to mark a
+                            ' silent host absent. On the first one the host is marked present and one
+                            ' xAP input.state event is sent. Later polls do not repeat it.
+                            .LastChange(0) = dTime
                             If Not .Present Then
                                 .Present = True
-                                .DateOfChange(0) = dTime
                                 .Value(0) = "1"
                                 hs.SendXap("", "xAPBSC.event", "input.state", xAPModule.IncludeContent(oSensor, 0, False), oSensor.Name & "." & oSensor.serialNumber & "." & Replace(DeviceTypeName(.FunctionType(0)), " ", ""), xAPModule.uID(xAPModule.ToLongHex(.Index(0))))
                             End If
@@ -966,14 +977,14 @@ localerror:
                 If HostDictionary.ContainsKey(sHost) Then
                     ' A page whose time is not later than the host's last one is a repeat and is
                     ' dropped completely.
-                    If dTime <= HostDictionary.Item(sHost).DateOfChange(0) Then
+                    If dTime <= HostDictionary.Item(sHost).LastChange(0) Then
                         Exit Sub
                     End If
                 End If
 
                 Dim oSensor As Sensor = HostDictionary.Item(sHost)
                 With oSensor
-                    .DateOfChange(0) = dTime
+                    .LastChange(0) = dTime
                     .Version = sVersion
                     If Not .Present Then
                         .Present = True
@@ -1398,7 +1409,7 @@ LocalError:
                         If idx > 0 Then
                             s = Trim(Mid(sData, idx1, idx - idx1)) & " " & s
                             dTime = ToDate(s)
-                            oSensor.DateOfChange(0) = dTime
+                            oSensor.LastChange(0) = dTime
                             oSensor.Present = True
 
                             idx = InStr(idx, sData, "I1=")
@@ -1467,10 +1478,10 @@ LocalError:
                     End If
                     ' The decimal point is replaced with gDecimalCharacter before the value is
                     ' passed to TemperatureSensor.
-                    TemperatureSensor(sKey & idx + 1, Replace(sItem, ".", gDecimalCharacter), dTime)
+                    TemperatureSensor(sKey & "0" & idx + 1, Replace(sItem, ".", gDecimalCharacter), dTime)
                 Next
 
-                HumiditySensor(sKey & "9", MakeNumber(Mid(sHumidity, 3)), dTime)
+                HumiditySensor(sKey & "11", MakeNumber(Mid(sHumidity, 3)), dTime)
 
                 sArray = Split(Mid(sAnalog, 5), "=")
                 ReDim Preserve sArray(2)
@@ -1858,7 +1869,7 @@ LocalError:
             End If
             oSensor.Value(2) = nDeltaB
             If Math.Abs(oSensor.ReportedValue(2) - nDeltaB) > nDelta Then
-                oSensor.DateOfChange(2) = Now
+                oSensor.LastChange(2) = Now
                 oSensor.ReportedValue(2) = nDeltaB
                 FormatAnalog(oSensor, 2, "")
             End If

@@ -243,6 +243,7 @@ Module Common
 
     Public gStateKey As Boolean
     Public gHeaderLinks As String
+    Public gTCPDebug As String
     Public gDisplayKey As Boolean
     Public iconSize As String
     Public DebugLog As Boolean
@@ -476,7 +477,7 @@ Module Common
 100:    SetSignificantDigits()
 150:    oTCPClient = New TCPClient
 
-300:    sModuleINIKeys = "metricTemp,UID,StateKey,TBD,DisplayKey,stylesheet,headerlinks,background,showicons,minimumhumidity,limithumidity,httpport,showrejected,debuglog,showsignificantdigits,retainrejected,logolink,sendbscinfo,hsheader,user0calibration,user2calibration,user0label,user1label,user2label,user3label,user0units,user1units,user2units,user3units,noserialfilter,excludebanner,footertitle,hostip,smtpport,analogdelta,temperaturedelta,humiditydelta,nomodules,simulateinterval,analogratedelta,temperatureratedelta,humidityratedelta,analogdeltadelta,temperaturedeltadelta,humiditydeltadelta"
+300:    sModuleINIKeys = "metricTemp,UID,StateKey,TBD,DisplayKey,stylesheet,headerlinks,background,showicons,minimumhumidity,limithumidity,httpport,showrejected,debuglog,showsignificantdigits,retainrejected,logolink,sendbscinfo,hsheader,user0calibration,user2calibration,user0label,user1label,user2label,user3label,user0units,user1units,user2units,user3units,noserialfilter,excludebanner,footertitle,simulateinterval,hostip,smtpport,analogdelta,temperaturedelta,humiditydelta,nomodules,analogratedelta,temperatureratedelta,humidityratedelta,analogdeltadelta,temperaturedeltadelta,humiditydeltadelta"
 310:    Dim arrgINIDefault() As String = {"False", _
                                           "FF.0025:00", _
                                           "True", _
@@ -509,13 +510,13 @@ Module Common
                                            "0", _
                                            "0", _
                                            "0", _
+                                           "10", _
                                            "", _
                                            "8025", _
                                            "1", _
                                            "1", _
                                            "1", _
                                            "0", _
-                                           "10", _
                                            "1", _
                                            "1", _
                                             "1", _
@@ -960,12 +961,12 @@ L1:
                         tmpString = hs.GetIniSetting(tmpThermostat, "CHANGED", "", "xapmcsWebControl.ini")
                         If tmpString <> "" Then
                             If IsDate(tmpString) Then
-                                .Changed(0) = CDate(tmpString)
+                                .LastChange(0) = CDate(tmpString)
                             Else
-                                .Changed(0) = dDefaultDate
+                                .LastChange(0) = dDefaultDate
                             End If
                         Else
-                            .Changed(0) = dDefaultDate
+                            .LastChange(0) = dDefaultDate
                         End If
                         tmpString = hs.GetIniSetting(tmpThermostat, "VALUE", "", "xapmcsWebControl.ini")
 1731:                   .Value(0) = MakeNumber(tmpString)
@@ -1001,9 +1002,9 @@ L1:
                                 ReDim Preserve tmpValues(3)
                                 For x = 0 To 3
                                     If IsDate(tmpValues(x)) Then
-                                        .Changed(x) = CDate(tmpValues(x))
+                                        .LastChange(x) = CDate(tmpValues(x))
                                     Else
-                                        .Changed(x) = dDefaultDate
+                                        .LastChange(x) = dDefaultDate
                                     End If
                                 Next
                             End If
@@ -1250,7 +1251,7 @@ L2:
 170:            sIPKey = kvP.Key
                 ' The CHANGED, ACCEPT, REJECT, VALUE and REPORTED lines each write exactly four
                 ' ";"-separated fields. The loader pads or cuts each one to four.
-                hs.SaveINISetting(sIPKey, "CHANGED", srcsensor.Changed(0) & ";" & srcsensor.Changed(1) & ";" & srcsensor.Changed(2) & ";" & srcsensor.Changed(3), "xapmcsWebControl.ini")
+                hs.SaveINISetting(sIPKey, "CHANGED", srcsensor.LastChange(0) & ";" & srcsensor.LastChange(1) & ";" & srcsensor.LastChange(2) & ";" & srcsensor.LastChange(3), "xapmcsWebControl.ini")
                 hs.SaveINISetting(sIPKey, "ACCEPT", StatusASP.BooleanTo01(srcsensor.Accept(0)) & ";" & StatusASP.BooleanTo01(srcsensor.Accept(1)) & ";" & StatusASP.BooleanTo01(srcsensor.Accept(2)) & ";" & StatusASP.BooleanTo01(srcsensor.Accept(3)), "xapmcsWebControl.ini")
                 hs.SaveINISetting(sIPKey, "REJECT", StatusASP.BooleanTo01(srcsensor.Reject(0)) & ";" & StatusASP.BooleanTo01(srcsensor.Reject(1)) & ";" & StatusASP.BooleanTo01(srcsensor.Reject(2)) & ";" & StatusASP.BooleanTo01(srcsensor.Reject(3)), "xapmcsWebControl.ini")
                 hs.SaveINISetting(sIPKey, "NAME", srcsensor.Name, "xapmcsWebControl.ini")
@@ -1270,7 +1271,7 @@ L2:
             For Each kvP In HostDictionary
 161:            srcsensor = kvP.Value
 171:            sIPKey = kvP.Key
-                hs.SaveINISetting(sIPKey, "CHANGED", srcsensor.Changed(0), "xapmcsWebControl.ini")
+                hs.SaveINISetting(sIPKey, "CHANGED", srcsensor.LastChange(0), "xapmcsWebControl.ini")
                 hs.SaveINISetting(sIPKey, "VALUE", srcsensor.Value(0), "xapmcsWebControl.ini")
 501:            srcsensor = Nothing
 511:        Next

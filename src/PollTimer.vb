@@ -208,7 +208,7 @@ EH:
                 For Each oItem In oSensorCollection
 
                     oSensor = New SensorQueue
-                    oSensor.RequestType = Polling
+                    oSensor.RequestType = RequestTypes.Polling
                     ' Each item is a host IP and is also used as the HostDictionary key.
                     oSensor.HostIP = oItem
 

@@ -70,3 +70,12 @@ Friend Class SensorQueue
     End Property
 
 End Class
+
+''' <summary>
+''' The values of SensorQueue.RequestType: GetSensorData polls the host on Polling and drives an
+''' output on 1. A heartbeat is a poll.
+''' </summary>
+Friend Enum RequestTypes As Short
+    Polling = 0
+    HeartBeat = 0
+End Enum

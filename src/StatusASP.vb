@@ -191,7 +191,7 @@ L3:
 1060:                   Else
 1070:                       oRowX.Item("Value") = ""
 1080:                   End If
-1100:                   oRowX.Item("Changed") = p.Changed(i)
+1100:                   oRowX.Item("Changed") = p.LastChange(i)
 1110:                   oRowX.Item("Key") = CStr(Index)
 1120:                   oRowX.Item("Accept") = p.Accept(i)
 1130:                   oRowX.Item("Reject") = p.Reject(i)
@@ -805,7 +805,7 @@ L1:
 
 523:                    Dim comConn As Sensor = HostDictionary.Item(sHost)
 
-525:                    sTime = FormatDateTime(comConn.Changed(0), DateFormat.GeneralDate)
+525:                    sTime = FormatDateTime(comConn.LastChange(0), DateFormat.GeneralDate)
 1465:                   If comConn.isPLC = True Then
 1466:                       temp = "PLC"
 1467:                   Else

@@ -423,15 +423,14 @@ L1:     '220:
             sKeyInput = ""
         End If
 
-        ' The input sensor only has to exist. The value and rate are read from this device's own
-        ' sensor, Value(0) and Value(1).
+        ' The value and rate are read from the input sensor, Value(0) and Value(1).
         If Not SensorDictionary.ContainsKey(sKeyInput) Then Exit Sub
         '90:
         If Not SensorDictionary.ContainsKey(sSerial) Then Exit Sub
         '100:
         oSensorMe = SensorDictionary.Item(sSerial)
         '110:
-        oSensor = SensorDictionary.Item(sSerial)
+        oSensor = SensorDictionary.Item(sKeyInput)
 
         With oSensor
             nIndex = 0

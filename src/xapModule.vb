@@ -26,6 +26,35 @@ Friend Module xAPModule
     'Homeseer Constants
     Public Const q As String = """"
 
+    ''' <summary>
+    ''' A channel's type as Sensor.FunctionType holds it, under the j constants of Common. Pump,
+    ''' Alarm and TimeDate are types that no channel of these boards takes.
+    ''' </summary>
+    Public Enum DeviceType As Short
+        Temperature = jTemperature
+        Humidity = jHumidity
+        Switch = jSwitch
+        Relay = jRelay
+        Var = jIndex
+        User0 = jUser0
+        User1 = jUser1
+        User2 = jUser2
+        User3 = jUser3
+        CumulativeON = jCumulative
+        Analog = jVoltage
+        TempRate = jTemperatureRate
+        HumRate = jHumidityRate
+        VoltRate = jVoltageRate
+        ' From here on the types are settings and outputs, which xAPBSC.cmd sets.
+        iReserved = jCHANNEL_SWITCH_LL
+        Email = jCHANNEL_EMAIL
+        Setpoint = jSetpoint
+        Thermostat = jDelta
+        Pump = jNextDeviceType + 1
+        Alarm = jNextDeviceType + 2
+        TimeDate = jNextDeviceType + 3
+    End Enum
+
 #Region "Event Handlers"
     Public WithEvents BSCInfoTimer As System.Timers.Timer
 
