@@ -544,6 +544,8 @@ LocalError:
                 Catch ex As Exception
                     hsWritelog("xapmcsWebControl", "isPLC Data from " & sHost & " " & ex.Message)
                     IsPLC = False
+                Finally
+                    objResponse.Close()
                 End Try
             End If
         End If
@@ -712,6 +714,8 @@ LocalError:
                     Next
                 Catch ex As Exception
                     hsWritelog("xapmcsWebControl", "GetCGI Data from " & sHost & " " & ex.Message)
+                Finally
+                    objResponse.Close()
                 End Try
             End If
         End If

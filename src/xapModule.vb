@@ -619,7 +619,7 @@ err_:
             For iChannel = 0 To 16              'More loops than possible functions
                 If DebugLog Then hsWritelog("xapmcsWebControlDebug", "BSCCmd Search " & SensorPair.Key & ", FunctionType(" & iChannel & ")=" & oSensor.FunctionType(iChannel) & ", Index=" & oSensor.Index(iChannel))
 
-                If oSensor.FunctionType(iChannel) < 0 Then Exit For
+                If oSensor.FunctionType(iChannel) < 0 Then Continue For
                 If oSensor.Index(iChannel) = iUID Or iUID = -1 Then
                     sPart(0) = LCase(oSensor.Name)
                     sPart(2) = LCase(DeviceTypeName(oSensor.FunctionType(iChannel)))
@@ -660,7 +660,7 @@ err_:
                                 Case 10
                                     oSensor.Calibration(10) = sText
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then
-                                        CommPort.SetOutputLogic(oSensor.SerialNumber, sText, oSensor.Calibration(10))
+                                        CommPort.SetOutputLogic(oSensor.SerialNumber, sText, oSensor.Calibration(11))
                                     ElseIf oSensor.FunctionType(0) = DeviceType.Temperature Then
                                         CommPort.SetTemperatureLimit(oSensor.SerialNumber, sText, oSensor.Calibration(11), oSensor.ROM)
                                     ElseIf oSensor.FunctionType(0) = DeviceType.Humidity Then
@@ -673,14 +673,14 @@ err_:
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then
                                         CommPort.SetOutputLogic(oSensor.SerialNumber, oSensor.Calibration(10), sText)
                                     ElseIf oSensor.FunctionType(0) = DeviceType.Temperature Then
-                                        CommPort.SetTemperatureLimit(oSensor.SerialNumber, oSensor.Calibration(11), sText, oSensor.ROM)
+                                        CommPort.SetTemperatureLimit(oSensor.SerialNumber, oSensor.Calibration(10), sText, oSensor.ROM)
                                     ElseIf oSensor.FunctionType(0) = DeviceType.Humidity Then
-                                        CommPort.SetHumidityLimit(oSensor.SerialNumber, oSensor.Calibration(11), sText)
+                                        CommPort.SetHumidityLimit(oSensor.SerialNumber, oSensor.Calibration(10), sText)
                                     ElseIf oSensor.FunctionType(0) = DeviceType.Analog Then
-                                        CommPort.SetAnalogLimit(oSensor.SerialNumber, oSensor.Calibration(11), sText)
+                                        CommPort.SetAnalogLimit(oSensor.SerialNumber, oSensor.Calibration(10), sText)
                                     End If
                                 Case 4, 5
-                                    oSensor.Calibration(5) = sText
+                                    oSensor.Calibration(iChannel) = sText
                                 Case 12
                                     oSensor.ReversePolarity = bToggle
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then
@@ -689,7 +689,7 @@ err_:
                                         Dim Temp As String
                                         'reassemble the relay array
                                         Temp = Microsoft.VisualBasic.Left(oSensor.SerialNumber, 15)
-                                        For iCount = 0 To 7
+                                        For iCount = 1 To 8
                                             If SensorDictionary.ContainsKey(Temp & CStr(iCount)) Then
                                                 aRelay(iCount - 1) = StatusASP.BooleanTo01(SensorDictionary.Item(Temp & CStr(iCount)).ReversePolarity)
                                             Else

@@ -14,6 +14,8 @@ Public Class ProgramFixture
     Public ReadOnly RunFolder As String = Path.Combine(Path.GetTempPath(), "xapmcsWebControl.Tests")
     Public ReadOnly Wire As New XapWire
     Friend ReadOnly Form As xapWebControl
+    ' The log as the start left it.
+    Public ReadOnly StartLog() As String
 
     Public Sub New()
         If Directory.Exists(RunFolder) Then Directory.Delete(RunFolder, True)
@@ -30,6 +32,7 @@ Public Class ProgramFixture
         Call New WebControlBoard.Board(HtmlHost, 80, "html").Start()
         Form = New xapWebControl
         Form.xap1Wire_Load(Form, EventArgs.Empty)
+        StartLog = File.ReadAllLines(Path.Combine(RunFolder, "Data", "xapmcsWebControl.txt"))
     End Sub
 
     ''' <summary>
@@ -117,5 +120,35 @@ Public Class XapWire
         Dim oFound As List(Of String) = Heard(sTexts)
         Return If(oFound.Count > 0, oFound(0), "")
     End Function
+
+End Class
+
+''' <summary>
+''' The tests of the program, all on the one started by ProgramFixture.
+''' </summary>
+<Collection("Program")>
+Public MustInherit Class ProgramTests
+
+    Protected Const XmlHost As String = ProgramFixture.XmlHost
+    Protected Const HtmlHost As String = ProgramFixture.HtmlHost
+    Protected Const XmlKey As String = ProgramFixture.XmlKey
+    Protected Const HtmlKey As String = ProgramFixture.HtmlKey
+    Protected ReadOnly oProgram As ProgramFixture
+
+    Protected Sub New(ByVal oFixture As ProgramFixture)
+        oProgram = oFixture
+        oProgram.Wire.Clear()
+    End Sub
+
+    Protected Shared Function Reading(ByVal sKey As String, Optional ByVal iChannel As Short = 0) As Single
+        Return CSng(MakeNumber(SensorDictionary(sKey).Value(iChannel)))
+    End Function
+
+    ''' <summary>
+    ''' One poll of a host, as PollTimer asks for it.
+    ''' </summary>
+    Protected Shared Sub Poll(ByVal sHost As String)
+        CommPort.GetSensorData(New SensorQueue With {.RequestType = RequestTypes.Polling, .HostIP = sHost})
+    End Sub
 
 End Class

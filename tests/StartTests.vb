@@ -1,18 +1,16 @@
-<Collection("Program")>
 Public Class StartTests
-
-    Private ReadOnly oProgram As ProgramFixture
+    Inherits ProgramTests
 
     Public Sub New(ByVal oFixture As ProgramFixture)
-        oProgram = oFixture
+        MyBase.New(oFixture)
     End Sub
 
     <Fact>
     Public Sub Start_LoadsBothHostsWithTheirSensorsThermostatsNamesAndAcceptFlags()
         Assert.True(initializationComplete)
         Assert.Equal(2, HostDictionary.Count)
-        Assert.True(HostDictionary(ProgramFixture.XmlHost).isPLC)
-        Assert.False(HostDictionary(ProgramFixture.HtmlHost).isPLC)
+        Assert.True(HostDictionary(XmlHost).isPLC)
+        Assert.False(HostDictionary(HtmlHost).isPLC)
         For Each sKey As String In {ProgramFixture.XmlKey, ProgramFixture.HtmlKey}
             Assert.Equal(40, SensorDictionary.Keys.Where(Function(k) k.StartsWith(sKey)).Count)
             Assert.Equal(4, ThermostatDictionary.Keys.Where(Function(k) k.StartsWith(sKey & "5")).Count)
@@ -24,8 +22,8 @@ Public Class StartTests
         End With
         Assert.Equal("Pump", SensorDictionary(ProgramFixture.HtmlKey & "41").Name)
         ' The start logs nothing but the HTML board's answer to the probe for the XML kind.
-        For Each sLine As String In File.ReadAllLines(Path.Combine(oProgram.RunFolder, "Data", "xapmcsWebControl.txt"))
-            Assert.Contains("isPLC Response from " & ProgramFixture.HtmlHost, sLine)
+        For Each sLine As String In oProgram.StartLog
+            Assert.Contains("isPLC Response from " & HtmlHost, sLine)
         Next
     End Sub
 

@@ -1,0 +1,156 @@
+Public Class XapTests
+    Inherits ProgramTests
+
+    Private Const Target As String = "branelor.WebControl.*"
+
+    Public Sub New(ByVal oFixture As ProgramFixture)
+        MyBase.New(oFixture)
+    End Sub
+
+    ''' <summary>
+    ''' The xAP ID of a channel of a sensor: its index in four hex digits.
+    ''' </summary>
+    Private Shared Function ID(ByVal sKey As String, ByVal iChannel As Short) As String
+        Return ToLongHex(SensorDictionary(sKey).Index(iChannel))
+    End Function
+
+    Private Shared Function Block(ByVal sName As String, ByVal ParamArray sItems() As String) As String
+        Return sName & vbLf & "{" & vbLf & Join(sItems, vbLf) & vbLf & "}" & vbLf
+    End Function
+
+    <Fact>
+    Public Sub Query_IsAnsweredWithInfoForHostsAcceptedChannelsAndSetpointValues()
+        SensorDictionary(XmlKey & "51").Accept(0) = True
+        Try
+            oProgram.Wire.Send("xAPBSC.query", Target & ":>", Block("request"))
+            Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.info", ":Outside." & XmlKey & "01.Temperature" & vbLf, "input.state"))
+            Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.info", ":Outside." & XmlKey & "01.TemperatureRate" & vbLf))
+            Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.info", ":WebControl_1." & HtmlKey & "00.Status"))
+            Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.info", "." & XmlKey & "51.Setpoint" & vbLf, "output.state"))
+            Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.Values", "." & XmlKey & "51.Setpoint" & vbLf, "values.1", "Level=0/"))
+            Assert.Empty(oProgram.Wire.Heard("class=xAPBSC.info", XmlKey & "02.Temperature"))
+        Finally
+            SensorDictionary(XmlKey & "51").Accept(0) = False
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Query_AnswersOnlyItsTargetAndTheWildcardPartsThatMatch()
+        oProgram.Wire.Send("xAPBSC.query", "other.WebControl.*:>", Block("request"))
+        oProgram.Wire.Send("xAPBSC.query", "branelor.WebControl:>", Block("request"))
+        oProgram.Wire.Send("xAPBSC.query", "branelor.>:>", Block("request"))
+        Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.info", ":Outside."))
+        Threading.Thread.Sleep(500)
+        Assert.Equal(1, oProgram.Wire.Heard("class=xAPBSC.info", ":Outside." & XmlKey & "01.Temperature" & vbLf).Count)
+        ' By serial and channel: no host is reported.
+        oProgram.Wire.Clear()
+        oProgram.Wire.Send("xAPBSC.query", Target & ":*." & XmlKey & "01.*.1", Block("request"))
+        Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.info", ":Outside." & XmlKey & "01.TemperatureRate" & vbLf))
+        Threading.Thread.Sleep(500)
+        Assert.Empty(oProgram.Wire.Heard("class=xAPBSC.info", ":Outside." & XmlKey & "01.Temperature" & vbLf))
+        Assert.Empty(oProgram.Wire.Heard("class=xAPBSC.info", ".Status"))
+        ' By name and type: any serial, so the hosts are reported too.
+        oProgram.Wire.Clear()
+        oProgram.Wire.Send("xAPBSC.query", Target & ":Outside.*.Temperature", Block("request"))
+        Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.info", ":Outside." & XmlKey & "01.Temperature" & vbLf))
+        Threading.Thread.Sleep(500)
+        Assert.Empty(oProgram.Wire.Heard("class=xAPBSC.info", ":Outside." & XmlKey & "01.TemperatureRate" & vbLf))
+        Assert.NotEmpty(oProgram.Wire.Heard("class=xAPBSC.info", ".Status"))
+    End Sub
+
+    <Fact>
+    Public Sub Command_SwitchesARelayAndChangesASetpoint()
+        Dim oThermostat As Thermostat = ThermostatDictionary(HtmlKey & "52")
+        oThermostat.Input1 = "T4"
+        oThermostat.SetpointDelta = 1
+        oProgram.Wire.Send("xAPBSC.cmd", Target & ":>", Block("output.state.1", "ID=" & ID(XmlKey & "46", 0), "State=on") &
+                           Block("output.state.2", "ID=" & ID(HtmlKey & "52", 0), "State=on", "Text=72"))
+        Assert.True(ProgramFixture.WaitUntil(Function() oThermostat.Setpoint = 72))
+        Assert.True(ProgramFixture.WaitUntil(Function() ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0001E=Edit").Contains("<td>T4</td><td>U = 22.8 </td><td>L = 21.7 </td>")))
+        Assert.Contains("<op6>1</op6>", ProgramFixture.BoardPage(XmlHost, "/api/status.xml"))
+        Assert.Equal("72", SensorDictionary(HtmlKey & "52").Value(0))
+        CommPort.Relay(XmlKey & "46", False)
+    End Sub
+
+    <Fact>
+    Public Sub Command_StoresAndSendsCalibrationLimitsPolarityAndEmail()
+        Dim sTemperature As String = HtmlKey & "07"
+        Dim sRelay As String = HtmlKey & "48"
+        Dim sInput As String = HtmlKey & "35"
+        oProgram.Wire.Send("xAPBSC.cmd", Target & ":>",
+            Block("output.state.1", "ID=" & ID(sTemperature, 7), "State=on", "Text=1.5") &
+            Block("output.state.2", "ID=" & ID(sTemperature, 10), "State=on", "Text=40") &
+            Block("output.state.3", "ID=" & ID(sTemperature, 11), "State=on", "Text=90") &
+            Block("output.state.4", "ID=" & ID(sRelay, 12), "State=on") &
+            Block("output.state.5", "ID=" & ID(sRelay, 14), "State=on") &
+            Block("output.state.6", "ID=" & ID(sRelay, 15), "State=on", "Text=alert") &
+            Block("output.state.7", "ID=" & ID(sInput, 12), "State=on"))
+        Assert.True(ProgramFixture.WaitUntil(Function() SensorDictionary(sInput).ReversePolarity))
+        Assert.True(ProgramFixture.WaitUntil(Function() ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0004E=Edit").Contains("name=""000CW"" value=""1"" checked>")))
+        Assert.Equal("1.5", SensorDictionary(sTemperature).Calibration(7))
+        Assert.Contains("<td>T7</td><td>U = 32.2 </td><td>L = 4.4 </td>", ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0001E=Edit"))
+        With SensorDictionary(sRelay)
+            Assert.True(.ReversePolarity And .EmailEnable)
+            Assert.Equal("alert", .Email)
+        End With
+        Assert.Contains("/op_parms.cgi?0005W=0&0005W=1&0006W=0&0006W=1&0007W=0&0007W=1&000AW=0&000AW=1&000BW=alert&000CW=", gEchoText)
+    End Sub
+
+    <Fact>
+    Public Sub ChangesOfAcceptedChannels_SendEvents()
+        SensorDictionary(XmlKey & "33").Accept(0) = True
+        SensorDictionary(XmlKey & "62").Accept(0) = True
+        Dim nCelsius As Single = (CSng(MakeNumber(SensorDictionary(XmlKey & "01").Value(0))) - 32) / 1.8F + 5
+        ProgramFixture.SetBoard(XmlHost, "ts1=" & nCelsius & "&ip3=1&var2=42")
+        Poll(XmlHost)
+        Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.event", ":Outside." & XmlKey & "01.Temperature" & vbLf, "input.state", "Text=" & RoundIt(nCelsius * 1.8 + 32, 1)))
+        Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.event", "." & XmlKey & "33.Switch" & vbLf, "State=ON"))
+        Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.event", "." & XmlKey & "62.Index" & vbLf, "Text=42"))
+        Assert.Empty(oProgram.Wire.Heard("class=xAPBSC.event", XmlKey & "34"))
+        ProgramFixture.SetBoard(XmlHost, "ip3=0&var2=0")
+    End Sub
+
+    <Fact>
+    Public Sub Timers_SendInfoEveryNMinutesAndEveryTen()
+        hs.SaveINISetting("WEBCONTROL", "sendbscinfo", "1", "xapmcsWebControl.ini")
+        Assert.True(BSCTimer.Enabled)
+        BSCTimer.Interval = 200
+        Try
+            Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.info", ":Outside." & XmlKey & "01.Temperature" & vbLf))
+        Finally
+            hs.SaveINISetting("WEBCONTROL", "sendbscinfo", "0", "xapmcsWebControl.ini")
+            BSCTimer.Interval = 60000
+        End Try
+        Assert.False(BSCTimer.Enabled)
+        oProgram.Wire.Clear()
+        BSCInfoTimer.Interval = 200
+        Try
+            Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.info", ":Outside." & XmlKey & "01.TemperatureRate" & vbLf))
+        Finally
+            BSCInfoTimer.Interval = 600000
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub IncludeContent_GivesOnlyTheStateOfARelayAndTheTextOfAValue()
+        Dim oRelay As Sensor = SensorDictionary(HtmlKey & "41")
+        Assert.Equal("State" & Chr(1) & If(oRelay.Value(0) = "1", "ON", "OFF"), IncludeContent(oRelay, 0))
+        Dim oTemperature As Sensor = SensorDictionary(XmlKey & "01")
+        Dim bDisplayKey As Boolean = gDisplayKey
+        Try
+            gDisplayKey = True
+            Dim sContent() As String = Split(IncludeContent(oTemperature, 0), Chr(0))
+            Assert.Equal(3, sContent.Length)
+            Assert.StartsWith("DisplayText" & Chr(1) & "<table>", sContent(1))
+            Assert.Equal("Text" & Chr(1) & RoundIt(oTemperature.Value(0), 1), sContent(2))
+            gDisplayKey = False
+            Assert.Equal("State" & Chr(1) & "OFF" & Chr(0) & "Text" & Chr(1) & RoundIt(oTemperature.Value(0), 1), IncludeContent(oTemperature, 0))
+        Finally
+            gDisplayKey = bDisplayKey
+        End Try
+        Assert.Equal("1010", ToLongHex(oTemperature.Index(0)))
+        Assert.Equal("00C8", ToLongHex(200))
+        Assert.Equal("FF.0025:1010", uID("1010"))
+    End Sub
+
+End Class
