@@ -30,6 +30,8 @@ Public Class BoardTests
             Assert.True(ProgramFixture.WaitUntil(Function() Reading(XmlKey & "01") = 86.9F AndAlso Reading(HtmlKey & "02") = 50))
             ProgramFixture.SetBoard(XmlHost, "ts1=31.5")
             Assert.True(ProgramFixture.WaitUntil(Function() Reading(XmlKey & "01", 1) > 0))
+            ProgramFixture.SetBoard(XmlHost, "ts1=32.5")
+            Assert.True(ProgramFixture.WaitUntil(Function() Reading(XmlKey & "01") = 90.5F))
         Finally
             hs.SaveINISetting("WEBCONTROL", "PollMS0", "", "xapmcsWebControl.ini")
             hs.SaveINISetting("WEBCONTROL", "PollMS1", "", "xapmcsWebControl.ini")

@@ -84,10 +84,15 @@ Public Class XapTests
             Block("output.state.4", "ID=" & ID(sRelay, 12), "State=on") &
             Block("output.state.5", "ID=" & ID(sRelay, 14), "State=on") &
             Block("output.state.6", "ID=" & ID(sRelay, 15), "State=on", "Text=alert") &
-            Block("output.state.7", "ID=" & ID(sInput, 12), "State=on"))
+            Block("output.state.7", "ID=" & ID(sInput, 12), "State=on") &
+            Block("output.state.8", "ID=" & ID(sTemperature, 4), "State=on", "Text=65"))
+        oProgram.Wire.Send("xAPBSC.cmd", Target & ":>", Block("output.state", "ID=" & ID(sRelay, 10), "State=on", "Text=I3"))
         Assert.True(ProgramFixture.WaitUntil(Function() SensorDictionary(sInput).ReversePolarity))
         Assert.True(ProgramFixture.WaitUntil(Function() ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0004E=Edit").Contains("name=""000CW"" value=""1"" checked>")))
+        Assert.True(ProgramFixture.WaitUntil(Function() gEchoText.Contains("/op_parms.cgi?0008W=I3&0009W=&Submit2=Submit")))
         Assert.Equal("1.5", SensorDictionary(sTemperature).Calibration(7))
+        Assert.Equal("65", SensorDictionary(sTemperature).Calibration(4))
+        Assert.NotEqual("65", SensorDictionary(sTemperature).Calibration(5))
         Assert.Contains("<td>T7</td><td>U = 32.2 </td><td>L = 4.4 </td>", ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0001E=Edit"))
         With SensorDictionary(sRelay)
             Assert.True(.ReversePolarity And .EmailEnable)
