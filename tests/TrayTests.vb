@@ -56,8 +56,9 @@ Public Class TrayTests
 
     <Fact>
     Public Sub TrayPages_ReachShellExecute()
-        For iLine As Short = 1 To 4
-            Assert.Throws(Of DllNotFoundException)(Sub() oProgram.Form.TraySelection(iLine))
+        For Each iLine As Short In {1S, 2S, 3S, 4S}
+            Dim iSelection As Short = iLine
+            Assert.Throws(Of DllNotFoundException)(Sub() oProgram.Form.TraySelection(iSelection))
         Next
     End Sub
 
