@@ -1,3 +1,4 @@
+' Part of the stand-in for the xapHTTPTray host library, which can't be had here (see Application.vb).
 ''' <summary>
 ''' One web request as the host hands it to SendPage: the fields of the posted form
 ''' (application/x-www-form-urlencoded) and of the query.

@@ -1,3 +1,4 @@
+' Part of the stand-in for the xapHTTPTray host library, which can't be had here (see Application.vb).
 ''' <summary>
 ''' One xAP message received: its blocks, each a name and its "key=value" lines between braces.
 ''' </summary>
