@@ -271,11 +271,10 @@ Public Class Board
     ''' Sends the status e-mail over SMTP, from the board's own address, to "host:port".
     ''' </summary>
     Private Sub SendMail(ByVal sTo As String)
-        Dim sValues(7) As String
         Dim sText As String = "From: webcontrol@" & sAddress & vbCrLf & "Subject: WebControl status" & vbCrLf & vbCrLf &
             "Sent at: " & Now.ToString("HH:mm:ss") & " On the " & Now.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) & vbCrLf
         For Each sLine As String() In {New String() {"I", "ip", "8"}, New String() {"AN", "aip", "3"}, New String() {"T", "ts", "8"}, New String() {"H", "hs", "1"}, New String() {"TTL", "op", "8"}}
-            ReDim sValues(CInt(sLine(2)) - 1)
+            Dim sValues(CInt(sLine(2)) - 1) As String
             For n As Integer = 1 To CInt(sLine(2))
                 sValues(n - 1) = sLine(0) & If(sLine(0) = "H", "", CStr(n)) & "=" & If(sLine(1) = "ts", Temperature(n) & If(oState("unit") = "C", "C", ""), oState(sLine(1) & n))
             Next

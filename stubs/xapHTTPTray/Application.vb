@@ -175,6 +175,25 @@ Public Class Application
     End Sub
 
     ''' <summary>
+    ''' Starts a listener and serves each connection it accepts on a thread of its own; a
+    ''' listener that can't start is logged.
+    ''' </summary>
+    Private Sub Listen(Of T)(ByVal sWhat As String, ByVal oStart As Action, ByVal oAccept As Func(Of T), ByVal oServe As Action(Of T))
+        Try
+            oStart()
+        Catch ex As Exception
+            WritelogFile(sPlugin, sWhat & ": " & ex.Message)
+            Exit Sub
+        End Try
+        StartThread(Sub()
+                        Do
+                            Dim oConnection As T = oAccept()
+                            StartThread(Sub() oServe(oConnection))
+                        Loop
+                    End Sub)
+    End Sub
+
+    ''' <summary>
     ''' Runs a call into the form, one at a time; what it raises is logged.
     ''' </summary>
     Private Sub CallForm(ByVal sWhat As String, ByVal oCall As Action)
@@ -193,18 +212,7 @@ Public Class Application
         Dim oListener As New HttpListener
         oListener.Prefixes.Add("http://127.0.0.1:" & iPort & "/")
         oListener.Prefixes.Add("http://localhost:" & iPort & "/")
-        Try
-            oListener.Start()
-        Catch ex As Exception
-            WritelogFile(sPlugin, "Web server on port " & iPort & ": " & ex.Message)
-            Exit Sub
-        End Try
-        StartThread(Sub()
-                        Do
-                            Dim oContext As HttpListenerContext = oListener.GetContext()
-                            StartThread(Sub() ServePage(oContext))
-                        Loop
-                    End Sub)
+        Listen(Of HttpListenerContext)("Web server on port " & iPort, AddressOf oListener.Start, AddressOf oListener.GetContext, AddressOf ServePage)
     End Sub
 
     ''' <summary>
@@ -271,18 +279,7 @@ Public Class Application
 #Region "SMTP"
     Private Sub StartSMTP(ByVal iPort As Integer)
         Dim oListener As New TcpListener(IPAddress.Loopback, iPort)
-        Try
-            oListener.Start()
-        Catch ex As Exception
-            WritelogFile(sPlugin, "SMTP on port " & iPort & ": " & ex.Message)
-            Exit Sub
-        End Try
-        StartThread(Sub()
-                        Do
-                            Dim oClient As TcpClient = oListener.AcceptTcpClient()
-                            StartThread(Sub() ReceiveMail(oClient))
-                        Loop
-                    End Sub)
+        Listen(Of TcpClient)("SMTP on port " & iPort, AddressOf oListener.Start, AddressOf oListener.AcceptTcpClient, AddressOf ReceiveMail)
     End Sub
 
     ''' <summary>

@@ -54,9 +54,9 @@ Public Class XapMessage
     ''' stands for any one element and "&gt;" for all that follow.
     ''' </summary>
     Public Function CompareTarget(ByVal sSource As String) As Boolean
+        If MsgTarget = "" Then Return False
         Dim sTarget() As String = Split(LCase(Split(MsgTarget, ":")(0)), ".")
         Dim sPart() As String = Split(LCase(sSource), ".")
-        If MsgTarget = "" Then Return False
         For i As Integer = 0 To UBound(sTarget)
             If sTarget(i) = ">" Then Return True
             If i > UBound(sPart) Then Return False
