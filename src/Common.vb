@@ -244,6 +244,7 @@ Module Common
     Public gStateKey As Boolean
     Public gHeaderLinks As String
     Public gTCPDebug As String
+    Public gDebug As String
     Public gDisplayKey As Boolean
     Public iconSize As String
     Public DebugLog As Boolean
@@ -936,9 +937,10 @@ L1:
         ' loading.
         On Error GoTo L0
         Dim tmpValues() As String
-        ' channel, i, j and x are Short and the loop stays within 40 channels, which is far below
-        ' the limit.
-        Dim channel, i, hostIndex, j, x As Short
+        ' i, j and x are Short and the loop stays within 40 channels, which is far below the limit.
+        ' channel also takes a sensor's ID, which passes Short's limit for the eighth host.
+        Dim i, hostIndex, j, x As Short
+        Dim channel As Integer
         Dim ThermDictionary As New Dictionary(Of String, String)(System.StringComparer.CurrentCultureIgnoreCase)
         Dim tmpSensor As Sensor
         Dim tmpString, tmpThermostat, sIPKey, sensorIndex As String

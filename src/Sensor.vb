@@ -23,7 +23,7 @@ Friend Class Sensor
     Private sDisplay(16) As String
     Private bReject(16) As Boolean
     Private bAccept(16) As Boolean
-    Private iIndex(16) As Short
+    Private iIndex(16) As Integer
     Private nReportedValue(16) As Single
 
     Private bPLC As Boolean
@@ -388,11 +388,11 @@ Friend Class Sensor
         End Set
     End Property
 
-    Public Property Index(ByVal iChannel As Short) As Short
+    Public Property Index(ByVal iChannel As Short) As Integer
         Get
             Return iIndex(iChannel)
         End Get
-        Set(ByVal Value As Short)
+        Set(ByVal Value As Integer)
             iIndex(iChannel) = Value
         End Set
     End Property

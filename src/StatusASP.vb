@@ -992,7 +992,7 @@ L1:
 177:                End If
 180:                .Add("<tr>")
 
-181:                sCoolSource = CStr(i) & "T"
+181:                sCoolSource = sKey
 182:                .Add(hs.FormatCell(sKey, sRowModifier, "1", "Center"))
 183:                .Add(hs.FormatCell("Min&nbsp;<input type='text' name='ThermostatMin" & sCoolSource & "' size='3' value='" & HtmlAttribute(sTHermostatMin) & "'><br>" _
                         & "Max&nbsp;<input type='text' name='ThermostatMax" & sCoolSource & "' size='3' value='" & HtmlAttribute(sTHermostatMax) & "'><br>" _
@@ -2097,7 +2097,7 @@ L1:
                 sThermostat = CommPort.KeyFromIP(kvp.Key) & "5"
                 For iThermostat = 0 To 3
                     sThermostatKey = sThermostat & CStr(iThermostat + 1)
-                    sKey = CStr(iThermostat) & "T"
+                    sKey = sThermostatKey
                     If Not ThermostatDictionary.ContainsKey(sThermostatKey) Then
                         ThermostatDictionary.Add(sThermostatKey, New Thermostat(sThermostatKey))
                     End If

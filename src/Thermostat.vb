@@ -70,7 +70,7 @@ Imports System.Threading
             ' With gSimulateInterval at zero or less the timer is created but never started, so no
             ' control ticks run.
             If gSimulateInterval > 0 Then
-                .Interval = gSimulateInterval
+                .Interval = gSimulateInterval * 1000
                 .Start()
             End If
         End With

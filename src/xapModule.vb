@@ -563,7 +563,8 @@ err_:
     ' ********************************************************************************************************************
     Private Sub BSCCmd(ByRef sTarget As String, ByRef sUID As String, ByRef sState As String, ByRef sText As String, Optional ByRef sLevel As String = "")
         On Error GoTo err_
-        Dim iChannel, iCount, iUID As Short
+        Dim iChannel As Short
+        Dim iCount, iUID As Integer
         Dim sLevel2 As String
         Dim i, bToggle As Boolean
         Dim sPart(2) As String
@@ -658,6 +659,7 @@ err_:
                                 Case 9
                                     oSensor.Calibration(9) = sText
                                 Case 10
+                                    If oSensor.FunctionType(0) = DeviceType.Relay Then CommPort.SetOutputChannel(oSensor.SerialNumber)
                                     oSensor.Calibration(10) = sText
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then
                                         CommPort.SetOutputLogic(oSensor.SerialNumber, sText, oSensor.Calibration(11))
@@ -669,6 +671,7 @@ err_:
                                         CommPort.SetAnalogLimit(oSensor.SerialNumber, sText, oSensor.Calibration(11))
                                     End If
                                 Case 11
+                                    If oSensor.FunctionType(0) = DeviceType.Relay Then CommPort.SetOutputChannel(oSensor.SerialNumber)
                                     oSensor.Calibration(11) = sText
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then
                                         CommPort.SetOutputLogic(oSensor.SerialNumber, oSensor.Calibration(10), sText)
@@ -682,6 +685,7 @@ err_:
                                 Case 4, 5
                                     oSensor.Calibration(iChannel) = sText
                                 Case 12
+                                    If oSensor.FunctionType(0) = DeviceType.Relay Then CommPort.SetOutputChannel(oSensor.SerialNumber)
                                     oSensor.ReversePolarity = bToggle
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then
                                         CommPort.SetOutputPolarity(oSensor.SerialNumber, oSensor.ReversePolarity, oSensor.Delay, oSensor.EmailEnable, oSensor.Email)
@@ -699,14 +703,17 @@ err_:
                                         CommPort.SetInputPolarity(oSensor.SerialNumber, aRelay)
                                     End If
                                 Case 13
+                                    CommPort.SetOutputChannel(oSensor.SerialNumber)
                                     oSensor.Delay = sText
                                     CommPort.SetOutputPolarity(oSensor.SerialNumber, oSensor.ReversePolarity, oSensor.Delay, oSensor.EmailEnable, oSensor.Email)
 
                                 Case 14
+                                    CommPort.SetOutputChannel(oSensor.SerialNumber)
                                     oSensor.EmailEnable = bToggle
                                     CommPort.SetOutputPolarity(oSensor.SerialNumber, oSensor.ReversePolarity, oSensor.Delay, oSensor.EmailEnable, oSensor.Email)
 
                                 Case 15
+                                    CommPort.SetOutputChannel(oSensor.SerialNumber)
                                     oSensor.Email = sText
                                     CommPort.SetOutputPolarity(oSensor.SerialNumber, oSensor.ReversePolarity, oSensor.Delay, oSensor.EmailEnable, oSensor.Email)
                                 Case 2
@@ -751,7 +758,7 @@ err_:
         On Error GoTo err_
         Dim iCount As Short
         Dim s(3) As String
-        Dim iHex As Short
+        Dim iHex As Integer
 
 
         iCount = Len(sNumber)

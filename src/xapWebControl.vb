@@ -32,7 +32,7 @@ Partial Friend Class xapWebControl
         gSMTPPort = Replace(hs.GetIniSetting("WEBCONTROL", "SMTPPort", "8025", "xapmcsWebControl.ini"), Chr(34), "")
         gHeaderLinks = Replace(hs.GetIniSetting("WEBCONTROL", "HeaderLinks", "xapmcsWebControl\Links.htm", "xapmcsWebControl.ini"), Chr(34), "")
         gTCPDebug = Replace(hs.GetIniSetting("WEBCONTROL", "TCPDebug", "0", "xapmcsWebControl.ini"), Chr(34), "")
-        DebugLog = Replace(hs.GetIniSetting("WEBCONTROL", "DebugLog", "0", "xapmcsWebControl.ini"), Chr(34), "")
+        gDebug = Replace(hs.GetIniSetting("WEBCONTROL", "DebugLog", "0", "xapmcsWebControl.ini"), Chr(34), "")
 
         InitIO(0)
 

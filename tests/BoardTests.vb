@@ -79,6 +79,32 @@ Public Class BoardTests
     End Sub
 
     <Fact>
+    Public Sub EighthHost_IsPolledAndItsRelayReachedFromThePageAndOverXap()
+        Const sHost As String = "127.0.0.9"
+        Const sKey As String = "12700_9_______"
+        Call New WebControlBoard.Board(sHost, 80, "html").Start()
+        ProgramFixture.SetBoard(sHost, "ts1=33")
+        hs.SaveINISetting("WEBCONTROL", "HostIP7", sHost, "xapmcsWebControl.ini")
+        InitINIVariables()
+        Try
+            Assert.Equal("8010", ToLongHex(SensorDictionary(sKey & "01").Index(0)))
+            SensorDictionary(sKey & "02").Value(CHANNEL_DELTA_SENSOR) = "8010"
+            SaveSensors()
+            InitSensorDictionary()
+            Assert.Same(SensorDictionary(sKey & "01"), DeltaDictionary(sKey & "02"))
+            Poll(sHost)
+            Assert.True(ProgramFixture.WaitUntil(Function() Reading(sKey & "01") = 91.4F))
+            oProgram.Page("\stat", "clientvalue=ON&clientinput=" & Browser.RowKey(oProgram.Page("\stat"), sKey & "41.0"))
+            Assert.Contains("Binary</td><td> 00000001", ProgramFixture.BoardPage(sHost, "/"))
+            oProgram.Wire.Send("xAPBSC.cmd", "branelor.WebControl.*:>", "output.state.1" & vbLf & "{" & vbLf & "ID=" & ToLongHex(SensorDictionary(sKey & "42").Index(0)) & vbLf & "State=on" & vbLf & "}" & vbLf)
+            Assert.True(ProgramFixture.WaitUntil(Function() ProgramFixture.BoardPage(sHost, "/").Contains("Binary</td><td> 00000011")))
+        Finally
+            hs.SaveINISetting("WEBCONTROL", "HostIP7", "", "xapmcsWebControl.ini")
+            InitINIVariables()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ModuleQueryButton_ReadsTheBoardsSettings()
         ProgramFixture.BoardPage(HtmlHost, "/tempsnrs.cgi?0000W=02&0001W=40.0&0002W=5.0&0003W=&Submit=Submit")
         ProgramFixture.BoardPage(HtmlHost, "/alogcfg.cgi?0000W=00&0001W=102&0002W=921&Submit=Submit")

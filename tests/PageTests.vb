@@ -82,7 +82,8 @@ Public Class PageTests
         oForm("OnAt" & sHumidity) = "25"
         oForm("OffAt" & sHumidity) = "70"
         oForm("PollMS0") = "600000"
-        oForm("ThermostatMax0T") = "75"
+        oForm("ThermostatMax" & XmlKey & "51") = "75"
+        oForm("ThermostatMax" & HtmlKey & "51") = "77"
         oForm("minimumhumidity") = "10"
         oForm("SigDigits" & jHumidity) = "1"
         oForm("Save") = "Save Setup Changes"
@@ -101,9 +102,11 @@ Public Class PageTests
         Assert.Contains("value=""25""", sBoard)
         Assert.Contains("value=""70""", sBoard)
         Assert.Equal(75, ThermostatDictionary(XmlKey & "51").SetpointMax)
+        Assert.Equal(77, ThermostatDictionary(HtmlKey & "51").SetpointMax)
+        Assert.Contains("name='ThermostatMax" & HtmlKey & "51' size='3' value='77'", oProgram.Page("\stat"))
         Assert.Equal(10, MinimumHumidity)
         Assert.Equal(1, Significant_Digits(jHumidity))
-        Assert.Equal(200, gSimulateInterval)
+        Assert.Equal(1, gSimulateInterval)
         Assert.Equal(2, HostDictionary.Count)
         hs.SaveINISetting("SIGNIFICANT_DIGITS", "Humidity", "0", "xapmcsWebControl.ini")
         SetSignificantDigits()

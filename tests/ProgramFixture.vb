@@ -22,7 +22,7 @@ Public Class ProgramFixture
         Directory.CreateDirectory(Path.Combine(RunFolder, "Config"))
         File.WriteAllText(Path.Combine(RunFolder, "Config", "xapmcsWebControl.ini"),
             "[WEBCONTROL]" & vbCrLf & "HostIP0=""" & XmlHost & """" & vbCrLf & "HostIP1=""" & HtmlHost & """" & vbCrLf &
-            "HTTPPort=""18024""" & vbCrLf & "SMTPPort=""18025""" & vbCrLf & "SimulateInterval=""200""" & vbCrLf &
+            "HTTPPort=""18024""" & vbCrLf & "SMTPPort=""18025""" & vbCrLf & "SimulateInterval=""1""" & vbCrLf & "DebugLog=""""" & vbCrLf &
             "[" & XmlKey & "01]" & vbCrLf & "NAME=Outside" & vbCrLf & "ACCEPT=1;1;0;0" & vbCrLf &
             "[" & HtmlKey & "41]" & vbCrLf & "NAME=Pump" & vbCrLf & "ACCEPT=1;0;0;0" & vbCrLf)
         File.WriteAllText(Path.Combine(RunFolder, "Config", "branelorXap.ini"),

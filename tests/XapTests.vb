@@ -102,6 +102,20 @@ Public Class XapTests
     End Sub
 
     <Fact>
+    Public Sub Command_RelaySettingsReachTheirOwnOutput()
+        ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E00=Edit")
+        oProgram.Wire.Send("xAPBSC.cmd", Target & ":>",
+            Block("output.state.1", "ID=" & ID(HtmlKey & "45", 10), "State=on", "Text=&T2L") &
+            Block("output.state.2", "ID=" & ID(HtmlKey & "46", 13), "State=on", "Text=4.5"))
+        Assert.True(ProgramFixture.WaitUntil(Function() gEchoText.Contains("000CW=4.5&Submit=Submit")))
+        Assert.Contains("<td id=""0008W"">&T2L</td>", ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E04=Edit"))
+        Assert.Contains("id=""000CW"" value=""4.5""", ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E05=Edit"))
+        Dim sFirst As String = ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E00=Edit")
+        Assert.DoesNotContain("&T2L", sFirst)
+        Assert.DoesNotContain("value=""4.5""", sFirst)
+    End Sub
+
+    <Fact>
     Public Sub ChangesOfAcceptedChannels_SendEvents()
         SensorDictionary(XmlKey & "33").Accept(0) = True
         SensorDictionary(XmlKey & "62").Accept(0) = True

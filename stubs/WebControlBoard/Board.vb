@@ -2,9 +2,9 @@
 ' either kind the program speaks to, on an address and port of its own: the XML kind
 ' (/api/status.xml, /api/setttloutput.cgi) or the HTML kind (its status page, the settings pages
 ' and the .cgi commands that set outputs and store settings). Its readings and outputs are state,
-' which /standin?name=value&... changes (ts1..ts8 in Celsius or "unbound", hs1, aip1..aip3 as raw
-' counts, ip1..ip8, op1..op8, var1..var8, unit=F or C); /standin?mail=host:port sends the board's
-' status e-mail from its own address to that SMTP listener.
+' which /standin?name=value&... changes (ts1..ts8 in Celsius, or "unbound" on the XML kind, hs1,
+' aip1..aip3 as raw counts, ip1..ip8, op1..op8, var1..var8, unit=F or C); /standin?mail=host:port
+' sends the board's status e-mail from its own address to that SMTP listener.
 Public Class Board
 
     Private ReadOnly sAddress As String
@@ -55,6 +55,9 @@ Public Class Board
         oThread.Start()
     End Sub
 
+    ''' <summary>
+    ''' Answers and closes the connection, as a board does; a client that has gone away is logged.
+    ''' </summary>
     Private Sub Serve(ByVal oContext As HttpListenerContext)
         Dim sPage As String = Nothing
         Try
@@ -62,17 +65,22 @@ Public Class Board
         Catch ex As Exception
             Console.WriteLine(ex.ToString)
         End Try
-        With oContext.Response
-            If sPage Is Nothing Then
-                .StatusCode = 404
-                sPage = "Not Found"
-            End If
-            Dim b() As Byte = Encoding.ASCII.GetBytes(sPage)
-            .ContentType = If(bXml, "text/xml", "text/html")
-            .ContentLength64 = b.Length
-            .OutputStream.Write(b, 0, b.Length)
-            .Close()
-        End With
+        Try
+            With oContext.Response
+                If sPage Is Nothing Then
+                    .StatusCode = 404
+                    sPage = "Not Found"
+                End If
+                Dim b() As Byte = Encoding.ASCII.GetBytes(sPage)
+                .ContentType = If(bXml, "text/xml", "text/html")
+                .ContentLength64 = b.Length
+                .KeepAlive = False
+                .OutputStream.Write(b, 0, b.Length)
+                .Close()
+            End With
+        Catch ex As Exception
+            Console.WriteLine(ex.Message)
+        End Try
     End Sub
 
     ''' <summary>

@@ -391,11 +391,20 @@ Public Class Application
     ''' Shows the active icon until DeActivateTray.
     ''' </summary>
     Public Sub ActivateTray(ByVal sName As String)
-        If oTray IsNot Nothing Then oTray.Icon = oIcons(1)
+        ShowIcon(1)
     End Sub
 
     Public Sub DeActivateTray(ByVal sName As String)
-        If oTray IsNot Nothing Then oTray.Icon = oIcons(0)
+        ShowIcon(0)
+    End Sub
+
+    ''' <summary>
+    ''' The icon changes on the form's thread, which made it and paints it; the callers come from
+    ''' any thread.
+    ''' </summary>
+    Private Sub ShowIcon(ByVal iIcon As Integer)
+        Dim oUI As Control = oForm
+        If oTray IsNot Nothing AndAlso oUI.IsHandleCreated Then oUI.BeginInvoke(New MethodInvoker(Sub() If oTray IsNot Nothing Then oTray.Icon = oIcons(iIcon)))
     End Sub
 
     Public Sub HideTray()
