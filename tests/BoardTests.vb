@@ -95,9 +95,9 @@ Public Class BoardTests
             Poll(sHost)
             Assert.True(ProgramFixture.WaitUntil(Function() Reading(sKey & "01") = 91.4F))
             oProgram.Page("\stat", "clientvalue=ON&clientinput=" & Browser.RowKey(oProgram.Page("\stat"), sKey & "41.0"))
-            Assert.Contains("Binary</td><td> 00000001", ProgramFixture.BoardPage(sHost, "/"))
-            oProgram.Wire.Send("xAPBSC.cmd", "branelor.WebControl.*:>", "output.state.1" & vbLf & "{" & vbLf & "ID=" & ToLongHex(SensorDictionary(sKey & "42").Index(0)) & vbLf & "State=on" & vbLf & "}" & vbLf)
-            Assert.True(ProgramFixture.WaitUntil(Function() ProgramFixture.BoardPage(sHost, "/").Contains("Binary</td><td> 00000011")))
+            Assert.Equal("00000001", PageTests.Outputs(sHost))
+            oProgram.Wire.Send("xAPBSC.cmd", "branelor.WebControl.*:>", XapTests.Block("output.state.1", "ID=" & ToLongHex(SensorDictionary(sKey & "42").Index(0)), "State=on"))
+            Assert.True(ProgramFixture.WaitUntil(Function() PageTests.Outputs(sHost) = "00000011"))
         Finally
             hs.SaveINISetting("WEBCONTROL", "HostIP7", "", "xapmcsWebControl.ini")
             InitINIVariables()

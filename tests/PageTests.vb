@@ -14,7 +14,7 @@ Public Class PageTests
         Return sPage.Contains(">" & sSerial & "<input type='hidden' name='Key")
     End Function
 
-    Private Shared Function Outputs(ByVal sHost As String) As String
+    Friend Shared Function Outputs(ByVal sHost As String) As String
         Return Regex.Match(ProgramFixture.BoardPage(sHost, "/"), "Binary</td><td> (\d{8})").Groups(1).Value
     End Function
 

@@ -14,7 +14,7 @@ Public Class XapTests
         Return ToLongHex(SensorDictionary(sKey).Index(iChannel))
     End Function
 
-    Private Shared Function Block(ByVal sName As String, ByVal ParamArray sItems() As String) As String
+    Friend Shared Function Block(ByVal sName As String, ByVal ParamArray sItems() As String) As String
         Return sName & vbLf & "{" & vbLf & Join(sItems, vbLf) & vbLf & "}" & vbLf
     End Function
 
