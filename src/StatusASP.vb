@@ -2117,6 +2117,7 @@ L1:
                         If SensorDictionary.ContainsKey(sOutputSerial) Then
                             p = SensorDictionary.Item(sOutputSerial)
                             If p.Value(10) <> "&" & sSensorIn & "L" Or p.Value(11) <> "&" & sSensorIn & "U" Then
+                                CommPort.SetOutputChannel(sOutputSerial)
                                 p.Value(10) = "&" & sSensorIn & "L"
                                 p.Value(11) = "&" & sSensorIn & "U"
                                 CommPort.SetOutputLogic(sOutputSerial, "&" & sSensorIn & "L", "&" & sSensorIn & "U")
@@ -2132,6 +2133,7 @@ L1:
                         If SensorDictionary.ContainsKey(sOutputSerial) Then
                             p = SensorDictionary.Item(sOutputSerial)
                             If p.Value(10) <> "&" & sSensorIn & "L" Or p.Value(11) <> "&" & sSensorIn & "U" Then
+                                CommPort.SetOutputChannel(sOutputSerial)
                                 p.Value(10) = "&" & sSensorIn & "L"
                                 p.Value(11) = "&" & sSensorIn & "U"
                                 CommPort.SetOutputLogic(sOutputSerial, "&" & sSensorIn & "L", "&" & sSensorIn & "U")

@@ -113,6 +113,24 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub SaveSetupChanges_PutsTheThermostatLogicOnItsOwnStageOutputs()
+        Dim sKey As String = HtmlKey & "54"
+        ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E07=Edit")
+        Dim oForm As New Browser(oProgram.Page("\stat"))
+        oForm("SensorIn" & sKey) = "T1"
+        oForm("Output1" & sKey) = "4"
+        oForm("Output2" & sKey) = "7"
+        oForm("Save") = "Save Setup Changes"
+        oProgram.Page("\stat", oForm.Posted)
+        For Each sOutput As String In {"03", "06"}
+            Dim sBoard As String = ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E" & sOutput & "=Edit")
+            Assert.Contains("<td id=""0008W"">&T1L</td>", sBoard)
+            Assert.Contains("<td id=""0009W"">&T1U</td>", sBoard)
+        Next
+        Assert.DoesNotContain("&T1", ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E07=Edit"))
+    End Sub
+
+    <Fact>
     Public Sub BSCQueryButton_ReportsTheDevicesOverXap()
         oProgram.Wire.Clear()
         oProgram.Page("\stat", "clientvalue=yes&BSCQuery=Report")
