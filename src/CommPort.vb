@@ -99,10 +99,10 @@ LocalError:
         Dim idx As Short
         ourTime.Add(Year(theDate))
         ourTime.Add("-")
-        ourTime.Add(Left("00", 2 - Len(Month(theDate))))
+        ourTime.Add(Left("00", 2 - Len(CStr(Month(theDate)))))
         ourTime.Add(Month(theDate))
         ourTime.Add("-")
-        ourTime.Add(Left("00", 2 - Len(Day(theDate))))
+        ourTime.Add(Left("00", 2 - Len(CStr(Day(theDate)))))
         ourTime.Add(Day(theDate))
         Dim OldDate As String = theDate
         idx = InStr(theDate, " ")
@@ -197,7 +197,7 @@ localerror:
             ' Both limits must be set; if either is empty the switch is never changed.
             If .Calibration(4) <> "" And .Calibration(5) <> "" Then
                 'does  switch trip?
-                Dim bReverse As Boolean = .Calibration(4) > .Calibration(5)
+                Dim bReverse As Boolean = Val(.Calibration(4)) > Val(.Calibration(5))
                 Dim bOn As Boolean = .IsOn(0)
 
                 If bReverse Then
@@ -1054,7 +1054,7 @@ localerror:
             idx = InStr(sTemperatures, "Cent")
             bElement = idx > 0
             For idx = 0 To 7
-                If bElement Then s = sArray(idx) Else s = Val(sArray(idx) - 32) * (5 / 9)
+                If bElement Then s = sArray(idx) Else s = (Val(sArray(idx)) - 32) * (5 / 9)
                 TemperatureSensor(sKey & "0" & idx + 1, Replace(s, ".", gDecimalCharacter), dTime)
             Next
 
@@ -1667,7 +1667,7 @@ LocalError:
             sCommand = sCommand & "&0007W=0&0007W=1&000AW=0"
 
             If bEmailEnable Then
-                sCommand = sCommand & "&000AW=1&000BW=" & sEmail
+                sCommand = sCommand & "&000AW=1&000BW=" & Encode(sEmail)
             Else
                 sCommand = sCommand & "&000BW="
             End If
@@ -1675,7 +1675,7 @@ LocalError:
             sCommand = sCommand & "&000CW="
 
             If Not sDelay = "" Then
-                sCommand = sCommand & sDelay
+                sCommand = sCommand & Encode(sDelay)
             Else
                 ' An empty delay is sent as "0.0".
                 sCommand = sCommand & "0.0"

@@ -1033,7 +1033,7 @@ L1:
                                 ReDim Preserve tmpValues(3)
                                 For x = 0 To 3
 1730:                               .Value(x) = MakeNumber(tmpValues(x))
-                                    .ReportedValue(i) = CSng(.Value(x))
+                                    .ReportedValue(x) = CSng(.Value(x))
 1740:                           Next
                             End If
 1741:                       tmpString = hs.GetIniSetting(sensorIndex, "CAL", "", "xapmcsWebControl.ini")

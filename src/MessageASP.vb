@@ -99,7 +99,9 @@ EH:
             Exit Function
         End If
 
-        sContents = (New tsoNet(sFileName)).ReadAll()
+        Dim oFile As New tsoNet(sFileName)
+        sContents = oFile.ReadAll()
+        oFile.Close()
         ' A trailing CRLF in the file gives an empty last entry, which still adds a <br>.
         sEntry = Split(sContents, vbCrLf)
         lHighest = UBound(sEntry)

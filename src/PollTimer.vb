@@ -154,6 +154,7 @@ Public Class PollTimer
             Else
                 iInterval = 15000
             End If
+            ServerTimer.Interval = iInterval
 
         Else
 

@@ -199,7 +199,7 @@ Friend Class Sensor
             ReDim Preserve aSnapShot(4)
 
             iDeltaSeconds = MakeNumber(aSnapShot(0))
-            dSampleDate = CDate(aSnapShot(1))
+            dSampleDate = If(IsDate(aSnapShot(1)), CDate(aSnapShot(1)), dDefaultDate)
             iCum = CInt(MakeNumber(aSnapShot(2)))
             nRate = MakeNumber(aSnapShot(3))
             nHistory = MakeNumber(aSnapShot(4))

@@ -792,10 +792,10 @@ L1:
 55:         .Add("</tr>")
 
 
+511:        Dim sClass As String = "TABLEROWODD"
 500:        For polledRow = 0 To 7
 501:            Dim temp As String = "&nbsp;"
 510:            .Add("<tr>")
-511:            Dim sClass As String = "TABLEROWODD"
 512:            Dim sHost As String = GetIniSetting("WEBCONTROL", "HostIP" & CStr(polledRow), "", "xapmcsWebControl.ini")
                 Dim ledColor As String
 513:            Dim sTime As String = "&nbsp;"
@@ -1924,7 +1924,10 @@ L1:
 
                             'initialize all channels for this serial
                             For j = 0 To 3
+                                Bias(j) = ""
                                 Avg(j) = ""
+                                ONAT(j) = ""
+                                OFFAT(j) = ""
                                 Accept(j) = ""
                                 Reject(j) = ""
                                 Polling(j) = "0"

@@ -275,7 +275,7 @@ L1:     '220:
             End If
         ElseIf sSwitch = "H" Then
             'Humidity
-            sInputSerial = sBSCSerial & "11"
+            sInputSerial = sBSCSerial & "1" & sCount
             If SensorDictionary.ContainsKey(sInputSerial) Then
                 oSensor = SensorDictionary.Item(sInputSerial)
                 sLL = nSetpointLL - MakeNumber(oSensor.Value(7))
@@ -542,7 +542,7 @@ L1:     '190:
         ' With stage 1 off, stage 2 is forced off and nothing else is checked.
         If bRun1 = False Then
             If bRun2 = True Then
-                oSensorMe(3) = Now
+                oSensorMe(2) = Now
                 oSensorMe.IsOn(1) = False
                 FormatDiscrete(oSensorMe, 2, "")
             End If

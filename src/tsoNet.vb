@@ -62,21 +62,21 @@ Public Class tsoNet
 
             ' A separate stream reads from offset 0, leaving the write position of oFileStream
             ' untouched.
-            Dim olocalFile As New FileStream(sFile, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
-            Do While remaining > 0
-                size = olocalFile.Read(buffer, offset, remaining)
-                ' If the file shrank, reading stops early and the unread tail stays zero bytes.
-                If size = 0 Then Exit Do
-                offset += size
-                remaining -= size
-            Loop
+            Using olocalFile As New FileStream(sFile, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite)
+                Do While remaining > 0
+                    size = olocalFile.Read(buffer, offset, remaining)
+                    ' If the file shrank, reading stops early and the unread tail stays zero bytes.
+                    If size = 0 Then Exit Do
+                    offset += size
+                    remaining -= size
+                Loop
+            End Using
             size = buffer.Length
             If DebugLog Then Call hsWritelog("xapmcsWebControlDebug", "ReadAll " & sFile & " ,Length=" & size & _
                        ", FileLength=" & oFileStream.Length)
 
             Dim enc As New System.Text.ASCIIEncoding()
             sText = enc.GetString(buffer)
-            olocalFile = Nothing
 
         Catch exp As FileNotFoundException
             Call hsWritelog("xapmcsWebControl", "tsoNet ReadAll " & exp.Message)

@@ -515,7 +515,7 @@ err_:
                     If IsNumeric(oSensor.Value(iChannel)) Then
                         If gShowIcons Then
                             .Add(oSensor.Display(iChannel))
-                        ElseIf xFunctionType <> DeviceType.TimeDate Then
+                        ElseIf oSensor.FunctionType(iChannel) <> DeviceType.TimeDate Then
                             .Add(RoundIt(oSensor.Value(iChannel), Significant_Digits(oSensor.FunctionType(iChannel))))
                         Else
                             .Add(oSensor.LastChange(iChannel))
@@ -616,12 +616,12 @@ err_:
         For Each SensorPair In SensorDictionary
             oSensor = SensorPair.Value
             sPart(1) = LCase(oSensor.SerialNumber)
-            i = True
             For iChannel = 0 To 16              'More loops than possible functions
                 If DebugLog Then hsWritelog("xapmcsWebControlDebug", "BSCCmd Search " & SensorPair.Key & ", FunctionType(" & iChannel & ")=" & oSensor.FunctionType(iChannel) & ", Index=" & oSensor.Index(iChannel))
 
                 If oSensor.FunctionType(iChannel) < 0 Then Continue For
                 If oSensor.Index(iChannel) = iUID Or iUID = -1 Then
+                    i = True
                     sPart(0) = LCase(oSensor.Name)
                     sPart(2) = LCase(DeviceTypeName(oSensor.FunctionType(iChannel)))
 

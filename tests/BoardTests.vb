@@ -53,6 +53,39 @@ Public Class BoardTests
     End Sub
 
     <Fact>
+    Public Sub Polling_AtAnIntervalPastFifteenSecondsWaitsTheWholeInterval()
+        ProgramFixture.SetBoard(HtmlHost, "ts5=13")
+        hs.SaveINISetting("WEBCONTROL", "PollMS1", "16000", "xapmcsWebControl.ini")
+        StatusASP.InitPolling()
+        Dim dStart As Date = Now
+        Try
+            Assert.True(ProgramFixture.WaitUntil(Function() Reading(HtmlKey & "05") = 55.4F, 25))
+            Assert.True(DateDiff("s", dStart, Now) >= 15)
+        Finally
+            hs.SaveINISetting("WEBCONTROL", "PollMS1", "", "xapmcsWebControl.ini")
+            StatusASP.InitPolling()
+            ProgramFixture.SetBoard(HtmlHost, "ts5=21.0")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Polling_SwitchesTheLimitSwitchAtItsNumericLimits()
+        With SensorDictionary(XmlKey & "04")
+            .IsOn(0) = False
+            .Calibration(4) = "70"
+            .Calibration(5) = "100"
+            ProgramFixture.SetBoard(XmlHost, "ts4=21")
+            Try
+                Poll(XmlHost)
+                Assert.True(.IsOn(0))
+            Finally
+                .Calibration(4) = ""
+                .Calibration(5) = ""
+            End Try
+        End With
+    End Sub
+
+    <Fact>
     Public Sub Polling_MarksAHostAbsentOnceItStopsAnswering()
         Dim oBoard As Process = Process.Start("mono", """" & GetType(WebControlBoard.Board).Assembly.Location & """ 127.0.0.4 80 xml")
         Try

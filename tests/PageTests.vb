@@ -166,6 +166,9 @@ Public Class PageTests
         hs.Writelog("xapmcsWebControl", "A <b>marked</b> line")
         Dim sPage As String = oProgram.Page("\mess")
         Assert.Matches("\d\d-\d\d \d\d:\d\d:\d\d \| \| A <b>marked</b> line<br>", sPage)
+        ' The page leaves no handle open on the log.
+        Using New FileStream(Path.Combine(oProgram.RunFolder, "Data", "xapmcsWebControl.txt"), FileMode.Open, FileAccess.Read, FileShare.None)
+        End Using
     End Sub
 
 End Class

@@ -24,7 +24,8 @@ Public Class ProgramFixture
             "[WEBCONTROL]" & vbCrLf & "HostIP0=""" & XmlHost & """" & vbCrLf & "HostIP1=""" & HtmlHost & """" & vbCrLf &
             "HTTPPort=""18024""" & vbCrLf & "SMTPPort=""18025""" & vbCrLf & "SimulateInterval=""1""" & vbCrLf & "DebugLog=""""" & vbCrLf &
             "[" & XmlKey & "01]" & vbCrLf & "NAME=Outside" & vbCrLf & "ACCEPT=1;1;0;0" & vbCrLf &
-            "[" & HtmlKey & "41]" & vbCrLf & "NAME=Pump" & vbCrLf & "ACCEPT=1;0;0;0" & vbCrLf)
+            "[" & HtmlKey & "41]" & vbCrLf & "NAME=Pump" & vbCrLf & "ACCEPT=1;0;0;0" & vbCrLf &
+            "[" & HtmlKey & "36]" & vbCrLf & "VALUE=1;0;0;0" & vbCrLf)
         File.WriteAllText(Path.Combine(RunFolder, "Config", "branelorXap.ini"),
             "[Interface]" & vbCrLf & "ListenPort=13640" & vbCrLf & "SendAddress=127.0.0.1" & vbCrLf & "SendPort=13639" & vbCrLf)
         Environment.CurrentDirectory = RunFolder

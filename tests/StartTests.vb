@@ -21,6 +21,8 @@ Public Class StartTests
             Assert.False(.Accept(2) Or .Accept(3))
         End With
         Assert.Equal("Pump", SensorDictionary(ProgramFixture.HtmlKey & "41").Name)
+        ' With no REPORTED line, the reported values are the VALUE line's.
+        Assert.Equal(1.0F, SensorDictionary(ProgramFixture.HtmlKey & "36").ReportedValue(0))
         ' The start logs nothing but the HTML board's answer to the probe for the XML kind.
         For Each sLine As String In oProgram.StartLog
             Assert.Contains("isPLC Response from " & HtmlHost, sLine)

@@ -73,6 +73,11 @@ Public Class ThermostatTests
         oProgram.Page("\stat", oForm.Posted)
         Assert.Contains("<td>T6</td><td>U = 24.4 </td><td>L = 23.3 </td>", ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0001E=Edit"))
         Assert.Equal(75, ThermostatDictionary(HtmlKey & "53").Setpoint)
+        ' A humidity input is found by its count too: there is no H2, so no limits change.
+        Dim sHumidity As String = ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0002E=Edit")
+        oThermostat.Input1 = "H2"
+        oThermostat.SetpointChange("70")
+        Assert.Equal(sHumidity, ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0002E=Edit"))
     End Sub
 
 End Class

@@ -83,7 +83,7 @@ Public Class XapTests
             Block("output.state.3", "ID=" & ID(sTemperature, 11), "State=on", "Text=90") &
             Block("output.state.4", "ID=" & ID(sRelay, 12), "State=on") &
             Block("output.state.5", "ID=" & ID(sRelay, 14), "State=on") &
-            Block("output.state.6", "ID=" & ID(sRelay, 15), "State=on", "Text=alert") &
+            Block("output.state.6", "ID=" & ID(sRelay, 15), "State=on", "Text=alert me & you") &
             Block("output.state.7", "ID=" & ID(sInput, 12), "State=on") &
             Block("output.state.8", "ID=" & ID(sTemperature, 4), "State=on", "Text=65"))
         oProgram.Wire.Send("xAPBSC.cmd", Target & ":>", Block("output.state", "ID=" & ID(sRelay, 10), "State=on", "Text=I3"))
@@ -96,9 +96,10 @@ Public Class XapTests
         Assert.Contains("<td>T7</td><td>U = 32.2 </td><td>L = 4.4 </td>", ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0001E=Edit"))
         With SensorDictionary(sRelay)
             Assert.True(.ReversePolarity And .EmailEnable)
-            Assert.Equal("alert", .Email)
+            Assert.Equal("alert me & you", .Email)
         End With
-        Assert.Contains("/op_parms.cgi?0005W=0&0005W=1&0006W=0&0006W=1&0007W=0&0007W=1&000AW=0&000AW=1&000BW=alert&000CW=", gEchoText)
+        Assert.Contains("/op_parms.cgi?0005W=0&0005W=1&0006W=0&0006W=1&0007W=0&0007W=1&000AW=0&000AW=1&000BW=alert+me+%26+you&000CW=", gEchoText)
+        Assert.Contains("<textarea id=""000BW"">alert me & you</textarea>", ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E07=Edit"))
     End Sub
 
     <Fact>
@@ -113,6 +114,18 @@ Public Class XapTests
         Dim sFirst As String = ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E00=Edit")
         Assert.DoesNotContain("&T2L", sFirst)
         Assert.DoesNotContain("value=""4.5""", sFirst)
+    End Sub
+
+    <Fact>
+    Public Sub Command_ByNameAndTypeReachesALaterChannelOfTheSensor()
+        Dim oSensor As Sensor = SensorDictionary(XmlKey & "01")
+        Dim sBias As String = oSensor.Calibration(7)
+        Try
+            oProgram.Wire.Send("xAPBSC.cmd", Target & ":Outside.*.Bias", Block("output.state.1", "State=on", "Text=0.5"))
+            Assert.True(ProgramFixture.WaitUntil(Function() oSensor.Calibration(7) = "0.5"))
+        Finally
+            oSensor.Calibration(7) = sBias
+        End Try
     End Sub
 
     <Fact>
