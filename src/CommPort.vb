@@ -10,7 +10,7 @@ Module CommPort
     Dim WithEvents OutputTimer As System.Timers.Timer
 
 #Region "Variables"
-    Private Const OndDayOfSeconds As Integer = (24 * 60 * 60)
+    Private Const OneDayOfSeconds As Integer = (24 * 60 * 60)
     ''' <summary>
     ''' Set by OutputLogic when an output page has been parsed, and cleared by SetOutputChannel
     ''' before and after each wait.
@@ -481,7 +481,7 @@ LocalError:
             ' status page.
             Case 0 : If HostDictionary.Item(oQueue.HostIP).isPLC Then GetCGI(oQueue.HostIP) Else GetWebControlData(oQueue.HostIP)
             Case 1
-                With CType(oQueue, SensorQueue)
+                With oQueue
                     OneWireOutput(.Sensor, .Value)
                 End With
             Case Else : Exit Sub
@@ -507,7 +507,6 @@ LocalError:
         Dim httpreader As System.IO.StreamReader
 
         IsPLC = False
-        Dim sKey As String = KeyFromIP(sHost)
         Try
             IsPLC = True
             objRequest = System.Net.HttpWebRequest.Create("http://" & sHost & "/api/status.xml")
@@ -556,25 +555,25 @@ LocalError:
         Dim objResponse As System.Net.HttpWebResponse = Nothing
         Dim httpreader As System.IO.StreamReader
         Dim sKey As String = KeyFromIP(sHost)
-        Dim iRtnState As Boolean
+        Dim bSuccess As Boolean
 
-        iRtnState = False
+        bSuccess = False
         Try
-            iRtnState = True
+            bSuccess = True
             objRequest = System.Net.HttpWebRequest.Create("http://" & sHost & "/api/status.xml")
             objRequest.ReadWriteTimeout = 1000
         Catch ex As Exception
             hsWritelog("xapmcsWebControl", "GetCGI " & sHost & " " & ex.Message)
-            iRtnState = False
+            bSuccess = False
         End Try
-        If iRtnState Then
+        If bSuccess Then
             Try
                 objResponse = objRequest.GetResponse()
             Catch ex As Exception
                 hsWritelog("xapmcsWebControl", "GetCGI Response from " & sHost & " " & ex.Message)
-                iRtnState = False
+                bSuccess = False
             End Try
-            If iRtnState Then
+            If bSuccess Then
                 Try
 
                     httpreader = New System.IO.StreamReader(objResponse.GetResponseStream)
@@ -584,8 +583,8 @@ LocalError:
                     Dim idx2 As Integer
                     Dim sString As String
                     Dim sArray() As String
-                    Dim bb As Boolean
-                    Dim m, n As Integer
+                    Dim bCelsius As Boolean
+                    Dim m As Integer
                     Dim allDataHasBeenRead As Boolean = False
                     strAllData = ""
 
@@ -676,8 +675,8 @@ LocalError:
                         ' becomes 20. The decimal point is swapped for gDecimalCharacter so the
                         ' local conversion in TemperatureSensor can parse it.
                         If Not sTemp = "unbound" Then
-                            bb = InStr(sTemp, "C") > 0
-                            If bb Then sTemp = Val(sTemp) Else sTemp = CType((Val(sTemp) - 32) * (5 / 9), String)
+                            bCelsius = InStr(sTemp, "C") > 0
+                            If bCelsius Then sTemp = Val(sTemp) Else sTemp = CType((Val(sTemp) - 32) * (5 / 9), String)
                             TemperatureSensor(sKey & "0" & m, Replace(sTemp, ".", gDecimalCharacter), dTime)
                         End If
                     Next
@@ -876,7 +875,6 @@ localerror:
     Private Function GetBeginningOfTime() As Date
         Dim tzi As TIME_ZONE_INFORMATION
         Dim lResult As Long
-        Dim sDSTZone As String
 
         tzi.Initialize()
         lResult = GetTimeZoneInformation(tzi)
@@ -885,10 +883,8 @@ localerror:
             Case 0
                 GetBeginningOfTime = #1/1/1970#
             Case 1
-                sDSTZone = ""
                 GetBeginningOfTime = DateAdd(DateInterval.Minute, -(tzi.bias + tzi.StandardBias), #1/1/1970#)
             Case 2
-                sDSTZone = ""
                 GetBeginningOfTime = DateAdd(DateInterval.Minute, -(tzi.bias + tzi.DaylightBias), #1/1/1970#)
         End Select
     End Function
@@ -1099,7 +1095,7 @@ LocalError:
     ''' ends the scan.
     ''' </summary>
     Private Sub DiscreteInPolarity(ByRef sHost As String, ByRef sData As String)
-        Dim bACID As Boolean
+        Dim bReverse As Boolean
         Dim idx As Integer
         Dim iChannel As Short
         Dim idx1 As Integer
@@ -1113,9 +1109,9 @@ LocalError:
             If idx > 0 Then
                 idx1 = InStr(idx, sData, "Invert")
                 If idx1 > 0 Then
-                    bACID = InStr(Mid(sData, idx, idx1 - idx), "checked") > 0
+                    bReverse = InStr(Mid(sData, idx, idx1 - idx), "checked") > 0
                     If SensorDictionary.ContainsKey(sKey & "3" & iChannel) Then
-                        SensorDictionary.Item(sKey & "3" & iChannel).ReversePolarity = bACID
+                        SensorDictionary.Item(sKey & "3" & iChannel).ReversePolarity = bReverse
                     End If
                 Else
                     Exit Do
@@ -1126,13 +1122,13 @@ LocalError:
     End Sub
 
     ''' <summary>
-    ''' The text after "U" is kept in sFahrenehit and the text after "L" in sCelsius, both in
+    ''' The text after "U" is kept in sUpper and the text after "L" in sLower, both in
     ''' Celsius as the board sends them. They become Calibration(11) and Calibration(10), converted
     ''' to Fahrenheit when MetricTemp is off (25 becomes 77).
     ''' </summary>
     Private Sub TemperatureLimits(ByRef sHost As String, ByRef sData As String)
-        Dim sFahrenehit(7) As String
-        Dim sCelsius(7) As String
+        Dim sUpper(7) As String
+        Dim sLower(7) As String
         Dim sROM(7) As String
         Dim sInWebFormat(7) As String
         Dim idx As Integer
@@ -1151,7 +1147,7 @@ LocalError:
             idx1 = InStr(idx + 5, sData, "</td>")
             If idx1 > 0 Then
                 s = Trim(Mid(sData, idx + 5, idx1 - idx - 6))
-                sFahrenehit(iChannel) = MakeNumber(Mid(s, 2))
+                sUpper(iChannel) = MakeNumber(Mid(s, 2))
             End If
 
             idx = InStr(idx1 + 3, sData, "<td>L")
@@ -1159,7 +1155,7 @@ LocalError:
             idx1 = InStr(idx + 5, sData, "</td>")
             If idx1 > 0 Then
                 s = Trim(Mid(sData, idx + 5, idx1 - idx - 6))
-                sCelsius(iChannel) = MakeNumber(Mid(s, 2))
+                sLower(iChannel) = MakeNumber(Mid(s, 2))
             End If
 
             idx1 = idx1 + 3
@@ -1195,11 +1191,11 @@ LocalError:
                 End If
 
                 If MetricTemp Then
-                    oSensor.Calibration(10) = sCelsius(iChannel)
-                    oSensor.Calibration(11) = sFahrenehit(iChannel)
+                    oSensor.Calibration(10) = sLower(iChannel)
+                    oSensor.Calibration(11) = sUpper(iChannel)
                 Else
-                    oSensor.Calibration(10) = Math.Round(sCelsius(iChannel) * 1.8 + 32, 1)
-                    oSensor.Calibration(11) = Math.Round(sFahrenehit(iChannel) * 1.8 + 32, 1)
+                    oSensor.Calibration(10) = Math.Round(sLower(iChannel) * 1.8 + 32, 1)
+                    oSensor.Calibration(11) = Math.Round(sUpper(iChannel) * 1.8 + 32, 1)
                 End If
                 oSensor = Nothing
             End If
@@ -1284,13 +1280,13 @@ LocalError:
         Dim sMatch As String() = {"0005W", "0006W", "0007W", "000AW"}
         Dim iPosition As Integer
         Dim bValue(3) As Boolean
-        Dim sChannel As String
-        Dim sPulseCount As String
+        Dim sOffLogic As String
+        Dim sOnLogic As String
         Dim iIndex As Short
         Dim sKey As String
         Dim idx As Integer
-        Dim sSubject As String
-        Dim sBody As String
+        Dim sDelay As String
+        Dim sEmail As String
         Dim sData1 As String
 
         ' Stopping the timer releases a SetOutputChannel call that is waiting on this page.
@@ -1316,30 +1312,30 @@ LocalError:
         iPosition = InStr(idx, sData, "</")
         If iPosition = 0 Then Exit Sub
         idx += 11
-        sBody = Replace(Mid(sData, idx, iPosition - idx), Chr(0), "")
+        sEmail = Replace(Mid(sData, idx, iPosition - idx), Chr(0), "")
 
         idx = InStr(iPosition, sData, "id=""000CW")
         If idx = 0 Then Exit Sub
         idx += 18
         iPosition = InStr(idx, sData, """")
         If iPosition = 0 Then Exit Sub
-        sSubject = Mid(sData, idx, iPosition - idx)
+        sDelay = Mid(sData, idx, iPosition - idx)
 
         idx = InStr(iPosition, sData, "0008W"">")
         If idx = 0 Then Exit Sub
         idx += 7
         iPosition = InStr(idx, sData, "</")
-        sPulseCount = Mid(sData, idx, iPosition - idx)
+        sOnLogic = Mid(sData, idx, iPosition - idx)
         ' The board's "Invalid Expression" text is stored as an empty expression.
-        If sPulseCount = "Invalid Expression" Then sPulseCount = ""
+        If sOnLogic = "Invalid Expression" Then sOnLogic = ""
 
         idx = InStr(iPosition, sData, "0009W"">")
         If idx = 0 Then Exit Sub
         idx += 7
         iPosition = InStr(idx, sData, "</")
 
-        sChannel = Mid(sData, idx, iPosition - idx)
-        If sChannel = "Invalid Expression" Then sChannel = ""
+        sOffLogic = Mid(sData, idx, iPosition - idx)
+        If sOffLogic = "Invalid Expression" Then sOffLogic = ""
 
         sKey = KeyFromIP(sHost)
         Dim sKey1 As String = iChannel + 1
@@ -1347,10 +1343,10 @@ LocalError:
             With SensorDictionary.Item(sKey & "4" & sKey1)
                 ' The 0008W and 0009W texts are the same fields SetOutputLogic posts as its on and
                 ' off expressions.
-                .Calibration(10) = sPulseCount
-                .Calibration(11) = sChannel
-                .Delay = sSubject
-                .Email = sBody
+                .Calibration(10) = sOnLogic
+                .Calibration(11) = sOffLogic
+                .Delay = sDelay
+                .Email = sEmail
                 .EmailEnable = bValue(3)
                 .ReversePolarity = bValue(1)
             End With
@@ -1376,7 +1372,7 @@ LocalError:
     ''' </summary>
     Public Sub SMTPEvent(ByVal sData As String, ByVal sHost As String)
         On Error GoTo LocalError
-        Dim sRom As String
+        Dim sTemperatures As String
         Dim sAnalog As String
         Dim sDiscrete As String
         Dim sDiscreteOut As String
@@ -1387,11 +1383,11 @@ LocalError:
         Dim dTime As Date
 
         Dim sArray() As String
-        Dim bFahrenehit As Boolean
+        Dim bCelsius As Boolean
 
         hs.ActivateTray("xapmcsWebControl")
 
-        sRom = ""
+        sTemperatures = ""
         sHumidity = ""
         sAnalog = ""
         sDiscreteOut = ""
@@ -1431,7 +1427,7 @@ LocalError:
                                             If idx > 0 Then
                                                 idx1 = InStr(idx, sData, vbCrLf)
                                                 If idx1 > 0 Then
-                                                    sRom = Mid(sData, idx, idx1 - idx)
+                                                    sTemperatures = Mid(sData, idx, idx1 - idx)
                                                     idx = InStr(idx1, sData, "H=")
                                                     If idx > 0 Then
                                                         idx1 = InStr(idx, sData, vbCrLf)
@@ -1467,16 +1463,16 @@ LocalError:
             End If
             If idx1 > 0 Then
                 Dim sKey As String = KeyFromIP(sHost)
-                sArray = Split(Mid(sRom, 4), "=")
+                sArray = Split(Mid(sTemperatures, 4), "=")
                 ReDim Preserve sArray(7)
-                idx = InStr(sRom, "C")
+                idx = InStr(sTemperatures, "C")
                 ' Values are kept as Celsius when the temperature line contains "C"; otherwise
                 ' they are converted from Fahrenheit.
-                bFahrenehit = idx > 0
+                bCelsius = idx > 0
 
                 For idx = 0 To 7
                     Dim sItem As String = MakeNumber(sArray(idx))
-                    If bFahrenehit Then
+                    If bCelsius Then
                     Else
                         sItem = (sItem - 32) * (5 / 9)
                     End If
@@ -1522,8 +1518,8 @@ LocalError:
     ''' </summary>
     Public Sub SetTemperatureLimit(ByRef Address As String, ByRef sLower As String, ByRef sUpper As String, ByRef sROM As String)
         Dim iChannel As Short
-        Dim Celsius As String
-        Dim Fahrenehit As String
+        Dim sLowerLimit As String
+        Dim sUpperLimit As String
         Dim sChannel As String
         Dim oSensor As Sensor
 
@@ -1531,16 +1527,16 @@ LocalError:
             sChannel = Left(Address, 14) & "4" & iChannel
             SetOutputChannel(sChannel)
             If Not MetricTemp Then
-                Celsius = Math.Round((sLower - 32) * (5 / 9), 1)
-                Fahrenehit = Math.Round((sUpper - 32) * (5 / 9), 1)
+                sLowerLimit = Math.Round((sLower - 32) * (5 / 9), 1)
+                sUpperLimit = Math.Round((sUpper - 32) * (5 / 9), 1)
             Else
-                Celsius = Math.Round(CDbl(sLower), 1)
-                Fahrenehit = Math.Round(CDbl(sUpper), 1)
+                sLowerLimit = Math.Round(CDbl(sLower), 1)
+                sUpperLimit = Math.Round(CDbl(sUpper), 1)
             End If
 
             If SensorDictionary.ContainsKey(Address) Then
                 oSensor = SensorDictionary.Item(Address)
-                SendCommand("http://" & oSensor.HostIP & "/tempsnrs.cgi?0000W=0" & (Val(Right(Address, 1)) - 1) & "&0001W=" & Fahrenehit & "&0002W=" & Celsius & "&0003W=" & sROM & "&Submit=Submit")
+                SendCommand("http://" & oSensor.HostIP & "/tempsnrs.cgi?0000W=0" & (Val(Right(Address, 1)) - 1) & "&0001W=" & sUpperLimit & "&0002W=" & sLowerLimit & "&0003W=" & sROM & "&Submit=Submit")
                 oSensor = Nothing
             End If
         Next
@@ -1551,8 +1547,8 @@ LocalError:
     ''' </summary>
     Public Sub SetHumidityLimit(ByRef Address As String, ByRef sLower As String, ByRef sUpper As String)
         Dim iChannel As Short
-        Dim Celsius As String
-        Dim Fahrenehit As String
+        Dim sLowerLimit As String
+        Dim sUpperLimit As String
         Dim sChannel As String
         Dim oSensor As Sensor
 
@@ -1561,8 +1557,8 @@ LocalError:
             SetOutputChannel(sChannel)
             If SensorDictionary.ContainsKey(Address) Then
                 oSensor = SensorDictionary.Item(Address)
-                Celsius = Math.Round(CDbl(sLower), 0)
-                Fahrenehit = Math.Round(CDbl(sUpper), 0)
+                sLowerLimit = Math.Round(CDbl(sLower), 0)
+                sUpperLimit = Math.Round(CDbl(sUpper), 0)
 
                 SendCommand("http://" & oSensor.HostIP & "/humsnrs.cgi?0000W=" & sLower & "&0001W=" & sUpper & "&Submit=Submit")
                 oSensor = Nothing
@@ -1575,8 +1571,8 @@ LocalError:
     ''' </summary>
     Public Sub SetAnalogLimit(ByRef Address As String, ByRef sLower As String, ByRef sUpper As String)
         Dim iChannel As Short
-        Dim Celsius As String
-        Dim Fahrenehit As String
+        Dim sUpperLimit As String
+        Dim sLowerLimit As String
         Dim sChannel As String
         Dim oSensor As Sensor
 
@@ -1584,12 +1580,12 @@ LocalError:
             sChannel = Left(Address, 14) & "4" & iChannel
             SetOutputChannel(sChannel)
 
-            Fahrenehit = Math.Round(CDbl(MakeNumber(sLower)) * 102.4, 0)
-            Celsius = Math.Round(CDbl(MakeNumber(sUpper)) * 102.4, 0)
+            sLowerLimit = Math.Round(CDbl(MakeNumber(sLower)) * 102.4, 0)
+            sUpperLimit = Math.Round(CDbl(MakeNumber(sUpper)) * 102.4, 0)
             If SensorDictionary.ContainsKey(Address) Then
                 oSensor = SensorDictionary.Item(Address)
                 Dim channel_number_string As String = Val(Mid(Address, 16, 1) - 1)
-                SendCommand("http://" & oSensor.HostIP & "/alogcfg.cgi?0000W=0" & channel_number_string & "&0001W=" & Fahrenehit & "&0002W=" & Celsius & "&Submit=Submit")
+                SendCommand("http://" & oSensor.HostIP & "/alogcfg.cgi?0000W=0" & channel_number_string & "&0001W=" & sLowerLimit & "&0002W=" & sUpperLimit & "&Submit=Submit")
                 oSensor = Nothing
             End If
         Next
@@ -1639,12 +1635,11 @@ LocalError:
         OutputTimer.Stop()
     End Sub
 
-    Public Sub SetTimer(ByRef addresss As String, ByVal sWeekday As String, ByVal sMonthDay As String, ByVal sHourMinute As String)
+    Public Sub SetTimer(ByRef Address As String, ByVal sWeekday As String, ByVal sMonthDay As String, ByVal sHourMinute As String)
 
     End Sub
 
     Public Sub SetOutputLogic(ByRef Address As String, ByRef sOn As String, ByRef sOff As String)
-        Dim iChannel As String = Val(Mid(Address, 16, 1)) - 1
         If SensorDictionary.ContainsKey(Address) Then
             Dim oSensor As Sensor = SensorDictionary.Item(Address)
             SendCommand("http://" & oSensor.HostIP & "/op_parms.cgi?0008W=" & Encode(sOn) & "&0009W=" & Encode(sOff) & "&Submit2=Submit")
@@ -1725,9 +1720,9 @@ LocalError:
     End Sub
 
     Public Sub RequestDiscreteInputPolarities(ByRef sIP As String)
-        Dim ACIDPC As Boolean
-        Dim sTemperature As String
-        Dim sCAL As String
+        Dim bReverse As Boolean
+        Dim sCal As String
+        Dim sAddress As String
         Dim sName As String
         Dim sArray() As String
         Dim k As Integer
@@ -1739,18 +1734,18 @@ LocalError:
             If HostDictionary.Item(sIP).isPLC Then
                 For k = 1 To 8
                     sName = Left(KeyFromIP(sIP), 14) & "3" & k
-                    sTemperature = hs.GetIniSetting(sName, "CAL", "", "xapmcsWebControl.ini")
-                    sArray = Split(sTemperature, ";")
-                    ACIDPC = Val(sArray(0)) > 0
-                    If SensorDictionary.ContainsKey(sName) Then SensorDictionary.Item(sName).ReversePolarity = ACIDPC
+                    sCal = hs.GetIniSetting(sName, "CAL", "", "xapmcsWebControl.ini")
+                    sArray = Split(sCal, ";")
+                    bReverse = Val(sArray(0)) > 0
+                    If SensorDictionary.ContainsKey(sName) Then SensorDictionary.Item(sName).ReversePolarity = bReverse
                 Next
                 Exit Sub
             End If
         End If
 
         For k = 1 To 1
-            sCAL = Left(KeyFromIP(sIP), 14) & "4" & k
-            SetOutputChannel(sCAL)
+            sAddress = Left(KeyFromIP(sIP), 14) & "4" & k
+            SetOutputChannel(sAddress)
             SendCommand("http://" & sIP & "/op_parms.cgi?0004E=Edit")
         Next
 
@@ -1758,8 +1753,8 @@ LocalError:
 
     Public Sub RequestOutputLogic(ByRef sHost As String, ByVal iChannel As Short)
         Dim sArray() As String
-        Dim bACID As Boolean
-        Dim sTemperature As String
+        Dim bReverse As Boolean
+        Dim sCal As String
         Dim sName As String
         Dim k As Integer
 
@@ -1767,10 +1762,10 @@ LocalError:
             If HostDictionary.Item(sHost).isPLC Then
                 For k = 1 To 8
                     sName = Left(KeyFromIP(sHost), 14) & "4" & k
-                    sTemperature = hs.GetIniSetting(sName, "CAL", "", "xapmcsWebControl.ini")
-                    sArray = Split(sTemperature, ";")
-                    bACID = Val(sArray(0)) > 0
-                    If SensorDictionary.ContainsKey(sName) Then SensorDictionary.Item(sName).ReversePolarity = bACID
+                    sCal = hs.GetIniSetting(sName, "CAL", "", "xapmcsWebControl.ini")
+                    sArray = Split(sCal, ";")
+                    bReverse = Val(sArray(0)) > 0
+                    If SensorDictionary.ContainsKey(sName) Then SensorDictionary.Item(sName).ReversePolarity = bReverse
                 Next
                 Exit Sub
             End If
