@@ -941,26 +941,25 @@ L1:
         ' channel also takes a sensor's ID, which passes Short's limit for the eighth host.
         Dim i, hostIndex, j, x As Short
         Dim channel As Integer
-        Dim ThermDictionary As New Dictionary(Of String, String)(System.StringComparer.CurrentCultureIgnoreCase)
-        Dim tmpSensor As Sensor
-        Dim tmpString, tmpThermostat, sIPKey, sensorIndex As String
-        Dim kvThermostat As KeyValuePair(Of String, String)
+        Dim DeltaFields As New Dictionary(Of String, String)(System.StringComparer.CurrentCultureIgnoreCase)
+        Dim tmpString, sHostIP, sIPKey, sensorIndex As String
+        Dim kvDeltaField As KeyValuePair(Of String, String)
         Dim kvSensor As KeyValuePair(Of String, Sensor)
 
         SyncLock SensorDictionary
             For hostIndex = 0 To 7
-                tmpThermostat = Replace(hs.GetIniSetting("WEBCONTROL", "HostIP" & CStr(hostIndex), "", "xapmcsWebControl.ini"), """", "")
-                If tmpThermostat <> "" Then 'there is a device
-                    sIPKey = CommPort.KeyFromIP(tmpThermostat)
+                sHostIP = Replace(hs.GetIniSetting("WEBCONTROL", "HostIP" & CStr(hostIndex), "", "xapmcsWebControl.ini"), """", "")
+                If sHostIP <> "" Then 'there is a device
+                    sIPKey = CommPort.KeyFromIP(sHostIP)
                     i = 0
                     j = 0
                     sensorIndex = sIPKey & CStr(j) & CStr(i)
-                    If Not HostDictionary.ContainsKey(tmpThermostat) Then 'add the thermostat host device
-                        HostDictionary.Add(tmpThermostat, New Sensor(hostIndex, tmpThermostat, j, i))
-                        HostDictionary(tmpThermostat).isPLC = CommPort.IsPLC(tmpThermostat)
+                    If Not HostDictionary.ContainsKey(sHostIP) Then 'add the host device
+                        HostDictionary.Add(sHostIP, New Sensor(hostIndex, sHostIP, j, i))
+                        HostDictionary(sHostIP).isPLC = CommPort.IsPLC(sHostIP)
                     End If
-                    With HostDictionary(tmpThermostat)
-                        tmpString = hs.GetIniSetting(tmpThermostat, "CHANGED", "", "xapmcsWebControl.ini")
+                    With HostDictionary(sHostIP)
+                        tmpString = hs.GetIniSetting(sHostIP, "CHANGED", "", "xapmcsWebControl.ini")
                         If tmpString <> "" Then
                             If IsDate(tmpString) Then
                                 .LastChange(0) = CDate(tmpString)
@@ -970,7 +969,7 @@ L1:
                         Else
                             .LastChange(0) = dDefaultDate
                         End If
-                        tmpString = hs.GetIniSetting(tmpThermostat, "VALUE", "", "xapmcsWebControl.ini")
+                        tmpString = hs.GetIniSetting(sHostIP, "VALUE", "", "xapmcsWebControl.ini")
 1731:                   .Value(0) = MakeNumber(tmpString)
                     End With
                     For channel = 1 To 40
@@ -990,10 +989,10 @@ L1:
                         ' or more would let two different (j, i) pairs build the same key.
                         sensorIndex = sIPKey & CStr(j) & CStr(i)
                         If Not SensorDictionary.ContainsKey(sensorIndex) Then
-                            SensorDictionary.Add(sensorIndex, New Sensor(hostIndex, tmpThermostat, j, i))
+                            SensorDictionary.Add(sensorIndex, New Sensor(hostIndex, sHostIP, j, i))
                         End If
                         With SensorDictionary(sensorIndex)
-                            .isPLC = HostDictionary(tmpThermostat).isPLC
+                            .isPLC = HostDictionary(sHostIP).isPLC
                             tmpString = hs.GetIniSetting(sensorIndex, "CHANGED", "", "xapmcsWebControl.ini")
                             If tmpString <> "" Then
                                 tmpValues = Split(tmpString, ";")
@@ -1050,8 +1049,8 @@ L1:
                                 .Value(CHANNEL_SWITCH_UL) = tmpValues(4)
                                 .Value(CHANNEL_DELTA_SENSOR) = tmpValues(5)
                                 If tmpValues(5) <> "" Then
-                                    If Not ThermDictionary.ContainsKey(sensorIndex) Then
-                                        ThermDictionary.Add(sensorIndex, tmpValues(5))
+                                    If Not DeltaFields.ContainsKey(sensorIndex) Then
+                                        DeltaFields.Add(sensorIndex, tmpValues(5))
                                     End If
                                 End If
                             End If
@@ -1074,12 +1073,11 @@ L1:
         ' linked to the first sensor whose Index(0) equals FromHex of that field. Sensors with no
         ' match get no entry. The dictionary is cleared first, so Add cannot meet an earlier key.
         DeltaDictionary.Clear()
-        For Each kvThermostat In ThermDictionary
-            tmpSensor = SensorDictionary(kvThermostat.Key)
+        For Each kvDeltaField In DeltaFields
             For Each kvSensor In SensorDictionary
-                channel = FromHex(kvThermostat.Value)
+                channel = FromHex(kvDeltaField.Value)
                 If channel = kvSensor.Value.Index(0) Then
-                    DeltaDictionary.Add(kvThermostat.Key, kvSensor.Value)
+                    DeltaDictionary.Add(kvDeltaField.Key, kvSensor.Value)
                     Exit For
                 End If
             Next
@@ -1099,7 +1097,7 @@ L0:
 10:     On Error GoTo L1
         Dim tmpValues() As String
         Dim tIndex As Short
-        Dim sCal, sThermString, tmpThermostat, sKey As String
+        Dim sCal, sThermString, sKey As String
         Dim De As KeyValuePair(Of String, Sensor)
         Dim t As Thermostat
 
@@ -1108,7 +1106,6 @@ L0:
                 sThermString = CommPort.KeyFromIP(De.Key) & "5"
 150:            For tIndex = 0 To 3
                     sKey = sThermString & CStr(tIndex + 1)
-                    tmpThermostat = CStr(tIndex) & "T"
                     If Not ThermostatDictionary.ContainsKey(sKey) Then
                         ThermostatDictionary.Add(sKey, New Thermostat(sKey))
                     End If

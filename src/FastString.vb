@@ -22,7 +22,7 @@ Friend Class FastString
 	''' <summary>
 	''' Empties the buffer so one instance can be reused.
 	''' </summary>
-	Public Sub Reset_Renamed()
+	Public Sub Reset()
 		
 		If oString.Length > 0 Then
 			oString.Remove(0, oString.Length)

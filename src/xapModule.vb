@@ -169,16 +169,15 @@ err_:
     '-------------------------------------------------------------------------------------------------------
     Public Sub FormatAnalog(ByRef oSensor As Sensor, ByRef iChannel As Short, Optional ByRef sChannel As String = "")
         On Error GoTo err_
-        Dim b, s, sSource, sType, sUID As String
-        Dim gValue, y, SerialNumber As String
-        Dim iStart As Short
+        Dim sSource, sType, sUID As String
+        Dim sNumber, sValue, SerialNumber As String
 
         With oSensor
             SerialNumber = .serialNumber
             sUID = ToLongHex(.Index(iChannel))
-            y = .Value(iChannel)
-            gValue = MakeNumber(y)
-            If Common.DebugLog Then hsWritelog("xapmcsWebControlDebug", "Format Analog " & SerialNumber & "=" & gValue & ", accept=" & (.Accept(iChannel) = 0) & ", Channel=" & iChannel & ", Type=" & .FunctionType(iChannel))
+            sValue = .Value(iChannel)
+            sNumber = MakeNumber(sValue)
+            If Common.DebugLog Then hsWritelog("xapmcsWebControlDebug", "Format Analog " & SerialNumber & "=" & sNumber & ", accept=" & (.Accept(iChannel) = 0) & ", Channel=" & iChannel & ", Type=" & .FunctionType(iChannel))
             sSource = "input.state"
 
             If .Accept(iChannel) = True Then
@@ -194,7 +193,7 @@ err_:
 exit_:
         Exit Sub
 err_:
-        hsWritelog("xapmcsWebControl", "FormatAnalog " & SerialNumber & " Channel=" & iChannel & "=" & y)
+        hsWritelog("xapmcsWebControl", "FormatAnalog " & SerialNumber & " Channel=" & iChannel & "=" & sValue)
         Resume exit_
     End Sub
     '-------------------------------------------------------------------------------------------------------------------
@@ -230,7 +229,7 @@ err_:
         Dim iFunction As Short
         Dim sChan As String
         Dim sUID As String
-        Dim sType, gValue As String
+        Dim sType As String
 
         With oSensor
             sUID = ToLongHex(.Index(iChannel))
@@ -238,7 +237,6 @@ err_:
 
             iFunction = .FunctionType(iChannel)
             If iFunction < 0 Then iFunction = DeviceType.Email
-            gValue = .Value(iChannel)
 
             sChan = ""
             If Not IsNothing(sChannel) Then
@@ -274,7 +272,7 @@ err_:
         Dim iFunction As Short
         Dim sChan As String
         Dim sUID As String
-        Dim sType, gValue As String
+        Dim sType As String
 
         With oSensor
             sUID = ToLongHex(.Index(iChannel))
@@ -282,7 +280,6 @@ err_:
 
             iFunction = .FunctionType(iChannel)
             If iFunction < 0 Then iFunction = DeviceType.Var
-            gValue = .Value(iChannel)
 
             sChan = ""
             If Not IsNothing(sChannel) Then
@@ -566,7 +563,7 @@ err_:
         Dim iChannel As Short
         Dim iCount, iUID As Integer
         Dim sLevel2 As String
-        Dim i, bToggle As Boolean
+        Dim bMatch, bToggle As Boolean
         Dim sPart(2) As String
         Dim sPattern() As String
         Dim sAttribute() As String
@@ -621,22 +618,22 @@ err_:
 
                 If oSensor.FunctionType(iChannel) < 0 Then Continue For
                 If oSensor.Index(iChannel) = iUID Or iUID = -1 Then
-                    i = True
+                    bMatch = True
                     sPart(0) = LCase(oSensor.Name)
                     sPart(2) = LCase(DeviceTypeName(oSensor.FunctionType(iChannel)))
 
                     For iCount = 0 To 2
                         If sPattern(iCount) <> "*" Then
                             If sPart(iCount) <> sPattern(iCount) Then
-                                i = False
+                                bMatch = False
                                 Exit For
                             End If
                         End If
                     Next
 
-                    If DebugLog Then hsWritelog("xapmcsWebControlDebug", "BSCCmd Search " & SensorPair.Key & ", Match=" & i)
+                    If DebugLog Then hsWritelog("xapmcsWebControlDebug", "BSCCmd Search " & SensorPair.Key & ", Match=" & bMatch)
                     ' If the message is for this port...
-                    If i Then
+                    If bMatch Then
                         bToggle = (UCase(sState) = "ON")
                         ' send the command to the CommPort class
                         If oSensor.FunctionType(iChannel) = DeviceType.Relay Then
@@ -825,14 +822,14 @@ err_:
     Public Function FormatHTML(ByRef sensorType As Short, ByRef strValue As String, Optional ByRef strIcon As String = "") As String
         On Error GoTo err_
         Dim bIcon As Boolean
-        Dim gValue As String
+        Dim sNumber As String
         Dim sB As FastString
 
-        gValue = MakeNumber(strValue)
+        sNumber = MakeNumber(strValue)
 
         sB = New FastString
 
-        sB.Reset_Renamed()
+        sB.Reset()
 
         sB.Add("<table><td><img alt='")
         Select Case sensorType
@@ -853,19 +850,19 @@ err_:
                 If bIcon Then
                     sB.Add("temperatures/")
 
-                    If Val(gValue) < -59 Then
+                    If Val(sNumber) < -59 Then
                         sB.Add("cold")
-                    ElseIf Val(gValue) > 159 Then
+                    ElseIf Val(sNumber) > 159 Then
                         sB.Add("hot")
                     Else
-                        sB.Add(Int(gValue))
+                        sB.Add(Int(sNumber))
                     End If
                 Else
                     sB.Add(strIcon)
                 End If
 
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
                 sB.Add(Degree)
 
                 If MetricTemp Then
@@ -880,7 +877,7 @@ err_:
 
                 sB.Add("sensors/delta")
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
 
             Case DeviceType.TempRate
                 sB.Add("Temperature Rate'")
@@ -889,14 +886,14 @@ err_:
                 'Need icon for increase, decrease, no change
                 sB.Add("sensors/temprate")
 
-                If Val(gValue) < 0 Then
+                If Val(sNumber) < 0 Then
                     sB.Add("down")
                 Else
                     sB.Add("up")
                 End If
 
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
                 sB.Add("&nbsp;")
                 sB.Add(Degree)
                 sB.Add("/min")
@@ -907,14 +904,14 @@ err_:
                 'Need icon for increase, decrease, no change
                 sB.Add("sensors/humrate")
 
-                If Val(gValue) < 0 Then
+                If Val(sNumber) < 0 Then
                     sB.Add("down")
                 Else
                     sB.Add("up")
                 End If
 
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
                 sB.Add(" %/min")
             Case DeviceType.VoltRate
                 sB.Add("Voltage Rate'")
@@ -923,14 +920,14 @@ err_:
                 'Need icon for increase, decrease, no change
                 sB.Add("sensors/voltrate")
 
-                If Val(gValue) < 0 Then
+                If Val(sNumber) < 0 Then
                     sB.Add("down")
                 Else
                     sB.Add("up")
                 End If
 
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
                 sB.Add(" v/min")
             Case DeviceType.CumulativeON
 
@@ -940,7 +937,7 @@ err_:
                 sB.Add("sensors/on")
 
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
                 sB.Add(" ON sec/hr")
 
             Case DeviceType.Humidity
@@ -950,7 +947,7 @@ err_:
                 sB.Add("sensors/humidity")
 
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
                 sB.Add("%")
             Case DeviceType.Analog
                 sB.Add("Voltage'")
@@ -959,49 +956,49 @@ err_:
                 sB.Add("sensors/voltage")
 
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
                 sB.Add(" v")
             Case DeviceType.Setpoint
                 sB.Add("Setpoint'")
                 sB.Add(" src='/images/")
                 sB.Add("sensors/setpoint")
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
 
             Case DeviceType.User0
                 sB.Add(gUser0Label)
                 sB.Add(" src='/images/")
                 sB.Add("sensors/User0")
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
                 sB.Add(gUser0Units)
             Case DeviceType.User1
                 sB.Add(gUser1Label)
                 sB.Add(" src='/images/")
                 sB.Add("sensors/User1")
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
                 sB.Add(gUser1Units)
             Case DeviceType.User2
                 sB.Add(gUser2Label)
                 sB.Add(" src='/images/")
                 sB.Add("sensors/User2")
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
                 sB.Add(gUser2Units)
             Case DeviceType.User3
                 sB.Add(gUser3Label)
                 sB.Add(" src='/images/")
                 sB.Add("sensors/User3")
                 sB.Add(iconSize)
-                sB.Add(RoundIt(gValue, Significant_Digits(sensorType)))
+                sB.Add(RoundIt(sNumber, Significant_Digits(sensorType)))
                 sB.Add(gUser3Units)
 
             Case DeviceType.Email, DeviceType.Relay, DeviceType.Switch, DeviceType.Alarm ' ON/OFF Toggles
                 sB.Add("Discrete'")
                 sB.Add(" src='/images/")
 
-                If gValue = "1" Then
+                If sNumber = "1" Then
                     sB.Add("sensors/On")
                     sB.Add(iconSize)
                     sB.Add("ON")
