@@ -229,22 +229,22 @@ L3:
 200:    If gHSHeader Then
 210:        fsg.Add(BuildHSHeader(oRequest, thisTitle.Value))
 211:    Else
-            Dim ftitle As String
-            Dim fheaderLinks As String
+            Dim sHeader As String
+            Dim sBannerLogo As String
 
 213:        If gFooterTitle Then
-214:            ftitle = ""
+214:            sHeader = ""
 215:            sFooterTitle = thisTitle.Value
 216:        Else
-217:            ftitle = thisTitle.Value
+217:            sHeader = thisTitle.Value
 218:            sFooterTitle = ""
 219:        End If
 221:        If gExcludeBanner Then
-222:            fheaderLinks = "NO_LOGO"
+222:            sBannerLogo = "NO_LOGO"
             Else
-223:            fheaderLinks = ""
+223:            sBannerLogo = ""
 224:        End If
-220:        fsg.Add(hs.CustomHeader(oRequest, ftitle, "", gBackground, "x", gStyleSheet, "", "", "", fheaderLinks, "", ""))
+220:        fsg.Add(hs.CustomHeader(oRequest, sHeader, "", gBackground, "x", gStyleSheet, "", "", "", sBannerLogo, "", ""))
 230:    End If
 
 240:    thisTitle = Nothing
@@ -794,7 +794,7 @@ L1:
 
 511:        Dim sClass As String = "TABLEROWODD"
 500:        For polledRow = 0 To 7
-501:            Dim temp As String = "&nbsp;"
+501:            Dim sType As String = "&nbsp;"
 510:            .Add("<tr>")
 512:            Dim sHost As String = GetIniSetting("WEBCONTROL", "HostIP" & CStr(polledRow), "", "xapmcsWebControl.ini")
                 Dim ledColor As String
@@ -803,15 +803,15 @@ L1:
 520:            If sHost <> "" Then
 522:                If HostDictionary.ContainsKey(sHost) Then
 
-523:                    Dim comConn As Sensor = HostDictionary.Item(sHost)
+523:                    Dim oHost As Sensor = HostDictionary.Item(sHost)
 
-525:                    sTime = FormatDateTime(comConn.LastChange(0), DateFormat.GeneralDate)
-1465:                   If comConn.isPLC = True Then
-1466:                       temp = "PLC"
+525:                    sTime = FormatDateTime(oHost.LastChange(0), DateFormat.GeneralDate)
+1465:                   If oHost.isPLC = True Then
+1466:                       sType = "PLC"
 1467:                   Else
-1468:                       temp = "BRE"
+1468:                       sType = "BRE"
 1469:                   End If
-1480:                   If comConn.Present Then
+1480:                   If oHost.Present Then
 1490:                       ledColor = "green"
 1500:                   Else
 1510:                       ledColor = "red"
@@ -823,7 +823,7 @@ L1:
 1549:           Else
 1551:               fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
 1552:           End If
-733:            .Add(hs.FormatCell(temp, sClass, "1", "Center"))
+733:            .Add(hs.FormatCell(sType, sClass, "1", "Center"))
 70:             .Add(hs.FormatCell("<input type='text' size='15' name='" & _
                     "HostIP" & CStr(polledRow) & _
                     "' value='" & _
@@ -929,18 +929,17 @@ L1:
 
         Dim i As Short
         Dim sThermostat As String
-        Dim sCoolSource As String
         Dim sRowModifier As String
         Dim sKey As String
-        Dim sTHermostatMax As String
-        Dim sTHermostatMin As String
-        Dim sTHermostatDelta As String
-        Dim sTHermostatSensorIn As String
-        Dim sTHermostatSensorOut As String
-        Dim sTHermostatSensorRate As String
-        Dim sTHermostatOutput1 As String
-        Dim sTHermostatOutput2 As String
-        Dim sTHermostatDelay As String
+        Dim sThermostatMax As String
+        Dim sThermostatMin As String
+        Dim sThermostatDelta As String
+        Dim sThermostatSensorIn As String
+        Dim sThermostatSensorOut As String
+        Dim sThermostatSensorRate As String
+        Dim sThermostatOutput1 As String
+        Dim sThermostatOutput2 As String
+        Dim sThermostatDelay As String
 
 10:     On Error GoTo L1
 50:     With fs
@@ -969,42 +968,41 @@ L1:
 161:                sKey = sThermostat & CStr(i + 1)
 162:                If ThermostatDictionary.ContainsKey(sKey) Then
 163:                    Dim thisThermostat As Thermostat = ThermostatDictionary.Item(sKey)
-164:                    sTHermostatMax = CStr(thisThermostat.SetpointMax)
-165:                    sTHermostatMin = CStr(thisThermostat.SetpointMin)
-166:                    sTHermostatDelta = CStr(thisThermostat.SetpointDelta)
-167:                    sTHermostatSensorIn = thisThermostat.Input1
-                        sTHermostatSensorOut = thisThermostat.Input2
-                        sTHermostatSensorRate = CStr(thisThermostat.InputRate)
-                        sTHermostatOutput1 = thisThermostat(0)
-                        sTHermostatOutput2 = thisThermostat(1)
-168:                    sTHermostatDelay = CStr(thisThermostat.StageDelay)
+164:                    sThermostatMax = CStr(thisThermostat.SetpointMax)
+165:                    sThermostatMin = CStr(thisThermostat.SetpointMin)
+166:                    sThermostatDelta = CStr(thisThermostat.SetpointDelta)
+167:                    sThermostatSensorIn = thisThermostat.Input1
+                        sThermostatSensorOut = thisThermostat.Input2
+                        sThermostatSensorRate = CStr(thisThermostat.InputRate)
+                        sThermostatOutput1 = thisThermostat(0)
+                        sThermostatOutput2 = thisThermostat(1)
+168:                    sThermostatDelay = CStr(thisThermostat.StageDelay)
 169:                    thisThermostat = Nothing
 170:                Else
-171:                    sTHermostatMax = ""
-172:                    sTHermostatMin = ""
-173:                    sTHermostatDelta = ""
-174:                    sTHermostatSensorIn = ""
-                        sTHermostatSensorOut = ""
-                        sTHermostatSensorRate = ""
-175:                    sTHermostatOutput1 = ""
-                        sTHermostatOutput2 = ""
-176:                    sTHermostatDelay = ""
+171:                    sThermostatMax = ""
+172:                    sThermostatMin = ""
+173:                    sThermostatDelta = ""
+174:                    sThermostatSensorIn = ""
+                        sThermostatSensorOut = ""
+                        sThermostatSensorRate = ""
+175:                    sThermostatOutput1 = ""
+                        sThermostatOutput2 = ""
+176:                    sThermostatDelay = ""
 177:                End If
 180:                .Add("<tr>")
 
-181:                sCoolSource = sKey
 182:                .Add(hs.FormatCell(sKey, sRowModifier, "1", "Center"))
-183:                .Add(hs.FormatCell("Min&nbsp;<input type='text' name='ThermostatMin" & sCoolSource & "' size='3' value='" & HtmlAttribute(sTHermostatMin) & "'><br>" _
-                        & "Max&nbsp;<input type='text' name='ThermostatMax" & sCoolSource & "' size='3' value='" & HtmlAttribute(sTHermostatMax) & "'><br>" _
-                        & "Delta&nbsp;<input type='text' name='ThermostatDelta" & sCoolSource & "' size='3' value='" & HtmlAttribute(sTHermostatDelta) & "'>", _
+183:                .Add(hs.FormatCell("Min&nbsp;<input type='text' name='ThermostatMin" & sKey & "' size='3' value='" & HtmlAttribute(sThermostatMin) & "'><br>" _
+                        & "Max&nbsp;<input type='text' name='ThermostatMax" & sKey & "' size='3' value='" & HtmlAttribute(sThermostatMax) & "'><br>" _
+                        & "Delta&nbsp;<input type='text' name='ThermostatDelta" & sKey & "' size='3' value='" & HtmlAttribute(sThermostatDelta) & "'>", _
                         sRowModifier, "1", "Right"))
-184:                .Add(hs.FormatCell("Sensor1 T/H/A 1..8&nbsp;<input type='text' name='SensorIn" & sCoolSource & "' size='2' value='" & HtmlAttribute(sTHermostatSensorIn) & "'><br>" _
-                        & "Sensor2 T/H/A 1..8&nbsp;<input type='text' name='SensorOut" & sCoolSource & "' size='2' value='" & HtmlAttribute(sTHermostatSensorOut) & "'><br>" _
-                        & "Rate (/hr)&nbsp;<input type='text' name='SensorRate" & sCoolSource & "' size='4' value='" & HtmlAttribute(sTHermostatSensorRate) & "'>", _
+184:                .Add(hs.FormatCell("Sensor1 T/H/A 1..8&nbsp;<input type='text' name='SensorIn" & sKey & "' size='2' value='" & HtmlAttribute(sThermostatSensorIn) & "'><br>" _
+                        & "Sensor2 T/H/A 1..8&nbsp;<input type='text' name='SensorOut" & sKey & "' size='2' value='" & HtmlAttribute(sThermostatSensorOut) & "'><br>" _
+                        & "Rate (/hr)&nbsp;<input type='text' name='SensorRate" & sKey & "' size='4' value='" & HtmlAttribute(sThermostatSensorRate) & "'>", _
                         sRowModifier, "1", "Right"))
-185:                .Add(hs.FormatCell("Stage1 O1-O8&nbsp;<input type='text' name='Output1" & sCoolSource & "' size='2' value='" & HtmlAttribute(sTHermostatOutput1) & "'><br>" _
-                        & "Stage2 O1-O8&nbsp;<input type='text' name='Output2" & sCoolSource & "' size='2' value='" & HtmlAttribute(sTHermostatOutput2) & "'><br>" _
-                        & "Delay (sec)&nbsp;<input type='text' name='Delay" & sCoolSource & "' size='6' value='" & HtmlAttribute(sTHermostatDelay) & "'>", _
+185:                .Add(hs.FormatCell("Stage1 O1-O8&nbsp;<input type='text' name='Output1" & sKey & "' size='2' value='" & HtmlAttribute(sThermostatOutput1) & "'><br>" _
+                        & "Stage2 O1-O8&nbsp;<input type='text' name='Output2" & sKey & "' size='2' value='" & HtmlAttribute(sThermostatOutput2) & "'><br>" _
+                        & "Delay (sec)&nbsp;<input type='text' name='Delay" & sKey & "' size='6' value='" & HtmlAttribute(sThermostatDelay) & "'>", _
                         sRowModifier, "1", "Right"))
 200:                .Add("</tr>")
 210:            Next
@@ -1709,7 +1707,7 @@ L1:
 
         Dim oRow As DataRow
         Dim i As Short
-        Dim str12 As New FastString
+        Dim fs As New FastString
         Dim sKey As String
         Dim ht As New Dictionary(Of String, String)
         ht.Add(" ", "")
@@ -1736,7 +1734,7 @@ L1:
                 hta.Add(kvp.Key, "")
             End If
         Next
-20:     With str12
+20:     With fs
 30:         .Add("<select class='formdropdown' name='aFilter' size='1' onchange='this.form.submit()'>")
 
 40:         If hta.Count > 0 Then
@@ -1756,8 +1754,8 @@ L1:
 170:        End If
 180:        .Add("</select>")
 190:    End With
-200:    FilterPulldown = str12.Value
-210:    str12 = Nothing
+200:    FilterPulldown = fs.Value
+210:    fs = Nothing
 L0:
 220:    Exit Function
 L1:
@@ -1803,7 +1801,7 @@ L1:
         Dim sTemp As String
         Dim sKey As String
         Dim sSerial As String
-        Dim sTemperature As String
+        Dim sRowSerial As String
         Dim sCommAddress As String
         Dim sCommName As String
         Dim sInputSerial As String
@@ -1830,7 +1828,6 @@ L1:
         Dim bRomChange As Boolean
         Dim swon As Boolean
         Dim p As Sensor
-        Dim gSensorX As Sensor
         Dim thisThermostat As Thermostat
 
 20:     ClientRequest = True
@@ -1893,8 +1890,8 @@ L1:
                             sCommAddress = Left(sSerial, 14)
                         End If
                         bOutput1 = False
-                        sTemperature = Left(oSortedRow.Item("Serial").ToString, 16)
-                        sCommName = Left(sTemperature, 14)
+                        sRowSerial = Left(oSortedRow.Item("Serial").ToString, 16)
+                        sCommName = Left(sRowSerial, 14)
                         If sCommName <> sCommAddress Then
                             If bChange Then
                                 CommPort.SetInputPolarity(sSerial, values)
@@ -1906,7 +1903,7 @@ L1:
                         End If
 
                         iType = CShort(oSortedRow.Item("Type"))
-                        If sSerial <> sTemperature Then
+                        If sSerial <> sRowSerial Then
                             If SensorDictionary.ContainsKey(sSerial) Then
                                 p = SensorDictionary.Item(sSerial)
                                 p.Value(7) = Bias(0)
@@ -1918,7 +1915,7 @@ L1:
                                 p = Nothing
                             End If
 
-                            sSerial = sTemperature
+                            sSerial = sRowSerial
 
                             sName = ""
 
@@ -1961,22 +1958,22 @@ L1:
                             Avg(j) = oRequest.Form("Avg" & sKey)
                             Accept(j) = oRequest.Form("Accept" & sKey)
                             Reject(j) = oRequest.Form("Reject" & sKey)
-                            If SensorDictionary.ContainsKey(sTemperature) Then
-                                p = SensorDictionary.Item(sTemperature)
+                            If SensorDictionary.ContainsKey(sRowSerial) Then
+                                p = SensorDictionary.Item(sRowSerial)
                                 p.Accept(j) = Accept(j) = "1"
                                 p.Reject(j) = Reject(j) = "1"
                                 If Accept(j) = "1" Then
                                     If sName = "" Then
-                                        sName = DeviceTypeName(iType) & "_" & Right(sTemperature, 1)
+                                        sName = DeviceTypeName(iType) & "_" & Right(sRowSerial, 1)
                                     End If
                                 End If
                                 p.Name = sName
                                 p = Nothing
                             End If
                             If iType = 11 Then
-                                If Mid(sTemperature, 15, 1) = "3" Then
+                                If Mid(sRowSerial, 15, 1) = "3" Then
                                     sReverse = oRequest.Form("Reverse" & sKey)
-                                    values(CInt(Val(Mid(sTemperature, 16, 1)) - 1)) = sReverse
+                                    values(CInt(Val(Mid(sRowSerial, 16, 1)) - 1)) = sReverse
                                     Bias(0) = StringTo01(sReverse)
                                     If BooleanTo01(oSortedRow.Item("Reverse")) <> Bias(0) Then
                                         bChange = True
@@ -1985,10 +1982,10 @@ L1:
                             End If
                             If iType = 50 Then
                                 If Bias(j) <> oSortedRow.Item("Bias") Then
-                                    If SensorDictionary.ContainsKey(sTemperature) Then
-                                        SensorDictionary.Item(sTemperature).Value(0) = Bias(j)
-                                        SensorDictionary.Item(sTemperature).Value(7) = Bias(j)
-                                        ThermostatDictionary.Item(sTemperature).SetpointChange(Bias(j))
+                                    If SensorDictionary.ContainsKey(sRowSerial) Then
+                                        SensorDictionary.Item(sRowSerial).Value(0) = Bias(j)
+                                        SensorDictionary.Item(sRowSerial).Value(7) = Bias(j)
+                                        ThermostatDictionary.Item(sRowSerial).SetpointChange(Bias(j))
                                     End If
                                 End If
                             End If
@@ -2010,34 +2007,34 @@ L1:
                                 End If
                             End If
                             If (bRomChange Or bLimitChange) And j = 0 And iType = 0 Then
-                                If SensorDictionary.ContainsKey(sTemperature) Then
-                                    p = SensorDictionary.Item(sTemperature)
+                                If SensorDictionary.ContainsKey(sRowSerial) Then
+                                    p = SensorDictionary.Item(sRowSerial)
                                     p.Value(10) = sOnAt
                                     p.Value(11) = sOffAt
                                     p.ROM = ROM(j)
                                     p = Nothing
                                 End If
-                                CommPort.SetTemperatureLimit(sTemperature, sOnAt, sOffAt, ROM(j))
+                                CommPort.SetTemperatureLimit(sRowSerial, sOnAt, sOffAt, ROM(j))
                             End If
                             If bLimitChange And j = 0 And iType = 6 Then
-                                If SensorDictionary.ContainsKey(sTemperature) Then
-                                    p = SensorDictionary.Item(sTemperature)
+                                If SensorDictionary.ContainsKey(sRowSerial) Then
+                                    p = SensorDictionary.Item(sRowSerial)
                                     p.Value(10) = sOnAt
                                     p.Value(11) = sOffAt
                                     p.ROM = ROM(j)
                                     p = Nothing
                                 End If
-                                CommPort.SetHumidityLimit(sTemperature, sOnAt, sOffAt)
+                                CommPort.SetHumidityLimit(sRowSerial, sOnAt, sOffAt)
                             End If
                             If bLimitChange And j = 0 And iType = 20 Then
-                                If SensorDictionary.ContainsKey(sTemperature) Then
-                                    p = SensorDictionary.Item(sTemperature)
+                                If SensorDictionary.ContainsKey(sRowSerial) Then
+                                    p = SensorDictionary.Item(sRowSerial)
                                     p.Value(10) = sOnAt
                                     p.Value(11) = sOffAt
                                     p.ROM = ROM(j)
                                     p = Nothing
                                 End If
-                                CommPort.SetAnalogLimit(sTemperature, sOnAt, sOffAt)
+                                CommPort.SetAnalogLimit(sRowSerial, sOnAt, sOffAt)
                             End If
                             If iType = 12 Then
                                 sEmail = oRequest.Form("Email" & sKey)
@@ -2050,8 +2047,8 @@ L1:
                                     Or oSortedRow.Item("Email").ToString <> sEmail _
                                     Or oSortedRow.Item("Delay").ToString <> sDelay
                                 If bOutputChange Or bLimitChange Then
-                                    If SensorDictionary.ContainsKey(sTemperature) Then
-                                        p = SensorDictionary.Item(sTemperature)
+                                    If SensorDictionary.ContainsKey(sRowSerial) Then
+                                        p = SensorDictionary.Item(sRowSerial)
                                         p.Email = sEmail
                                         p.EmailEnable = sEmailEnable = "1"
                                         p.Delay = sDelay
@@ -2059,13 +2056,13 @@ L1:
                                         p.Value(10) = sOnAt
                                         p.Value(11) = sOffAt
                                         p = Nothing
-                                        CommPort.SetOutputChannel(sTemperature)
+                                        CommPort.SetOutputChannel(sRowSerial)
                                     End If
                                     If bOutputChange Then
-                                        CommPort.SetOutputPolarity(sTemperature, sReverse01 = "1", sDelay, sEmailEnable = "1", sEmail)
+                                        CommPort.SetOutputPolarity(sRowSerial, sReverse01 = "1", sDelay, sEmailEnable = "1", sEmail)
                                     End If
                                     If bLimitChange Then
-                                        CommPort.SetOutputLogic(sTemperature, sOnAt, sOffAt)
+                                        CommPort.SetOutputLogic(sRowSerial, sOnAt, sOffAt)
                                     End If
                                 End If
                             End If
@@ -2100,21 +2097,20 @@ L1:
                 sThermostat = CommPort.KeyFromIP(kvp.Key) & "5"
                 For iThermostat = 0 To 3
                     sThermostatKey = sThermostat & CStr(iThermostat + 1)
-                    sKey = sThermostatKey
                     If Not ThermostatDictionary.ContainsKey(sThermostatKey) Then
                         ThermostatDictionary.Add(sThermostatKey, New Thermostat(sThermostatKey))
                     End If
                     thisThermostat = ThermostatDictionary.Item(sThermostatKey)
-                    hs.SaveINISetting(sThermostatKey, "ThermostatMax", Chr(34) & oRequest.Form("ThermostatMax" & sKey) & Chr(34), "xapmcsWebControl.ini")
-                    hs.SaveINISetting(sThermostatKey, "ThermostatMin", Chr(34) & oRequest.Form("ThermostatMin" & sKey) & Chr(34), "xapmcsWebControl.ini")
-                    hs.SaveINISetting(sThermostatKey, "ThermostatDelta", Chr(34) & oRequest.Form("ThermostatDelta" & sKey) & Chr(34), "xapmcsWebControl.ini")
-                    sSensorIn = oRequest.Form("SensorIn" & sKey)
+                    hs.SaveINISetting(sThermostatKey, "ThermostatMax", Chr(34) & oRequest.Form("ThermostatMax" & sThermostatKey) & Chr(34), "xapmcsWebControl.ini")
+                    hs.SaveINISetting(sThermostatKey, "ThermostatMin", Chr(34) & oRequest.Form("ThermostatMin" & sThermostatKey) & Chr(34), "xapmcsWebControl.ini")
+                    hs.SaveINISetting(sThermostatKey, "ThermostatDelta", Chr(34) & oRequest.Form("ThermostatDelta" & sThermostatKey) & Chr(34), "xapmcsWebControl.ini")
+                    sSensorIn = oRequest.Form("SensorIn" & sThermostatKey)
                     hs.SaveINISetting(sThermostatKey, "SensorIn", Chr(34) & sSensorIn & Chr(34), "xapmcsWebControl.ini")
-                    sSensorOut = oRequest.Form("SensorOut" & sKey)
+                    sSensorOut = oRequest.Form("SensorOut" & sThermostatKey)
                     hs.SaveINISetting(sThermostatKey, "SensorOut", Chr(34) & sSensorOut & Chr(34), "xapmcsWebControl.ini")
-                    hs.SaveINISetting(sThermostatKey, "SensorRate", Chr(34) & oRequest.Form("SensorRate" & sKey) & Chr(34), "xapmcsWebControl.ini")
+                    hs.SaveINISetting(sThermostatKey, "SensorRate", Chr(34) & oRequest.Form("SensorRate" & sThermostatKey) & Chr(34), "xapmcsWebControl.ini")
 
-                    s = CStr(Val(Right(oRequest.Form("Output1" & sKey), 1)))
+                    s = CStr(Val(Right(oRequest.Form("Output1" & sThermostatKey), 1)))
                     If s > "0" And s < "9" Then
                         sOutputSerial = Left(sThermostatKey, 14) & "4" & s
                         If SensorDictionary.ContainsKey(sOutputSerial) Then
@@ -2127,10 +2123,10 @@ L1:
                             End If
                         End If
                     End If
-                    hs.SaveINISetting(sThermostatKey, "Output1", Chr(34) & oRequest.Form("Output1" & sKey) & Chr(34), "xapmcsWebControl.ini")
-                    hs.SaveINISetting(sThermostatKey, "Delay", Chr(34) & oRequest.Form("Delay" & sKey) & Chr(34), "xapmcsWebControl.ini")
+                    hs.SaveINISetting(sThermostatKey, "Output1", Chr(34) & oRequest.Form("Output1" & sThermostatKey) & Chr(34), "xapmcsWebControl.ini")
+                    hs.SaveINISetting(sThermostatKey, "Delay", Chr(34) & oRequest.Form("Delay" & sThermostatKey) & Chr(34), "xapmcsWebControl.ini")
 
-                    s = CStr(Val(Right(oRequest.Form("Output2" & sKey), 1)))
+                    s = CStr(Val(Right(oRequest.Form("Output2" & sThermostatKey), 1)))
                     If s > "0" And s < "9" Then
                         sOutputSerial = Left(sThermostatKey, 14) & "4" & s
                         If SensorDictionary.ContainsKey(sOutputSerial) Then
@@ -2143,7 +2139,7 @@ L1:
                             End If
                         End If
                     End If
-                    hs.SaveINISetting(sThermostatKey, "Output2", Chr(34) & oRequest.Form("Output2" & sKey) & Chr(34), "xapmcsWebControl.ini")
+                    hs.SaveINISetting(sThermostatKey, "Output2", Chr(34) & oRequest.Form("Output2" & sThermostatKey) & Chr(34), "xapmcsWebControl.ini")
                     thisThermostat = Nothing
                 Next
             Next
@@ -2181,16 +2177,14 @@ L1:
 1726:               oDataView.RowFilter = "Key='" & Replace(sClientInput, "'", "''") & "'"
 
 1730:               For Each oSortedRow In oDataView
-1740:                   sTemperature = Left(oSortedRow.Item("Serial").ToString, 16)
+1740:                   sRowSerial = Left(oSortedRow.Item("Serial").ToString, 16)
 
-1750:                   If SensorDictionary.ContainsKey(sTemperature) Then
-1760:                       gSensorX = SensorDictionary.Item(sTemperature)
+1750:                   If SensorDictionary.ContainsKey(sRowSerial) Then
 1770:                       j = CShort(oSortedRow.Item("Channel"))
 1780:                       If oSortedRow.Item("type") = 12S Then
 1790:                           swon = UCase(sClientValue) = "ON"
-1800:                           CommPort.Relay(sTemperature, swon)
+1800:                           CommPort.Relay(sRowSerial, swon)
 1870:                       End If
-1880:                       gSensorX = Nothing
 1890:                   End If
 1895:               Next
 1900:           End If
