@@ -753,8 +753,7 @@ LocalError:
             ' so the module is kept even if GetURL changes it.
             sReceived = GetURL(sURL, sID)
             oSensor.WebModule = CType(sID, Short)
-            sID = sReceived
-            If Not sID = "" Then ParseWebControlData(sHost, sID)
+            If Not sReceived = "" Then ParseWebControlData(sHost, sReceived)
         End If
         hs.DeActivateTray("xapmcsWebControl")
     End Sub
@@ -825,14 +824,12 @@ localerror:
     ''' </summary>
     Public Function GetURL(ByRef href As String, ByRef id As String) As String
         On Error GoTo localerror
-        Dim ourhref As String
         Dim sWebData As String
         Dim webModule As Short
 
         webModule = Val(id)
 
         sWebData = rtsINET_Data(webModule)
-        ourhref = sWebData
         If sWebData Is Nothing Then
             oTCPClient.GetURL(webModule, href)
         Else
@@ -843,7 +840,7 @@ localerror:
             End If
         End If
 LocalExit:
-        GetURL = ourhref
+        GetURL = sWebData
         Exit Function
 
 localerror:

@@ -196,7 +196,7 @@ EH:
 
         Dim oHost As Sensor
 
-        Dim oSensor As SensorQueue
+        Dim oQueue As SensorQueue
         Dim oItem As Object
         Dim sHostIP As String
 
@@ -208,14 +208,14 @@ EH:
 
                 For Each oItem In oSensorCollection
 
-                    oSensor = New SensorQueue
-                    oSensor.RequestType = RequestTypes.Polling
+                    oQueue = New SensorQueue
+                    oQueue.RequestType = RequestTypes.Polling
                     ' Each item is a host IP and is also used as the HostDictionary key.
-                    oSensor.HostIP = oItem
+                    oQueue.HostIP = oItem
 
-                    If oSensor IsNot Nothing Then
+                    If oQueue IsNot Nothing Then
 
-                        Call CommPort.GetSensorData(oSensor)
+                        Call CommPort.GetSensorData(oQueue)
                     End If
 
 
@@ -243,7 +243,7 @@ EH:
         End If
 
         Call CommPort.ComputeDeltaSensors()
-        oSensor = Nothing
+        oQueue = Nothing
 
     End Sub
 

@@ -238,7 +238,7 @@ L1:     '220:
     Sub SetpointChange(ByVal sNewSetpoint As String)
         Dim sLL, sUL As String
         Dim nSetpointLL, nSetpointUL As Single
-        Dim sInputSerial, sSwitch, sCount, sBSCSerial As String
+        Dim sInputSerial, sType, sCount, sBSCSerial As String
         Dim oSensor As Sensor
 
         ' Save the new Setpoint value
@@ -260,10 +260,10 @@ L1:     '220:
         ' The first character of Input1 picks the sensor type and its last character picks the
         ' count. The key is the first 14 characters of this serial, then a type digit, then the
         ' count.
-        sSwitch = UCase(Left(sInput1, 1))
+        sType = UCase(Left(sInput1, 1))
         sCount = UCase(Right(sInput1, 1))
         sBSCSerial = Left(sSerial, 14)
-        If sSwitch = "T" Then
+        If sType = "T" Then
             ' Temperature
             sInputSerial = sBSCSerial & "0" & sCount
             If SensorDictionary.ContainsKey(sInputSerial) Then
@@ -273,7 +273,7 @@ L1:     '220:
                 SetTemperatureLimit(sInputSerial, sLL, sUL, oSensor.ROM)
                 oSensor = Nothing
             End If
-        ElseIf sSwitch = "H" Then
+        ElseIf sType = "H" Then
             'Humidity
             sInputSerial = sBSCSerial & "1" & sCount
             If SensorDictionary.ContainsKey(sInputSerial) Then
@@ -283,7 +283,7 @@ L1:     '220:
                 SetHumidityLimit(sInputSerial, sLL, sUL)
                 oSensor = Nothing
             End If
-        ElseIf sSwitch = "A" Then
+        ElseIf sType = "A" Then
             'Analog Input
             sInputSerial = sBSCSerial & "2" & sCount
             If SensorDictionary.ContainsKey(sInputSerial) Then

@@ -11,7 +11,7 @@ Partial Friend Class xapWebControl
         System.Windows.Forms.Application.Run(My.Forms.xapWebControl)
     End Sub
 	
-	Public Sub xap1Wire_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
+	Public Sub xapWebControl_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         ' Any failing step is logged and loading continues with the next statement, so one bad INI
         ' read does not stop the remaining settings from loading.
         On Error GoTo ErrorHandler

@@ -32,7 +32,7 @@ Public Class ProgramFixture
         Call New WebControlBoard.Board(XmlHost, 80, "xml").Start()
         Call New WebControlBoard.Board(HtmlHost, 80, "html").Start()
         Form = New xapWebControl
-        Form.xap1Wire_Load(Form, EventArgs.Empty)
+        Form.xapWebControl_Load(Form, EventArgs.Empty)
         StartLog = File.ReadAllLines(Path.Combine(RunFolder, "Data", "xapmcsWebControl.txt"))
     End Sub
 
