@@ -16,15 +16,15 @@ Friend Class Sensor
     Private iWebModule As Short
     Private sName As String
     Private sVersion As String
-    Private iFunctionType(16) As Short
-    Private sValue(16) As String
-    Private dLastChange(16) As Date
-    Private dLastChangeLocal(16) As Date
-    Private sDisplay(16) As String
-    Private bReject(16) As Boolean
-    Private bAccept(16) As Boolean
-    Private iIndex(16) As Integer
-    Private nReportedValue(16) As Single
+    Private iFunctionType(CHANNEL_LAST) As Short
+    Private sValue(CHANNEL_LAST) As String
+    Private dLastChange(CHANNEL_LAST) As Date
+    Private dLastChangeLocal(CHANNEL_LAST) As Date
+    Private sDisplay(CHANNEL_LAST) As String
+    Private bReject(CHANNEL_LAST) As Boolean
+    Private bAccept(CHANNEL_LAST) As Boolean
+    Private iIndex(CHANNEL_LAST) As Integer
+    Private nReportedValue(CHANNEL_LAST) As Single
 
     Private bPLC As Boolean
 
@@ -50,12 +50,11 @@ Friend Class Sensor
 
         Dim iChannel As Short
         Dim iNewType As Short
-        Dim sLastChar As String
         Dim sModule As String
 
         sModule = CStr(iModule)
 
-        For iChannel = 0 To 16
+        For iChannel = 0 To CHANNEL_LAST
             iFunctionType(iChannel) = -1
             ' Packs the host, module, sensor and channel into one number. For example, host 0,
             ' module 2, sensor 3 and channel 5 give 4096 + 512 + 48 + 5 = 4661.
@@ -74,30 +73,28 @@ Friend Class Sensor
 
         Next iChannel
 
-        sLastChar = Mid$(sSerialNumber, 15, 1)
-
-        ' Sensor 0 is always type 25, whatever the module. Otherwise the module number picks the
-        ' type, and any module other than 0 to 6 gives 15.
+        ' Sensor 0 is always jStatus, whatever the module. Otherwise the module number picks the
+        ' type, and any module other than 0 to 6 gives jUser0.
         If iSensor = 0 Then
-            iNewType = 25
+            iNewType = jStatus
         Else
             Select Case sModule
-                Case "0"
-                    iNewType = 0
-                Case "1"
-                    iNewType = 6
-                Case "2"
-                    iNewType = 20
-                Case "3"
-                    iNewType = 11
-                Case "4"
-                    iNewType = 12
-                Case "5"
-                    iNewType = 50
-                Case "6"
-                    iNewType = 13
+                Case MODULE_TEMPERATURE
+                    iNewType = jTemperature
+                Case MODULE_HUMIDITY
+                    iNewType = jHumidity
+                Case MODULE_ANALOG
+                    iNewType = jVoltage
+                Case MODULE_SWITCH
+                    iNewType = jSwitch
+                Case MODULE_RELAY
+                    iNewType = jRelay
+                Case MODULE_SETPOINT
+                    iNewType = jSetpoint
+                Case MODULE_VAR
+                    iNewType = jIndex
                 Case Else
-                    iNewType = 15
+                    iNewType = jUser0
             End Select
         End If
         ' Channel 0 holds the sensor's own type. Channels with no default mapping below keep -1.
@@ -105,52 +102,52 @@ Friend Class Sensor
 
         'Default...
 
-        If iNewType = 0 Then
-            iFunctionType(1) = 36
-            iFunctionType(2) = 51
-            iFunctionType(3) = 11
-            iFunctionType(4) = 38
-            iFunctionType(5) = 39
-            iFunctionType(7) = 41
-            iFunctionType(8) = 42
-            iFunctionType(9) = 43
-            iFunctionType(10) = 44
-            iFunctionType(11) = 45
-        ElseIf iNewType = 6 Then
-            iFunctionType(1) = 7
-            iFunctionType(2) = 51
-            iFunctionType(3) = 11
-            iFunctionType(4) = 38
-            iFunctionType(5) = 39
-            iFunctionType(7) = 41
-            iFunctionType(8) = 42
-            iFunctionType(9) = 43
-            iFunctionType(10) = 44
-            iFunctionType(11) = 45
-        ElseIf iNewType = 20 Then
-            iFunctionType(1) = 37
-            iFunctionType(2) = 51
-            iFunctionType(3) = 11
-            iFunctionType(4) = 38
-            iFunctionType(5) = 39
-            iFunctionType(7) = 41
-            iFunctionType(8) = 42
-            iFunctionType(9) = 43
-            iFunctionType(10) = 44
-            iFunctionType(11) = 45
-        ElseIf iNewType = 11 Then   'WattNode
-            iFunctionType(8) = 28
-            iFunctionType(12) = 46
-        ElseIf iNewType = 12 Then   'CAI
-            iFunctionType(10) = 44
-            iFunctionType(11) = 45
-            iFunctionType(12) = 46
-            iFunctionType(13) = 47
-            iFunctionType(14) = 48
-            iFunctionType(15) = 49
-        ElseIf iNewType = 50 Then
-            iFunctionType(3) = 52
-            iFunctionType(2) = 53
+        If iNewType = jTemperature Then
+            iFunctionType(CHANNEL_RATE) = jTemperatureRate
+            iFunctionType(CHANNEL_DELTA) = jDelta
+            iFunctionType(CHANNEL_SWITCH) = jSwitch
+            iFunctionType(CHANNEL_SWITCH_LL) = jCHANNEL_SWITCH_LL
+            iFunctionType(CHANNEL_SWITCH_UL) = jCHANNEL_SWITCH_UL
+            iFunctionType(CHANNEL_BIAS) = jCHANNEL_BIAS
+            iFunctionType(CHANNEL_FILTER) = jCHANNEL_FILTER
+            iFunctionType(CHANNEL_RATE_FILTER) = jCHANNEL_RATE_FILTER
+            iFunctionType(CHANNEL_LL_ON) = jCHANNEL_LL_ON
+            iFunctionType(CHANNEL_UL_OFF) = jCHANNEL_UL_OFF
+        ElseIf iNewType = jHumidity Then
+            iFunctionType(CHANNEL_RATE) = jHumidityRate
+            iFunctionType(CHANNEL_DELTA) = jDelta
+            iFunctionType(CHANNEL_SWITCH) = jSwitch
+            iFunctionType(CHANNEL_SWITCH_LL) = jCHANNEL_SWITCH_LL
+            iFunctionType(CHANNEL_SWITCH_UL) = jCHANNEL_SWITCH_UL
+            iFunctionType(CHANNEL_BIAS) = jCHANNEL_BIAS
+            iFunctionType(CHANNEL_FILTER) = jCHANNEL_FILTER
+            iFunctionType(CHANNEL_RATE_FILTER) = jCHANNEL_RATE_FILTER
+            iFunctionType(CHANNEL_LL_ON) = jCHANNEL_LL_ON
+            iFunctionType(CHANNEL_UL_OFF) = jCHANNEL_UL_OFF
+        ElseIf iNewType = jVoltage Then
+            iFunctionType(CHANNEL_RATE) = jVoltageRate
+            iFunctionType(CHANNEL_DELTA) = jDelta
+            iFunctionType(CHANNEL_SWITCH) = jSwitch
+            iFunctionType(CHANNEL_SWITCH_LL) = jCHANNEL_SWITCH_LL
+            iFunctionType(CHANNEL_SWITCH_UL) = jCHANNEL_SWITCH_UL
+            iFunctionType(CHANNEL_BIAS) = jCHANNEL_BIAS
+            iFunctionType(CHANNEL_FILTER) = jCHANNEL_FILTER
+            iFunctionType(CHANNEL_RATE_FILTER) = jCHANNEL_RATE_FILTER
+            iFunctionType(CHANNEL_LL_ON) = jCHANNEL_LL_ON
+            iFunctionType(CHANNEL_UL_OFF) = jCHANNEL_UL_OFF
+        ElseIf iNewType = jSwitch Then   'WattNode
+            iFunctionType(CHANNEL_FILTER) = jText
+            iFunctionType(CHANNEL_INVERT) = jCHANNEL_INVERT
+        ElseIf iNewType = jRelay Then   'CAI
+            iFunctionType(CHANNEL_LL_ON) = jCHANNEL_LL_ON
+            iFunctionType(CHANNEL_UL_OFF) = jCHANNEL_UL_OFF
+            iFunctionType(CHANNEL_INVERT) = jCHANNEL_INVERT
+            iFunctionType(CHANNEL_DELAY) = jCHANNEL_DELAY
+            iFunctionType(CHANNEL_EMAIL_ENABLE) = jCHANNEL_EMAIL_ENABLE
+            iFunctionType(CHANNEL_EMAIL) = jCHANNEL_EMAIL
+        ElseIf iNewType = jSetpoint Then
+            iFunctionType(CHANNEL_STAGE1) = jStage1
+            iFunctionType(CHANNEL_STAGE2) = jStage2
         End If
     End Sub
 
@@ -208,19 +205,19 @@ Friend Class Sensor
 
     Public Property Email() As String
         Get
-            Return sValue(15)
+            Return sValue(CHANNEL_EMAIL)
         End Get
         Set(ByVal Value As String)
-            sValue(15) = Value
+            sValue(CHANNEL_EMAIL) = Value
         End Set
     End Property
 
     Public Property Delay() As String
         Get
-            Return sValue(13)
+            Return sValue(CHANNEL_DELAY)
         End Get
         Set(ByVal Value As String)
-            sValue(13) = Value
+            sValue(CHANNEL_DELAY) = Value
         End Set
     End Property
 
@@ -240,7 +237,7 @@ Friend Class Sensor
         Set(ByVal Value As Date)
             ' Only the upper bound is checked. The getter has no check, so an index outside 0 to
             ' 16 throws there.
-            If iChannel <= 16 Then
+            If iChannel <= CHANNEL_LAST Then
                 dLastChange(iChannel) = Value
                 ' Records when this process received the change, next to the time that was passed
                 ' in.
@@ -262,10 +259,10 @@ Friend Class Sensor
         Set(ByVal Value As Date)
             Dim iNewSeconds As Integer
 
-            ' For types 11 and 12, the rate is reset when the current hour differs from the
+            ' For switches and relays, the rate is reset when the current hour differs from the
             ' previous sample's hour. Only the hour is compared, so the same hour on a different
             ' day does not reset it.
-            If (iFunctionType(0) = 12) Or (iFunctionType(0) = 11) Then
+            If (iFunctionType(0) = jRelay) Or (iFunctionType(0) = jSwitch) Then
                 If Hour(Now) <> Hour(dSampleDate) Then
                     nRate = 0
                 End If
@@ -285,10 +282,10 @@ Friend Class Sensor
 
     Public Property EmailEnable() As Boolean
         Get
-            Return (sValue(14) = "1")
+            Return (sValue(CHANNEL_EMAIL_ENABLE) = "1")
         End Get
         Set(ByVal Value As Boolean)
-            sValue(14) = BooleanTo01(Value)
+            sValue(CHANNEL_EMAIL_ENABLE) = BooleanTo01(Value)
         End Set
     End Property
 
@@ -325,7 +322,7 @@ Friend Class Sensor
             Return iFunctionType(iChannel)
         End Get
         Set(ByVal Value As Short)
-            If iChannel <= 16 Then
+            If iChannel <= CHANNEL_LAST Then
                 iFunctionType(iChannel) = Value
             End If
         End Set
@@ -342,11 +339,11 @@ Friend Class Sensor
             Return sValue(iChannel)
         End Get
         Set(ByVal Value As String)
-            If iChannel <= 16 Then
+            If iChannel <= CHANNEL_LAST Then
                 sValue(iChannel) = Value
-                ' For type 50, channel 7 is copied into channel 0. That is also the slot Present
-                ' reads.
-                If (iFunctionType(0) = 50) And (iChannel = 7) Then
+                ' For a setpoint, the bias channel is copied into channel 0. That is also the slot
+                ' Present reads.
+                If (iFunctionType(0) = jSetpoint) And (iChannel = CHANNEL_BIAS) Then
                     sValue(0) = Value
                 End If
             End If
@@ -357,7 +354,7 @@ Friend Class Sensor
             Return nReportedValue(iChannel)
         End Get
         Set(ByVal Value As Single)
-            If iChannel <= 16 Then
+            If iChannel <= CHANNEL_LAST Then
                 nReportedValue(iChannel) = Value
             End If
         End Set
@@ -371,7 +368,7 @@ Friend Class Sensor
             Return xAPModule.FormatHTML(iFunctionType(iChannel), sValue(iChannel), "")
         End Get
         Set(ByVal Value As String)
-            If iChannel <= 16 Then
+            If iChannel <= CHANNEL_LAST Then
                 sDisplay(iChannel) = Value
             End If
         End Set
@@ -417,11 +414,11 @@ Friend Class Sensor
 
     Public Property Delta() As String
         Get
-            ' This shares slot 2 with IsOn for any stage other than 0.
-            Return sValue(2)
+            ' This shares its slot with IsOn for any stage other than STAGE_1.
+            Return sValue(CHANNEL_DELTA)
         End Get
         Set(ByVal Value As String)
-            sValue(2) = Value
+            sValue(CHANNEL_DELTA) = Value
         End Set
     End Property
 
@@ -429,10 +426,10 @@ Friend Class Sensor
         Get
             ' This is stored as text in slot 9, so the setter's output depends on the current
             ' culture.
-            Return CSng(MakeNumber(sValue(9)))
+            Return CSng(MakeNumber(sValue(CHANNEL_RATE_FILTER)))
         End Get
         Set(ByVal Value As Single)
-            sValue(9) = CStr(Value)
+            sValue(CHANNEL_RATE_FILTER) = CStr(Value)
         End Set
     End Property
 
@@ -465,10 +462,10 @@ Friend Class Sensor
 
     Public Property ReversePolarity() As Boolean
         Get
-            Return (sValue(12) = "1")
+            Return (sValue(CHANNEL_INVERT) = "1")
         End Get
         Set(ByVal Value As Boolean)
-            sValue(12) = BooleanTo01(Value)
+            sValue(CHANNEL_INVERT) = BooleanTo01(Value)
         End Set
     End Property
 
@@ -483,17 +480,17 @@ Friend Class Sensor
 
     Public Property IsOn(ByVal iStage As Short) As Boolean
         Get
-            If iStage = 0 Then
-                Return (sValue(3) = "1")
+            If iStage = STAGE_1 Then
+                Return (sValue(CHANNEL_STAGE1) = "1")
             Else
-                Return (sValue(2) = "1")
+                Return (sValue(CHANNEL_STAGE2) = "1")
             End If
         End Get
         Set(ByVal Value As Boolean)
-            If iStage = 0 Then
-                sValue(3) = BooleanTo01(Value)
+            If iStage = STAGE_1 Then
+                sValue(CHANNEL_STAGE1) = BooleanTo01(Value)
             Else
-                sValue(2) = BooleanTo01(Value)
+                sValue(CHANNEL_STAGE2) = BooleanTo01(Value)
             End If
         End Set
     End Property

@@ -178,7 +178,7 @@ Imports System.Threading
         '30:
         sOut.Add("<select class='formdropdown' name='" & sName & "' size='1' onchange='SetpointSubmit(this)'>")
         nSlider = nSetpointMin
-        sSetpoint = System.Math.Round(nSetpoint, Significant_Digits(50))
+        sSetpoint = System.Math.Round(nSetpoint, Significant_Digits(jSetpoint))
         ' bNoRange stops stepping by delta, which would never advance with a zero or negative
         ' delta.
         bNoRange = nSetpointDelta <= 0 Or nSetpointMin >= nSetpointMax
@@ -186,7 +186,7 @@ Imports System.Threading
         ' 80 by 1 gives nMax 80.5 and 21 options.
         nMax = nSetpointMax + nSetpointDelta * 0.5
         Do Until nSlider > nMax
-            sSlider = System.Math.Round(nSlider, Significant_Digits(50))
+            sSlider = System.Math.Round(nSlider, Significant_Digits(jSetpoint))
             ' Both sides are rounded to text so accumulated float error in nSlider still matches
             ' the setpoint.
             If sSlider = sSetpoint Then
@@ -253,7 +253,7 @@ L1:     '220:
             End With
         End If
         ' For example, setpoint 70 and delta 1 give LL 69 and UL 71. Each limit is then shifted by
-        ' the input sensor's Value(7), so 0.5 gives 68.5 and 70.5.
+        ' the input sensor's bias, so 0.5 gives 68.5 and 70.5.
         nSetpointLL = System.Math.Round(nSetpoint - nSetpointDelta, 1)
         nSetpointUL = System.Math.Round(nSetpoint + nSetpointDelta, 1)
 
@@ -265,31 +265,31 @@ L1:     '220:
         sBSCSerial = Left(sSerial, 14)
         If sType = "T" Then
             ' Temperature
-            sInputSerial = sBSCSerial & "0" & sCount
+            sInputSerial = sBSCSerial & MODULE_TEMPERATURE & sCount
             If SensorDictionary.ContainsKey(sInputSerial) Then
                 oSensor = SensorDictionary.Item(sInputSerial)
-                sLL = nSetpointLL - MakeNumber(oSensor.Value(7))
-                sUL = nSetpointUL - MakeNumber(oSensor.Value(7))
+                sLL = nSetpointLL - MakeNumber(oSensor.Value(CHANNEL_BIAS))
+                sUL = nSetpointUL - MakeNumber(oSensor.Value(CHANNEL_BIAS))
                 SetTemperatureLimit(sInputSerial, sLL, sUL, oSensor.ROM)
                 oSensor = Nothing
             End If
         ElseIf sType = "H" Then
             'Humidity
-            sInputSerial = sBSCSerial & "1" & sCount
+            sInputSerial = sBSCSerial & MODULE_HUMIDITY & sCount
             If SensorDictionary.ContainsKey(sInputSerial) Then
                 oSensor = SensorDictionary.Item(sInputSerial)
-                sLL = nSetpointLL - MakeNumber(oSensor.Value(7))
-                sUL = nSetpointUL - MakeNumber(oSensor.Value(7))
+                sLL = nSetpointLL - MakeNumber(oSensor.Value(CHANNEL_BIAS))
+                sUL = nSetpointUL - MakeNumber(oSensor.Value(CHANNEL_BIAS))
                 SetHumidityLimit(sInputSerial, sLL, sUL)
                 oSensor = Nothing
             End If
         ElseIf sType = "A" Then
             'Analog Input
-            sInputSerial = sBSCSerial & "2" & sCount
+            sInputSerial = sBSCSerial & MODULE_ANALOG & sCount
             If SensorDictionary.ContainsKey(sInputSerial) Then
                 oSensor = SensorDictionary.Item(sInputSerial)
-                sLL = nSetpointLL - MakeNumber(oSensor.Value(7))
-                sUL = nSetpointUL - MakeNumber(oSensor.Value(7))
+                sLL = nSetpointLL - MakeNumber(oSensor.Value(CHANNEL_BIAS))
+                sUL = nSetpointUL - MakeNumber(oSensor.Value(CHANNEL_BIAS))
                 SetAnalogLimit(sInputSerial, sLL, sUL)
                 oSensor = Nothing
             End If
@@ -398,7 +398,6 @@ L1:     '220:
         ' This local hides the InputRate field. The rate used is the sensor's Value(1).
         Dim nInputRate As Single
         Dim oSensor As Sensor
-        Dim nIndex As Short
         Dim sType As String
 
         ' With no input configured there is no control.
@@ -409,15 +408,15 @@ L1:     '220:
         '20:
         If sType = "T" Then
             '30:
-            sKeyInput = sKeySensor & "0" & Right(sInput1, 1)
+            sKeyInput = sKeySensor & MODULE_TEMPERATURE & Right(sInput1, 1)
             '40:
         ElseIf sType = "H" Then
             '50:
-            sKeyInput = sKeySensor & "1" & Right(sInput1, 1)
+            sKeyInput = sKeySensor & MODULE_HUMIDITY & Right(sInput1, 1)
             '60:
         ElseIf sType = "A" Then
             '70:
-            sKeyInput = sKeySensor & "2" & Right(sInput1, 1)
+            sKeyInput = sKeySensor & MODULE_ANALOG & Right(sInput1, 1)
             '80:
         Else
             sKeyInput = ""
@@ -433,12 +432,10 @@ L1:     '220:
         oSensor = SensorDictionary.Item(sKeyInput)
 
         With oSensor
-            nIndex = 0
             '120:
-            nValue = MakeNumber(.Value(nIndex))
+            nValue = MakeNumber(.Value(CHANNEL_VALUE))
             '130:
-            nIndex = 1
-            nInputRate = MakeNumber(.Value(nIndex))
+            nInputRate = MakeNumber(.Value(CHANNEL_RATE))
         End With
         oSensor = Nothing
         '190:
@@ -472,7 +469,7 @@ L1:     '220:
 
         If nLL > nUL Then
             '100:
-            If oSensorMe.IsOn(0) Then
+            If oSensorMe.IsOn(STAGE_1) Then
                 ' Reversed band: turn on above LL and off below UL.
                 If nValue < nUL Then nTurnType = CONTROL_TURNOFF
             Else
@@ -484,7 +481,7 @@ L1:     '220:
             End If
         Else
             '101:
-            If oSensorMe.IsOn(0) Then
+            If oSensorMe.IsOn(STAGE_1) Then
                 ' Normal band: turn on below LL and off above UL. With 69 to 71, nothing changes
                 ' between them.
                 If nValue > nUL Then nTurnType = CONTROL_TURNOFF
@@ -499,13 +496,13 @@ L1:     '220:
         If nTurnType <> CONTROL_NOCHANGE Then
 
             ' This time starts the stage 2 delay.
-            oSensorMe(3) = Now
+            oSensorMe(CHANNEL_STAGE1) = Now
             If nTurnType = CONTROL_TURNOFF Then
-                oSensorMe.IsOn(0) = False
-                FormatDiscrete(oSensorMe, 3, "")
+                oSensorMe.IsOn(STAGE_1) = False
+                FormatDiscrete(oSensorMe, CHANNEL_STAGE1, "")
             Else
-                oSensorMe.IsOn(0) = True
-                FormatDiscrete(oSensorMe, 3, "")
+                oSensorMe.IsOn(STAGE_1) = True
+                FormatDiscrete(oSensorMe, CHANNEL_STAGE1, "")
             End If
             '150:
         End If
@@ -531,27 +528,27 @@ L1:     '190:
         Dim bRun1, bRun2 As Boolean
 
         ' Component 1, Output 1
-        bRun1 = oSensorMe.IsOn(0)
-        bRun2 = oSensorMe.IsOn(1)
+        bRun1 = oSensorMe.IsOn(STAGE_1)
+        bRun2 = oSensorMe.IsOn(STAGE_2)
 
         ' Get the time and time off
-        nSeconds = DateDiff("s", oSensorMe(3), Now)
+        nSeconds = DateDiff("s", oSensorMe(CHANNEL_STAGE1), Now)
         ' The rate is per hour. For example, value 68, rate -3 and delay 600 give 68 - 3/3600*600
         ' = 67.5.
         nForecast = nValue + (nRate / 3600) * nStageDelay
         ' With stage 1 off, stage 2 is forced off and nothing else is checked.
         If bRun1 = False Then
             If bRun2 = True Then
-                oSensorMe(2) = Now
-                oSensorMe.IsOn(1) = False
-                FormatDiscrete(oSensorMe, 2, "")
+                oSensorMe(CHANNEL_STAGE2) = Now
+                oSensorMe.IsOn(STAGE_2) = False
+                FormatDiscrete(oSensorMe, CHANNEL_STAGE2, "")
             End If
             Exit Sub
         End If
 
         If nLL > nUL Then
             '100:
-            If oSensorMe.IsOn(1) Then
+            If oSensorMe.IsOn(STAGE_2) Then
                 If nForecast < nUL Then nTurnType = CONTROL_TURNOFF
             Else
                 ' Reversed band: needs the delay passed, forecast above UL and value above LL.
@@ -565,7 +562,7 @@ L1:     '190:
             End If
         Else
             '101:
-            If oSensorMe.IsOn(1) Then
+            If oSensorMe.IsOn(STAGE_2) Then
                 If nForecast > nUL Then nTurnType = CONTROL_TURNOFF
             Else
                 ' Normal band: needs the delay passed, forecast below UL and value below LL. Stage
@@ -581,14 +578,14 @@ L1:     '190:
         End If
         If nTurnType <> CONTROL_NOCHANGE Then
 
-            ' Stage 2 switch time, kept apart from the stage 1 time in index 3.
-            oSensorMe(2) = Now
+            ' Stage 2 switch time, kept apart from the stage 1 time.
+            oSensorMe(CHANNEL_STAGE2) = Now
             If nTurnType = CONTROL_TURNOFF Then
-                oSensorMe.IsOn(1) = False
-                FormatDiscrete(oSensorMe, 2, "")
+                oSensorMe.IsOn(STAGE_2) = False
+                FormatDiscrete(oSensorMe, CHANNEL_STAGE2, "")
             Else
-                oSensorMe.IsOn(1) = True
-                FormatDiscrete(oSensorMe, 2, "")
+                oSensorMe.IsOn(STAGE_2) = True
+                FormatDiscrete(oSensorMe, CHANNEL_STAGE2, "")
             End If
             '150:
         End If
