@@ -41,11 +41,11 @@ Module CommPort
         nValue = MakeNumber(strValue)
         With oSensor
             If .FunctionType(iChannel) = FunctionType.Pulse Or .FunctionType(iChannel) = FunctionType.Pulse_Output Then
-                ' For pulse channels, Calibration(7) is a hold count. A changed reading is
+                ' For pulse channels, the bias channel is a hold count. A changed reading is
                 ' ignored, and the old value kept, until History has counted down to 0. An
                 ' unchanged reading, or a count of 0, reloads the count.
-                If Val(.Calibration(7)) = 0 Or strValue = .Value(iChannel) Then
-                    .History = Val(.Calibration(7))
+                If Val(.Calibration(CHANNEL_BIAS)) = 0 Or strValue = .Value(iChannel) Then
+                    .History = Val(.Calibration(CHANNEL_BIAS))
                 Else
                     nHistory = .History
                     If nHistory <= 0 Then
@@ -59,15 +59,15 @@ Module CommPort
                 ' of channel 0 is "1".
                 If .Value(iChannel) = "1" And iChannel = 0 Then .Cum = .Cum + .DeltaSeconds
             Else
-                ' Calibration(7) is an additive offset for non-pulse channels.
-                nValue = nValue + Val(.Calibration(7))
+                ' The bias channel is an additive offset for non-pulse channels.
+                nValue = nValue + Val(.Calibration(CHANNEL_BIAS))
 
                 'Apply smoothing
-                If .Calibration(8) <> "" Then
-                    ' Calibration(8) is the weight kept from the previous smoothed value. With
+                If .Calibration(CHANNEL_FILTER) <> "" Then
+                    ' The filter channel is the weight kept from the previous smoothed value. With
                     ' 0.75, a History of 20 and a new reading of 24 give 0.75 × 20 + 0.25 × 24 =
                     ' 21.
-                    nValue = (.History * Val(.Calibration(8))) + ((1 - Val(.Calibration(8))) * nValue)
+                    nValue = (.History * Val(.Calibration(CHANNEL_FILTER))) + ((1 - Val(.Calibration(CHANNEL_FILTER))) * nValue)
                     .History = nValue
                 Else
                     .History = nValue
@@ -76,7 +76,7 @@ Module CommPort
                     ' Rate is the change per minute. Going from 20 to 21 over 30 seconds gives (1
                     ' / 30) × 60 = 2. With DeltaSeconds 0 the rate is left unchanged.
                     nRate = (nValue - MakeNumber(.Value(0))) / .DeltaSeconds * 60
-                    ' RateWeight smooths the rate the same way Calibration(8) smooths the value.
+                    ' RateWeight smooths the rate the same way the filter channel smooths the value.
                     If .RateWeight > 0 Then nRate = (.Rate * .RateWeight) + ((1 - .RateWeight) * nRate)
                     .Rate = nRate
                 End If
@@ -184,45 +184,44 @@ localerror:
     End Function
 
     ''' <summary>
-    ''' Hysteresis switch on IsOn(0). The state is published through slot 3 of the same sensor. With
-    ''' Calibration(4) = 18 and Calibration(5) = 22, the switch turns on when off and the value
-    ''' drops below 18, and turns off when on and the value exceeds 22. If Calibration(4) is greater
-    ''' than Calibration(5), the directions swap: on when the value exceeds (4), off when it falls
-    ''' below (5).
+    ''' Hysteresis switch on IsOn(0). The state is published through the switch channel of the same
+    ''' sensor. With the switch's LL at 18 and UL at 22, the switch turns on when off and the value
+    ''' drops below 18, and turns off when on and the value exceeds 22. If LL is greater than UL,
+    ''' the directions swap: on when the value exceeds LL, off when it falls below UL.
     ''' </summary>
     Private Sub ControlAction(ByRef oSensor As Sensor, ByVal nValue As Single, ByVal iSwitchChannel As Short, ByVal dTime As Date)
         Dim iTrip As Short
         On Error GoTo localerror
         With oSensor
             ' Both limits must be set; if either is empty the switch is never changed.
-            If .Calibration(4) <> "" And .Calibration(5) <> "" Then
+            If .Calibration(CHANNEL_SWITCH_LL) <> "" And .Calibration(CHANNEL_SWITCH_UL) <> "" Then
                 'does  switch trip?
-                Dim bReverse As Boolean = Val(.Calibration(4)) > Val(.Calibration(5))
+                Dim bReverse As Boolean = Val(.Calibration(CHANNEL_SWITCH_LL)) > Val(.Calibration(CHANNEL_SWITCH_UL))
                 Dim bOn As Boolean = .IsOn(0)
 
                 If bReverse Then
                     If bOn Then
-                        If nValue < Val(.Calibration(5)) Then iTrip = 1
+                        If nValue < Val(.Calibration(CHANNEL_SWITCH_UL)) Then iTrip = 1
                     Else
-                        If nValue > Val(.Calibration(4)) Then iTrip = 2 Else iTrip = 0
+                        If nValue > Val(.Calibration(CHANNEL_SWITCH_LL)) Then iTrip = 2 Else iTrip = 0
                     End If
                 Else
                     If bOn Then
-                        If nValue > Val(.Calibration(5)) Then iTrip = 1
+                        If nValue > Val(.Calibration(CHANNEL_SWITCH_UL)) Then iTrip = 1
                     Else
-                        If nValue < Val(.Calibration(4)) Then iTrip = 2 Else iTrip = 0
+                        If nValue < Val(.Calibration(CHANNEL_SWITCH_LL)) Then iTrip = 2 Else iTrip = 0
                     End If
                 End If
                 'turn on/off check
                 If iTrip = 0 Then
                 Else
-                    .LastChange(3) = dTime
+                    .LastChange(CHANNEL_SWITCH) = dTime
                     If iTrip = 1 Then
                         .IsOn(0) = False
-                        FormatDiscrete(oSensor, 3, "")
+                        FormatDiscrete(oSensor, CHANNEL_SWITCH, "")
                     Else
                         .IsOn(0) = True
-                        FormatDiscrete(oSensor, 3, "")
+                        FormatDiscrete(oSensor, CHANNEL_SWITCH, "")
                     End If
                 End If
             End If
@@ -468,7 +467,7 @@ LocalError:
     End Function
 
     ''' <summary>
-    ''' RequestType 0 polls a host and 1 drives an output. Nothing runs while
+    ''' RequestTypes.Polling polls a host and REQUEST_OUTPUT drives an output. Nothing runs while
     ''' RequestModuleParameters has the board busy.
     ''' </summary>
     Public Sub GetSensorData(ByRef oQueue As SensorQueue)
@@ -479,8 +478,8 @@ LocalError:
         Select Case oQueue.RequestType
             ' Boards that answer the XML status request are polled via GetCGI; others get the HTML
             ' status page.
-            Case 0 : If HostDictionary.Item(oQueue.HostIP).isPLC Then GetCGI(oQueue.HostIP) Else GetWebControlData(oQueue.HostIP)
-            Case 1
+            Case RequestTypes.Polling : If HostDictionary.Item(oQueue.HostIP).isPLC Then GetCGI(oQueue.HostIP) Else GetWebControlData(oQueue.HostIP)
+            Case REQUEST_OUTPUT
                 With oQueue
                     OneWireOutput(.Sensor, .Value)
                 End With
@@ -645,7 +644,7 @@ LocalError:
                         ' The offset equals the tag length including ">", so idx3 lands on the
                         ' single state character.
                         idx3 = idx3 + 5
-                        DiscreteSensor(sKey & "4" & m, Mid(strAllData, idx3, 1), dTime)
+                        DiscreteSensor(sKey & MODULE_RELAY & m, Mid(strAllData, idx3, 1), dTime)
                     Next
                     For m = 1 To 8
                         idx3 = InStr(idx3, strAllData, "<var" & m)
@@ -653,13 +652,13 @@ LocalError:
                         idx3 = idx3 + 6
                         idx = InStr(idx3, strAllData, "<")
                         If idx > idx3 Then idx = idx - idx3
-                        Vars(sKey & "6" & m, Mid(strAllData, idx3, idx), dTime)
+                        Vars(sKey & MODULE_VAR & m, Mid(strAllData, idx3, idx), dTime)
                     Next
                     For m = 1 To 8
                         idx3 = InStr(idx3, strAllData, "<ip" & m)
                         If idx3 = 0 Then Exit Sub
                         idx3 = idx3 + 5
-                        DiscreteSensor(sKey & "3" & m, Mid(strAllData, idx3, 1), dTime)
+                        DiscreteSensor(sKey & MODULE_SWITCH & m, Mid(strAllData, idx3, 1), dTime)
                     Next
                     Dim sTemp As String
                     For m = 1 To 8
@@ -677,7 +676,7 @@ LocalError:
                         If Not sTemp = "unbound" Then
                             bCelsius = InStr(sTemp, "C") > 0
                             If bCelsius Then sTemp = Val(sTemp) Else sTemp = CType((Val(sTemp) - 32) * (5 / 9), String)
-                            TemperatureSensor(sKey & "0" & m, Replace(sTemp, ".", gDecimalCharacter), dTime)
+                            TemperatureSensor(sKey & MODULE_TEMPERATURE & m, Replace(sTemp, ".", gDecimalCharacter), dTime)
                         End If
                     Next
                     Dim sROMS(7) As String
@@ -709,7 +708,7 @@ LocalError:
                         If idx = 0 Then Exit Sub
                         sTemp = Mid(strAllData, idx3, idx - idx3)
                         idx3 = idx
-                        AnalogSensor(sKey & "2" & m, Replace(sTemp, ".", gDecimalCharacter), dTime)
+                        AnalogSensor(sKey & MODULE_ANALOG & m, Replace(sTemp, ".", gDecimalCharacter), dTime)
                     Next
                 Catch ex As Exception
                     hsWritelog("xapmcsWebControl", "GetCGI Data from " & sHost & " " & ex.Message)
@@ -897,7 +896,7 @@ localerror:
             .Channel = 0
             .Value = bValue
             .Retry = 1
-            .RequestType = 1
+            .RequestType = REQUEST_OUTPUT
         End With
         GetSensorData(oQueue)
         oQueue = Nothing
@@ -1048,7 +1047,7 @@ localerror:
             bElement = idx > 0
             For idx = 0 To 7
                 If bElement Then s = sArray(idx) Else s = (Val(sArray(idx)) - 32) * (5 / 9)
-                TemperatureSensor(sKey & "0" & idx + 1, Replace(s, ".", gDecimalCharacter), dTime)
+                TemperatureSensor(sKey & MODULE_TEMPERATURE & idx + 1, Replace(s, ".", gDecimalCharacter), dTime)
             Next
 
             HumiditySensor(sKey & "11", Val(sHumidity), dTime)
@@ -1056,14 +1055,14 @@ localerror:
             sArray = Split(sHS1, " &nbsp;")
             ReDim Preserve sArray(2)
             For idx = 0 To 2
-                AnalogSensor(sKey & "2" & idx + 1, Replace(sArray(idx), ".", gDecimalCharacter), dTime)
+                AnalogSensor(sKey & MODULE_ANALOG & idx + 1, Replace(sArray(idx), ".", gDecimalCharacter), dTime)
             Next
 
             sArray = Split(sDiscreteIn, " &nbsp;")
             ReDim Preserve sArray(7)
             For idx = 0 To 7
                 sArray(idx) = Trim(sArray(idx))
-                DiscreteSensor(sKey & "3" & idx + 1, sArray(idx), dTime)
+                DiscreteSensor(sKey & MODULE_SWITCH & idx + 1, sArray(idx), dTime)
             Next
 
             ' The binary string lists output 8 first, so it is reversed: "00000001" means only
@@ -1074,7 +1073,7 @@ localerror:
             Next
 
             For idx = 0 To 7
-                DiscreteSensor(sKey & "4" & idx + 1, sArray(idx), dTime)
+                DiscreteSensor(sKey & MODULE_RELAY & idx + 1, sArray(idx), dTime)
             Next
 
         End If
@@ -1107,8 +1106,8 @@ LocalError:
                 idx1 = InStr(idx, sData, "Invert")
                 If idx1 > 0 Then
                     bReverse = InStr(Mid(sData, idx, idx1 - idx), "checked") > 0
-                    If SensorDictionary.ContainsKey(sKey & "3" & iChannel) Then
-                        SensorDictionary.Item(sKey & "3" & iChannel).ReversePolarity = bReverse
+                    If SensorDictionary.ContainsKey(sKey & MODULE_SWITCH & iChannel) Then
+                        SensorDictionary.Item(sKey & MODULE_SWITCH & iChannel).ReversePolarity = bReverse
                     End If
                 Else
                     Exit Do
@@ -1120,7 +1119,7 @@ LocalError:
 
     ''' <summary>
     ''' The text after "U" is kept in sUpper and the text after "L" in sLower, both in
-    ''' Celsius as the board sends them. They become Calibration(11) and Calibration(10), converted
+    ''' Celsius as the board sends them. They become the UL Off and LL On channels, converted
     ''' to Fahrenheit when MetricTemp is off (25 becomes 77).
     ''' </summary>
     Private Sub TemperatureLimits(ByRef sHost As String, ByRef sData As String)
@@ -1180,19 +1179,19 @@ LocalError:
 
         Dim sKey As String = KeyFromIP(sHost)
         For iChannel = 0 To 7
-            If SensorDictionary.ContainsKey(sKey & "0" & iChannel + 1) Then
-                oSensor = SensorDictionary.Item(sKey & "0" & iChannel + 1)
+            If SensorDictionary.ContainsKey(sKey & MODULE_TEMPERATURE & iChannel + 1) Then
+                oSensor = SensorDictionary.Item(sKey & MODULE_TEMPERATURE & iChannel + 1)
                 ' A code of all zeros leaves the stored ROM unchanged.
                 If sInWebFormat(iChannel) <> "000000000000" Then
                     oSensor.ROM = sInWebFormat(iChannel)
                 End If
 
                 If MetricTemp Then
-                    oSensor.Calibration(10) = sLower(iChannel)
-                    oSensor.Calibration(11) = sUpper(iChannel)
+                    oSensor.Calibration(CHANNEL_LL_ON) = sLower(iChannel)
+                    oSensor.Calibration(CHANNEL_UL_OFF) = sUpper(iChannel)
                 Else
-                    oSensor.Calibration(10) = Math.Round(sLower(iChannel) * 1.8 + 32, 1)
-                    oSensor.Calibration(11) = Math.Round(sUpper(iChannel) * 1.8 + 32, 1)
+                    oSensor.Calibration(CHANNEL_LL_ON) = Math.Round(sLower(iChannel) * 1.8 + 32, 1)
+                    oSensor.Calibration(CHANNEL_UL_OFF) = Math.Round(sUpper(iChannel) * 1.8 + 32, 1)
                 End If
                 oSensor = Nothing
             End If
@@ -1200,7 +1199,7 @@ LocalError:
     End Sub
 
     ''' <summary>
-    ''' Field 0000W is stored as Calibration(10) and 0001W as Calibration(11), the same fields
+    ''' Field 0000W is stored as the LL On channel and 0001W as UL Off, the same fields
     ''' SetHumidityLimit posts. The +7 skips `value="`.
     ''' </summary>
     Private Sub HumidityLimits(ByRef sHost As String, ByRef sData As String)
@@ -1232,8 +1231,8 @@ LocalError:
         Dim sKey As String = KeyFromIP(sHost)
         If SensorDictionary.ContainsKey(sKey & "11") Then
             With SensorDictionary.Item(sKey & "11")
-                .Calibration(10) = MakeNumber(sHs1)
-                .Calibration(11) = MakeNumber(sHumidity)
+                .Calibration(CHANNEL_LL_ON) = MakeNumber(sHs1)
+                .Calibration(CHANNEL_UL_OFF) = MakeNumber(sHumidity)
             End With
         End If
     End Sub
@@ -1261,10 +1260,10 @@ LocalError:
             If idx1 = 0 Then Exit Do
             s = Mid(sData, idx1 + 3, 7)
             sLow = MakeNumber(s)
-            If SensorDictionary.ContainsKey(sKey & "2" & iChannel) Then
-                With SensorDictionary.Item(sKey & "2" & iChannel)
-                    .Calibration(10) = (Math.Round(MakeNumber(sLow) / 102.4, 2))
-                    .Calibration(11) = (Math.Round(MakeNumber(sHigh) / 102.4, 2))
+            If SensorDictionary.ContainsKey(sKey & MODULE_ANALOG & iChannel) Then
+                With SensorDictionary.Item(sKey & MODULE_ANALOG & iChannel)
+                    .Calibration(CHANNEL_LL_ON) = (Math.Round(MakeNumber(sLow) / 102.4, 2))
+                    .Calibration(CHANNEL_UL_OFF) = (Math.Round(MakeNumber(sHigh) / 102.4, 2))
                 End With
             End If
             iChannel += 1
@@ -1336,12 +1335,12 @@ LocalError:
 
         sKey = KeyFromIP(sHost)
         Dim sKey1 As String = iChannel + 1
-        If SensorDictionary.ContainsKey(sKey & "4" & sKey1) Then
-            With SensorDictionary.Item(sKey & "4" & sKey1)
+        If SensorDictionary.ContainsKey(sKey & MODULE_RELAY & sKey1) Then
+            With SensorDictionary.Item(sKey & MODULE_RELAY & sKey1)
                 ' The 0008W and 0009W texts are the same fields SetOutputLogic posts as its on and
                 ' off expressions.
-                .Calibration(10) = sOnLogic
-                .Calibration(11) = sOffLogic
+                .Calibration(CHANNEL_LL_ON) = sOnLogic
+                .Calibration(CHANNEL_UL_OFF) = sOffLogic
                 .Delay = sDelay
                 .Email = sEmail
                 .EmailEnable = bValue(3)
@@ -1475,7 +1474,7 @@ LocalError:
                     End If
                     ' The decimal point is replaced with gDecimalCharacter before the value is
                     ' passed to TemperatureSensor.
-                    TemperatureSensor(sKey & "0" & idx + 1, Replace(sItem, ".", gDecimalCharacter), dTime)
+                    TemperatureSensor(sKey & MODULE_TEMPERATURE & idx + 1, Replace(sItem, ".", gDecimalCharacter), dTime)
                 Next
 
                 HumiditySensor(sKey & "11", MakeNumber(Mid(sHumidity, 3)), dTime)
@@ -1483,19 +1482,19 @@ LocalError:
                 sArray = Split(Mid(sAnalog, 5), "=")
                 ReDim Preserve sArray(2)
                 For idx = 0 To 2
-                    AnalogSensor(sKey & "2" & idx + 1, Replace(MakeNumber(sArray(idx)), ".", gDecimalCharacter), dTime)
+                    AnalogSensor(sKey & MODULE_ANALOG & idx + 1, Replace(MakeNumber(sArray(idx)), ".", gDecimalCharacter), dTime)
                 Next
 
                 sArray = Split(Mid(sDiscrete, 4), "=")
                 ReDim Preserve sArray(7)
                 For idx = 0 To 7
-                    DiscreteSensor(sKey & "3" & idx + 1, MakeNumber(sArray(idx)), dTime)
+                    DiscreteSensor(sKey & MODULE_SWITCH & idx + 1, MakeNumber(sArray(idx)), dTime)
                 Next
 
                 sArray = Split(Mid(sDiscreteOut, 6), "=")
                 ReDim Preserve sArray(7)
                 For idx = 0 To 7
-                    DiscreteSensor(sKey & "4" & idx + 1, MakeNumber(sArray(idx)), dTime)
+                    DiscreteSensor(sKey & MODULE_RELAY & idx + 1, MakeNumber(sArray(idx)), dTime)
                 Next
 
             End If
@@ -1521,7 +1520,7 @@ LocalError:
         Dim oSensor As Sensor
 
         For iChannel = 1 To 8
-            sChannel = Left(Address, 14) & "4" & iChannel
+            sChannel = Left(Address, 14) & MODULE_RELAY & iChannel
             SetOutputChannel(sChannel)
             If Not MetricTemp Then
                 sLowerLimit = Math.Round((sLower - 32) * (5 / 9), 1)
@@ -1550,7 +1549,7 @@ LocalError:
         Dim oSensor As Sensor
 
         For iChannel = 1 To 8
-            sChannel = Left(Address, 14) & "4" & iChannel
+            sChannel = Left(Address, 14) & MODULE_RELAY & iChannel
             SetOutputChannel(sChannel)
             If SensorDictionary.ContainsKey(Address) Then
                 oSensor = SensorDictionary.Item(Address)
@@ -1574,7 +1573,7 @@ LocalError:
         Dim oSensor As Sensor
 
         For iChannel = 1 To 8
-            sChannel = Left(Address, 14) & "4" & iChannel
+            sChannel = Left(Address, 14) & MODULE_RELAY & iChannel
             SetOutputChannel(sChannel)
 
             sLowerLimit = Math.Round(CDbl(MakeNumber(sLower)) * 102.4, 0)
@@ -1685,7 +1684,7 @@ LocalError:
         Dim sCommand As String
         Dim sChannel As String
         For iIPA = 1 To 1
-            sChannel = Left(Address, 14) & "4" & iIPA
+            sChannel = Left(Address, 14) & MODULE_RELAY & iIPA
             SetOutputChannel(sChannel)
             If SensorDictionary.ContainsKey(Address) Then
                 Dim oSensor As Sensor = SensorDictionary.Item(Address)
@@ -1730,7 +1729,7 @@ LocalError:
             ' empty setting splits to one empty field, which reads as not reversed.
             If HostDictionary.Item(sIP).isPLC Then
                 For k = 1 To 8
-                    sName = Left(KeyFromIP(sIP), 14) & "3" & k
+                    sName = Left(KeyFromIP(sIP), 14) & MODULE_SWITCH & k
                     sCal = hs.GetIniSetting(sName, "CAL", "", "xapmcsWebControl.ini")
                     sArray = Split(sCal, ";")
                     bReverse = Val(sArray(0)) > 0
@@ -1741,7 +1740,7 @@ LocalError:
         End If
 
         For k = 1 To 1
-            sAddress = Left(KeyFromIP(sIP), 14) & "4" & k
+            sAddress = Left(KeyFromIP(sIP), 14) & MODULE_RELAY & k
             SetOutputChannel(sAddress)
             SendCommand("http://" & sIP & "/op_parms.cgi?0004E=Edit")
         Next
@@ -1758,7 +1757,7 @@ LocalError:
         If HostDictionary.ContainsKey(sHost) Then
             If HostDictionary.Item(sHost).isPLC Then
                 For k = 1 To 8
-                    sName = Left(KeyFromIP(sHost), 14) & "4" & k
+                    sName = Left(KeyFromIP(sHost), 14) & MODULE_RELAY & k
                     sCal = hs.GetIniSetting(sName, "CAL", "", "xapmcsWebControl.ini")
                     sArray = Split(sCal, ";")
                     bReverse = Val(sArray(0)) > 0
@@ -1788,29 +1787,29 @@ LocalError:
         For Each kvpHost As KeyValuePair(Of String, Sensor) In HostDictionary
             Dim sKey As String = KeyFromIP(kvpHost.Key)
             For iChannel As Short = 1 To 8
-                Dim sSensorAddress As String = sKey & "4" & iChannel
+                Dim sSensorAddress As String = sKey & MODULE_RELAY & iChannel
                 SetOutputChannel(sSensorAddress)
                 For iSensor As Short = 1 To 8
-                    Dim OneWireAddress As String = sKey & "0" & iSensor
+                    Dim OneWireAddress As String = sKey & MODULE_TEMPERATURE & iSensor
                     If SensorDictionary.ContainsKey(OneWireAddress) Then
                         Dim oSensor As Sensor = SensorDictionary.Item(OneWireAddress)
-                        SetTemperatureLimit(OneWireAddress, oSensor.Calibration(10), oSensor.Calibration(11), oSensor.ROM)
+                        SetTemperatureLimit(OneWireAddress, oSensor.Calibration(CHANNEL_LL_ON), oSensor.Calibration(CHANNEL_UL_OFF), oSensor.ROM)
                         oSensor = Nothing
                     End If
                 Next
                 For iSensor As Short = 1 To 1
-                    Dim OneWireAddress As String = sKey & "1" & iSensor
+                    Dim OneWireAddress As String = sKey & MODULE_HUMIDITY & iSensor
                     If SensorDictionary.ContainsKey(OneWireAddress) Then
                         Dim oSensor As Sensor = SensorDictionary.Item(OneWireAddress)
-                        SetHumidityLimit(OneWireAddress, oSensor.Calibration(10), oSensor.Calibration(11))
+                        SetHumidityLimit(OneWireAddress, oSensor.Calibration(CHANNEL_LL_ON), oSensor.Calibration(CHANNEL_UL_OFF))
                         oSensor = Nothing
                     End If
                 Next
                 For iSensor As Short = 1 To 3
-                    Dim OneWireAddress As String = sKey & "2" & iSensor
+                    Dim OneWireAddress As String = sKey & MODULE_ANALOG & iSensor
                     If SensorDictionary.ContainsKey(OneWireAddress) Then
                         Dim oSensor As Sensor = SensorDictionary.Item(OneWireAddress)
-                        SetAnalogLimit(OneWireAddress, oSensor.Calibration(10), oSensor.Calibration(11))
+                        SetAnalogLimit(OneWireAddress, oSensor.Calibration(CHANNEL_LL_ON), oSensor.Calibration(CHANNEL_UL_OFF))
                         oSensor = Nothing
                     End If
                 Next

@@ -420,7 +420,7 @@ err_:
             bAccept = oSensor.Accept(0)
             sPart(1) = LCase(oSensor.SerialNumber)
 
-            For i = 0 To 16         'More loops than possible functions
+            For i = 0 To CHANNEL_LAST         'More loops than possible functions
                 If DebugLog Then hsWritelog("xapmcsWebControlDebug", "BSC Query " & SensorPair.Key & "(" & i & ") Type=" & oSensor.FunctionType(i) & ", SerialNum=" & oSensor.SerialNumber & ", name=" & oSensor.Name)
                 k = oSensor.FunctionType(i)
 
@@ -613,7 +613,7 @@ err_:
         For Each SensorPair In SensorDictionary
             oSensor = SensorPair.Value
             sPart(1) = LCase(oSensor.SerialNumber)
-            For iChannel = 0 To 16              'More loops than possible functions
+            For iChannel = 0 To CHANNEL_LAST              'More loops than possible functions
                 If DebugLog Then hsWritelog("xapmcsWebControlDebug", "BSCCmd Search " & SensorPair.Key & ", FunctionType(" & iChannel & ")=" & oSensor.FunctionType(iChannel) & ", Index=" & oSensor.Index(iChannel))
 
                 If oSensor.FunctionType(iChannel) < 0 Then Continue For
@@ -640,48 +640,48 @@ err_:
                             CommPort.Relay(oSensor.SerialNumber, bToggle)
                         Else
                             Select Case iChannel
-                                Case 0
+                                Case CHANNEL_VALUE
                                     If oSensor.FunctionType(0) = DeviceType.Setpoint Then
                                         oSensor.Value(0) = sText
                                         ' No calibration for SetPoint
-                                        oSensor.Value(7) = sText
+                                        oSensor.Value(CHANNEL_BIAS) = sText
                                         If ThermostatDictionary.ContainsKey(SensorPair.Key) = True Then
                                             ThermostatDictionary.Item(SensorPair.Key).SetpointChange(sText)
                                         End If
                                     End If
-                                Case 7
-                                    oSensor.Calibration(7) = sText
-                                Case 8
-                                    oSensor.Calibration(8) = sText
-                                Case 9
-                                    oSensor.Calibration(9) = sText
-                                Case 10
+                                Case CHANNEL_BIAS
+                                    oSensor.Calibration(CHANNEL_BIAS) = sText
+                                Case CHANNEL_FILTER
+                                    oSensor.Calibration(CHANNEL_FILTER) = sText
+                                Case CHANNEL_RATE_FILTER
+                                    oSensor.Calibration(CHANNEL_RATE_FILTER) = sText
+                                Case CHANNEL_LL_ON
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then CommPort.SetOutputChannel(oSensor.SerialNumber)
-                                    oSensor.Calibration(10) = sText
+                                    oSensor.Calibration(CHANNEL_LL_ON) = sText
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then
-                                        CommPort.SetOutputLogic(oSensor.SerialNumber, sText, oSensor.Calibration(11))
+                                        CommPort.SetOutputLogic(oSensor.SerialNumber, sText, oSensor.Calibration(CHANNEL_UL_OFF))
                                     ElseIf oSensor.FunctionType(0) = DeviceType.Temperature Then
-                                        CommPort.SetTemperatureLimit(oSensor.SerialNumber, sText, oSensor.Calibration(11), oSensor.ROM)
+                                        CommPort.SetTemperatureLimit(oSensor.SerialNumber, sText, oSensor.Calibration(CHANNEL_UL_OFF), oSensor.ROM)
                                     ElseIf oSensor.FunctionType(0) = DeviceType.Humidity Then
-                                        CommPort.SetHumidityLimit(oSensor.SerialNumber, sText, oSensor.Calibration(11))
+                                        CommPort.SetHumidityLimit(oSensor.SerialNumber, sText, oSensor.Calibration(CHANNEL_UL_OFF))
                                     ElseIf oSensor.FunctionType(0) = DeviceType.Analog Then
-                                        CommPort.SetAnalogLimit(oSensor.SerialNumber, sText, oSensor.Calibration(11))
+                                        CommPort.SetAnalogLimit(oSensor.SerialNumber, sText, oSensor.Calibration(CHANNEL_UL_OFF))
                                     End If
-                                Case 11
+                                Case CHANNEL_UL_OFF
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then CommPort.SetOutputChannel(oSensor.SerialNumber)
-                                    oSensor.Calibration(11) = sText
+                                    oSensor.Calibration(CHANNEL_UL_OFF) = sText
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then
-                                        CommPort.SetOutputLogic(oSensor.SerialNumber, oSensor.Calibration(10), sText)
+                                        CommPort.SetOutputLogic(oSensor.SerialNumber, oSensor.Calibration(CHANNEL_LL_ON), sText)
                                     ElseIf oSensor.FunctionType(0) = DeviceType.Temperature Then
-                                        CommPort.SetTemperatureLimit(oSensor.SerialNumber, oSensor.Calibration(10), sText, oSensor.ROM)
+                                        CommPort.SetTemperatureLimit(oSensor.SerialNumber, oSensor.Calibration(CHANNEL_LL_ON), sText, oSensor.ROM)
                                     ElseIf oSensor.FunctionType(0) = DeviceType.Humidity Then
-                                        CommPort.SetHumidityLimit(oSensor.SerialNumber, oSensor.Calibration(10), sText)
+                                        CommPort.SetHumidityLimit(oSensor.SerialNumber, oSensor.Calibration(CHANNEL_LL_ON), sText)
                                     ElseIf oSensor.FunctionType(0) = DeviceType.Analog Then
-                                        CommPort.SetAnalogLimit(oSensor.SerialNumber, oSensor.Calibration(10), sText)
+                                        CommPort.SetAnalogLimit(oSensor.SerialNumber, oSensor.Calibration(CHANNEL_LL_ON), sText)
                                     End If
-                                Case 4, 5
+                                Case CHANNEL_SWITCH_LL, CHANNEL_SWITCH_UL
                                     oSensor.Calibration(iChannel) = sText
-                                Case 12
+                                Case CHANNEL_INVERT
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then CommPort.SetOutputChannel(oSensor.SerialNumber)
                                     oSensor.ReversePolarity = bToggle
                                     If oSensor.FunctionType(0) = DeviceType.Relay Then
@@ -699,21 +699,21 @@ err_:
                                         Next
                                         CommPort.SetInputPolarity(oSensor.SerialNumber, aRelay)
                                     End If
-                                Case 13
+                                Case CHANNEL_DELAY
                                     CommPort.SetOutputChannel(oSensor.SerialNumber)
                                     oSensor.Delay = sText
                                     CommPort.SetOutputPolarity(oSensor.SerialNumber, oSensor.ReversePolarity, oSensor.Delay, oSensor.EmailEnable, oSensor.Email)
 
-                                Case 14
+                                Case CHANNEL_EMAIL_ENABLE
                                     CommPort.SetOutputChannel(oSensor.SerialNumber)
                                     oSensor.EmailEnable = bToggle
                                     CommPort.SetOutputPolarity(oSensor.SerialNumber, oSensor.ReversePolarity, oSensor.Delay, oSensor.EmailEnable, oSensor.Email)
 
-                                Case 15
+                                Case CHANNEL_EMAIL
                                     CommPort.SetOutputChannel(oSensor.SerialNumber)
                                     oSensor.Email = sText
                                     CommPort.SetOutputPolarity(oSensor.SerialNumber, oSensor.ReversePolarity, oSensor.Delay, oSensor.EmailEnable, oSensor.Email)
-                                Case 2
+                                Case CHANNEL_DELTA
                                     oSensor.Delta = sText
                             End Select
                         End If
@@ -833,7 +833,7 @@ err_:
 
         sB.Add("<table><td><img alt='")
         Select Case sensorType
-            Case DeviceType.Temperature, 27
+            Case DeviceType.Temperature, jDewPoint
                 bIcon = False
                 sB.Add("Temperature'")
                 sB.Add(" src='/images/")
