@@ -163,8 +163,8 @@ Module Common
     Public Const jIndex As Short = 13
     Public Const jDistance As Short = 14
     ''' <summary>
-    ''' Entries 15–18 of DeviceTypeName (jUser0..jUser3) are overwritten by user0label..user3label
-    ''' in SetIniValue through literal indices. Renumbering these constants would break that link.
+    ''' Entries jUser0..jUser3 of DeviceTypeName are overwritten by user0label..user3label in
+    ''' SetIniValue.
     ''' </summary>
     Public Const jUser0 As Short = 15
     Public Const jUser1 As Short = 16
@@ -208,7 +208,7 @@ Module Common
 
     ''' <summary>
     ''' This value equals the highest j constant, not one past it. SetSignificantDigits sizes its
-    ''' default table with it, and tmpDeviceTypeName in InitHW is sized to the same 53 by a literal.
+    ''' default table with it, and InitHW its tmpDeviceTypeName.
     ''' </summary>
     Public Const jNextDeviceType As Short = 53
     'increment jNextDeviceType when a new device is added
@@ -350,9 +350,9 @@ Module Common
 
 20:     gHS = Nothing
 
-60:     Dim tmpDeviceTypeName(53) As String
-        ' The bound of 53 equals jStage2 and jNextDeviceType. A new j constant needs this bound
-        ' raised, or its assignment fails and the error handler skips the rest of InitHW.
+60:     Dim tmpDeviceTypeName(jNextDeviceType) As String
+        ' The bound equals jStage2. A new j constant needs jNextDeviceType raised, or its
+        ' assignment fails and the error handler skips the rest of InitHW.
         tmpDeviceTypeName(jTemperature) = "Temperature"
         tmpDeviceTypeName(jWindDirection) = "Wind Direction"
         tmpDeviceTypeName(jWindSpeed) = "Wind Speed"
@@ -415,8 +415,8 @@ Module Common
         DeviceTypeName = tmpDeviceTypeName
 70:     ReDim Significant_Digits(UBound(DeviceTypeName))
 
-80:     Dim arrgSensorTypeSuffix(51) As String
-        ' The bound of 51 stops at jDelta, so jStage1 and jStage2 have no suffix. Several types
+80:     Dim arrgSensorTypeSuffix(jDelta) As String
+        ' The bound stops at jDelta, so jStage1 and jStage2 have no suffix. Several types
         ' share "" and the four user types share "U". TypeLookup returns the first match, so "U"
         ' always resolves to jUser0.
         arrgSensorTypeSuffix(jTemperature) = ""
@@ -694,7 +694,7 @@ L1:
     ''' Reloads one setting from the WEBCONTROL section of xapmcsWebControl.ini. The key is matched
     ''' after LCase, so any casing works. Keys with no Case, such as "tbd" and "logolink", do
     ''' nothing. String values have every double quote removed. The user label cases also replace
-    ''' DeviceTypeName(15..18), so an empty label blanks that type name. After that, TypeLookupName
+    ''' DeviceTypeName(jUser0..jUser3), so an empty label blanks that type name. After that, TypeLookupName
     ''' no longer matches the built-in "User1".."User4".
     ''' </summary>
     Public Sub SetIniValue(ByRef sKey As String, ByRef sValue As String)
@@ -779,16 +779,16 @@ L1:
 1690:           nUser2Calibration = ToSingle(hs.GetIniSetting("WEBCONTROL", "user2calibration", "1", "xapmcsWebControl.ini"), 1)
 1700:       Case "user0label"
 1710:           gUser0Label = Replace(hs.GetIniSetting("WEBCONTROL", "user0label", "", "xapmcsWebControl.ini"), """", "")
-1720:           DeviceTypeName(15) = gUser0Label
+1720:           DeviceTypeName(jUser0) = gUser0Label
 1730:       Case "user1label"
 1740:           gUser1Label = Replace(hs.GetIniSetting("WEBCONTROL", "user1label", "", "xapmcsWebControl.ini"), """", "")
-1750:           DeviceTypeName(16) = gUser1Label
+1750:           DeviceTypeName(jUser1) = gUser1Label
 1760:       Case "user2label"
 1770:           gUser2Label = Replace(hs.GetIniSetting("WEBCONTROL", "user2label", "", "xapmcsWebControl.ini"), """", "")
-1780:           DeviceTypeName(17) = gUser2Label
+1780:           DeviceTypeName(jUser2) = gUser2Label
 1790:       Case "user3label"
 1800:           gUser3Label = Replace(hs.GetIniSetting("WEBCONTROL", "user3label", "", "xapmcsWebControl.ini"), """", "")
-1810:           DeviceTypeName(18) = gUser3Label
+1810:           DeviceTypeName(jUser3) = gUser3Label
 1820:       Case "user0units"
 1830:           gUser0Units = Replace(hs.GetIniSetting("WEBCONTROL", "user0units", "", "xapmcsWebControl.ini"), """", "")
 1840:       Case "user1units"
@@ -817,7 +817,7 @@ L1:
                         End If
                         ' Thermostat keys are KeyFromIP plus "5" plus 1..4. For a host key K that
                         ' gives "K51".."K54", the same keys InitThermostat builds.
-                        sIndex = CommPort.KeyFromIP(tmpString) & "5"
+                        sIndex = CommPort.KeyFromIP(tmpString) & MODULE_SETPOINT
 150:                    For j = 0 To 3
                             sIndex2 = sIndex & CStr(j + 1)
                             If Not ThermostatDictionary.ContainsKey(sIndex2) Then
@@ -1103,7 +1103,7 @@ L0:
 
         SyncLock HostDictionary
             For Each De In HostDictionary
-                sThermString = CommPort.KeyFromIP(De.Key) & "5"
+                sThermString = CommPort.KeyFromIP(De.Key) & MODULE_SETPOINT
 150:            For tIndex = 0 To 3
                     sKey = sThermString & CStr(tIndex + 1)
                     If Not ThermostatDictionary.ContainsKey(sKey) Then

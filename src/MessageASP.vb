@@ -229,7 +229,7 @@ EH:
         ' Only the last 25000 characters are kept, so the oldest text is dropped and the first
         ' line may be cut partway. Each entry starts with CRLF, so entries stay on separate lines
         ' after the <br> conversion in CommWindow.
-        gEchoText = Right(gEchoText & vbCrLf & VB6.Format(dTime, "dd hh:mm:ss") & " |  " & sText, 25000)
+        gEchoText = Right(gEchoText & vbCrLf & VB6.Format(dTime, "dd hh:mm:ss") & " |  " & sText, EchoBufferSize)
 EX:
         Exit Sub
 EH:

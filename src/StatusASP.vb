@@ -136,34 +136,34 @@ L3:
 780:            ch = Mid(key, 15, 1)
 790:            For i = 0 To 3
 800:                Index += 1
-801:                If (p.FunctionType(i) >= 0 And p.FunctionType(i) <> 28) _
-                        And Not ((ch = "3" Or ch = "4") And i > 1) Then
+801:                If (p.FunctionType(i) >= 0 And p.FunctionType(i) <> jText) _
+                        And Not ((ch = MODULE_SWITCH Or ch = MODULE_RELAY) And i > 1) Then
 810:                    oRowX = oRS.NewRow
 852:                    If i = 2 Then
-                            oRowX.Item("Bias") = p.Calibration(16)
+                            oRowX.Item("Bias") = p.Calibration(CHANNEL_DELTA_SENSOR)
 952:                    Else
-954:                        oRowX.Item("Bias") = p.Calibration(7)
+954:                        oRowX.Item("Bias") = p.Calibration(CHANNEL_BIAS)
 955:                    End If
 853:                    If i = 0 Then
-957:                        oRowX.Item("Avg") = p.Calibration(8)
+957:                        oRowX.Item("Avg") = p.Calibration(CHANNEL_FILTER)
 858:                    ElseIf i = 1 Then
-959:                        oRowX.Item("Avg") = p.Calibration(9)
+959:                        oRowX.Item("Avg") = p.Calibration(CHANNEL_RATE_FILTER)
                         Else
                             oRowX.Item("Avg") = ""
                         End If
 854:                    If i = 0 Then
-860:                        oRowX.Item("OnAt") = p.Calibration(10)
-861:                        oRowX.Item("OffAt") = p.Calibration(11)
+860:                        oRowX.Item("OnAt") = p.Calibration(CHANNEL_LL_ON)
+861:                        oRowX.Item("OffAt") = p.Calibration(CHANNEL_UL_OFF)
                         ElseIf i = 3 Then
-                            oRowX.Item("OnAt") = p.Calibration(4)
-                            oRowX.Item("OffAt") = p.Calibration(5)
+                            oRowX.Item("OnAt") = p.Calibration(CHANNEL_SWITCH_LL)
+                            oRowX.Item("OffAt") = p.Calibration(CHANNEL_SWITCH_UL)
                         Else
                             oRowX.Item("OnAt") = ""
                             oRowX.Item("OffAt") = ""
                         End If
-920:                    If i > 0 Or (p.FunctionType(i) <> 0 And _
-                            p.FunctionType(i) <> 6 And _
-                            p.FunctionType(i) <> 20) Then
+920:                    If i > 0 Or (p.FunctionType(i) <> jTemperature And _
+                            p.FunctionType(i) <> jHumidity And _
+                            p.FunctionType(i) <> jVoltage) Then
                             oRowX.Item("Serial") = key & "." & i
                         Else
                             oRowX.Item("Serial") = key
@@ -401,7 +401,7 @@ L3:
 
                 'WRITE OUT CHANGED SENSOR VALUES TO THE BROWSER
                 sValue = oSortedRow.Item("Value").ToString
-                If iType = 12 Then
+                If iType = jRelay Then
                     sValue = sValue & "<br><input type='button' onClick='ClearSubmit(this)' name='" _
                          & key & "' value='ON'>&nbsp;<input type='button' onClick='ClearSubmit(this)' name='" _
                          & key & "' value='OFF'>"
@@ -435,8 +435,8 @@ L3:
 1800:           Else
 1810:               sChecked = ""
 1820:           End If
-                If iType = 11 Then
-                    If ch = "3" Then
+                If iType = jSwitch Then
+                    If ch = MODULE_SWITCH Then
 1830:                   fsg.Add(hs.FormatCell( _
                         "<input type='checkbox' value='1' " & _
                         sChecked & "name='Reverse" & key & "'>" & _
@@ -452,7 +452,7 @@ L3:
                     ElseIf i = 3 Then
 1843:                   fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Center"))
 1779:                   fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
-                        If ch = "5" Then
+                        If ch = MODULE_SETPOINT Then
 1377:                      fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
 1372:                      fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
                         Else
@@ -466,17 +466,17 @@ L3:
                             sClass, "1", "Center"))
                         End If
                     End If
-                ElseIf iType = 13 Then
+                ElseIf iType = jIndex Then
                     fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
                     fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
                     fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
                     fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
-                ElseIf iType = 51 Then
+                ElseIf iType = jDelta Then
 2843:               fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Center"))
 2779:               fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
 2377:               fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
 2372:               fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
-                ElseIf iType = 12 Then
+                ElseIf iType = jRelay Then
 1778:               fsg.Add(hs.FormatCell( _
                     "Invert<br><input type='checkbox' value='1' " & _
                     sChecked & "name='Reverse" & key & "'>", _
@@ -490,14 +490,14 @@ L3:
 1796:               fsg.Add(hs.FormatCell( _
                     "Off Logic<br><input type='text' size='3' name='OffAt" & key & "' value='" & _
                     HtmlAttribute(oSortedRow.Item("OffAt").ToString) & "'>", "tablecellsecurity", "1", "Center"))
-                ElseIf iType = 50 Or iType = 52 Or iType = 53 Then
+                ElseIf iType = jSetpoint Or iType = jStage1 Or iType = jStage2 Then
 1849:               fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Center"))
 1979:               fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
 1977:               fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
 1972:               fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Left"))
                 ElseIf i = 1 Then
 1775:               fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Center"))
-                    If ch = "3" Or Mid(sTemp, 15, 1) = "4" Then
+                    If ch = MODULE_SWITCH Or Mid(sTemp, 15, 1) = MODULE_RELAY Then
 1799:                   fsg.Add(hs.FormatCell("&nbsp;", sClass, "1", "Center"))
                     Else
 1795:                   fsg.Add(hs.FormatCell( _
@@ -539,12 +539,12 @@ L3:
                     HtmlAttribute(oSortedRow.Item("OffAt").ToString) & "'>", sClass, "1", "Center"))
                 End If
 
-                If iType = 0 Then
+                If iType = jTemperature Then
 1660:               fsg.Add(hs.FormatCell( _
                     "<input type='text' name='ROM" & key & "' value='" & _
                     HtmlAttribute(oSortedRow.Item("ROM").ToString) & "' size='12'>", _
                     "tablecellsecurity", "1", "Center"))
-                ElseIf iType = 50 Then
+                ElseIf iType = jSetpoint Then
                     If ThermostatDictionary.ContainsKey(sTemp) Then
 1663:                   fsg.Add(hs.FormatCell( _
                         "Setpt:&nbsp;" & ThermostatDictionary.Item(sTemp).SetpointPulldown( _
@@ -553,7 +553,7 @@ L3:
 1673:                   fsg.Add(hs.FormatCell( _
                         "&nbsp;", sClass, "1", "Center"))
                     End If
-                ElseIf iType = 12 Then
+                ElseIf iType = jRelay Then
 1781:               If CBool(oSortedRow.Item("EmailEnable")) Then
 1091:                   sChecked = " checked"
 1801:               Else
@@ -564,7 +564,7 @@ L3:
                     "><textarea name='Email" & key & "' cols='8' rows='3'>" & _
                     HtmlAttribute(oSortedRow.Item("Email").ToString) & "</textarea>", _
                         "tablecellsecurity", "1", "Center"))
-                ElseIf iType = 51 Then
+                ElseIf iType = jDelta Then
 2971:               fsg.Add(hs.FormatCell( _
                     "ID xxxx&nbsp;<input type='text' name='Bias" & key & "' value='" & _
                     HtmlAttribute(oSortedRow.Item("Bias").ToString) & "' size='2'>", _
@@ -962,7 +962,7 @@ L1:
         'for each device address, list the thermostats
         'with their setpoint, sensor inputs and outputs
 150:        For Each kvp As KeyValuePair(Of String, Sensor) In HostDictionary
-155:            sThermostat = CommPort.KeyFromIP(kvp.Key) & "5"
+155:            sThermostat = CommPort.KeyFromIP(kvp.Key) & MODULE_SETPOINT
 
 160:            For i = 0 To 3
 161:                sKey = sThermostat & CStr(i + 1)
@@ -1906,12 +1906,12 @@ L1:
                         If sSerial <> sRowSerial Then
                             If SensorDictionary.ContainsKey(sSerial) Then
                                 p = SensorDictionary.Item(sSerial)
-                                p.Value(7) = Bias(0)
-                                p.Value(8) = Avg(0)
-                                p.Value(9) = Avg(1)
-                                p.Value(4) = ONAT(3)
-                                p.Value(5) = OFFAT(3)
-                                p.Value(16) = Bias(2)
+                                p.Value(CHANNEL_BIAS) = Bias(0)
+                                p.Value(CHANNEL_FILTER) = Avg(0)
+                                p.Value(CHANNEL_RATE_FILTER) = Avg(1)
+                                p.Value(CHANNEL_SWITCH_LL) = ONAT(3)
+                                p.Value(CHANNEL_SWITCH_UL) = OFFAT(3)
+                                p.Value(CHANNEL_DELTA_SENSOR) = Bias(2)
                                 p = Nothing
                             End If
 
@@ -1970,8 +1970,8 @@ L1:
                                 p.Name = sName
                                 p = Nothing
                             End If
-                            If iType = 11 Then
-                                If Mid(sRowSerial, 15, 1) = "3" Then
+                            If iType = jSwitch Then
+                                If Mid(sRowSerial, 15, 1) = MODULE_SWITCH Then
                                     sReverse = oRequest.Form("Reverse" & sKey)
                                     values(CInt(Val(Mid(sRowSerial, 16, 1)) - 1)) = sReverse
                                     Bias(0) = StringTo01(sReverse)
@@ -1980,11 +1980,11 @@ L1:
                                     End If
                                 End If
                             End If
-                            If iType = 50 Then
+                            If iType = jSetpoint Then
                                 If Bias(j) <> oSortedRow.Item("Bias") Then
                                     If SensorDictionary.ContainsKey(sRowSerial) Then
                                         SensorDictionary.Item(sRowSerial).Value(0) = Bias(j)
-                                        SensorDictionary.Item(sRowSerial).Value(7) = Bias(j)
+                                        SensorDictionary.Item(sRowSerial).Value(CHANNEL_BIAS) = Bias(j)
                                         ThermostatDictionary.Item(sRowSerial).SetpointChange(Bias(j))
                                     End If
                                 End If
@@ -2006,37 +2006,37 @@ L1:
                                     bLimitChange = True
                                 End If
                             End If
-                            If (bRomChange Or bLimitChange) And j = 0 And iType = 0 Then
+                            If (bRomChange Or bLimitChange) And j = 0 And iType = jTemperature Then
                                 If SensorDictionary.ContainsKey(sRowSerial) Then
                                     p = SensorDictionary.Item(sRowSerial)
-                                    p.Value(10) = sOnAt
-                                    p.Value(11) = sOffAt
+                                    p.Value(CHANNEL_LL_ON) = sOnAt
+                                    p.Value(CHANNEL_UL_OFF) = sOffAt
                                     p.ROM = ROM(j)
                                     p = Nothing
                                 End If
                                 CommPort.SetTemperatureLimit(sRowSerial, sOnAt, sOffAt, ROM(j))
                             End If
-                            If bLimitChange And j = 0 And iType = 6 Then
+                            If bLimitChange And j = 0 And iType = jHumidity Then
                                 If SensorDictionary.ContainsKey(sRowSerial) Then
                                     p = SensorDictionary.Item(sRowSerial)
-                                    p.Value(10) = sOnAt
-                                    p.Value(11) = sOffAt
+                                    p.Value(CHANNEL_LL_ON) = sOnAt
+                                    p.Value(CHANNEL_UL_OFF) = sOffAt
                                     p.ROM = ROM(j)
                                     p = Nothing
                                 End If
                                 CommPort.SetHumidityLimit(sRowSerial, sOnAt, sOffAt)
                             End If
-                            If bLimitChange And j = 0 And iType = 20 Then
+                            If bLimitChange And j = 0 And iType = jVoltage Then
                                 If SensorDictionary.ContainsKey(sRowSerial) Then
                                     p = SensorDictionary.Item(sRowSerial)
-                                    p.Value(10) = sOnAt
-                                    p.Value(11) = sOffAt
+                                    p.Value(CHANNEL_LL_ON) = sOnAt
+                                    p.Value(CHANNEL_UL_OFF) = sOffAt
                                     p.ROM = ROM(j)
                                     p = Nothing
                                 End If
                                 CommPort.SetAnalogLimit(sRowSerial, sOnAt, sOffAt)
                             End If
-                            If iType = 12 Then
+                            If iType = jRelay Then
                                 sEmail = oRequest.Form("Email" & sKey)
                                 sEmailEnable = StringTo01(oRequest.Form("EmailEnable" & sKey))
                                 sDelay = oRequest.Form("Delay" & sKey)
@@ -2053,8 +2053,8 @@ L1:
                                         p.EmailEnable = sEmailEnable = "1"
                                         p.Delay = sDelay
                                         p.ReversePolarity = sReverse01 = "1"
-                                        p.Value(10) = sOnAt
-                                        p.Value(11) = sOffAt
+                                        p.Value(CHANNEL_LL_ON) = sOnAt
+                                        p.Value(CHANNEL_UL_OFF) = sOffAt
                                         p = Nothing
                                         CommPort.SetOutputChannel(sRowSerial)
                                     End If
@@ -2070,7 +2070,7 @@ L1:
 1150:               Next
 1160:               If bChange Then
                         For j = 0 To 7
-                            sInputSerial = Left(sSerial, 14) & "3" & CStr(j + 1)
+                            sInputSerial = Left(sSerial, 14) & MODULE_SWITCH & CStr(j + 1)
                             If SensorDictionary.ContainsKey(sInputSerial) Then
                                 p = SensorDictionary.Item(sInputSerial)
                                 p.ReversePolarity = values(j) = "1"
@@ -2081,12 +2081,12 @@ L1:
                     End If
 1290:               If SensorDictionary.ContainsKey(sSerial) Then
                         p = SensorDictionary.Item(sSerial)
-                        p.Value(7) = Bias(0)
-                        p.Value(8) = Avg(0)
-                        p.Value(9) = Avg(1)
-                        p.Value(4) = ONAT(3)
-                        p.Value(5) = OFFAT(3)
-                        p.Value(16) = Bias(2)
+                        p.Value(CHANNEL_BIAS) = Bias(0)
+                        p.Value(CHANNEL_FILTER) = Avg(0)
+                        p.Value(CHANNEL_RATE_FILTER) = Avg(1)
+                        p.Value(CHANNEL_SWITCH_LL) = ONAT(3)
+                        p.Value(CHANNEL_SWITCH_UL) = OFFAT(3)
+                        p.Value(CHANNEL_DELTA_SENSOR) = Bias(2)
                         p = Nothing
                     End If
                 End If
@@ -2094,7 +2094,7 @@ L1:
 
 1300:       SaveSensors()
             For Each kvp As KeyValuePair(Of String, Sensor) In HostDictionary
-                sThermostat = CommPort.KeyFromIP(kvp.Key) & "5"
+                sThermostat = CommPort.KeyFromIP(kvp.Key) & MODULE_SETPOINT
                 For iThermostat = 0 To 3
                     sThermostatKey = sThermostat & CStr(iThermostat + 1)
                     If Not ThermostatDictionary.ContainsKey(sThermostatKey) Then
@@ -2112,13 +2112,13 @@ L1:
 
                     s = CStr(Val(Right(oRequest.Form("Output1" & sThermostatKey), 1)))
                     If s > "0" And s < "9" Then
-                        sOutputSerial = Left(sThermostatKey, 14) & "4" & s
+                        sOutputSerial = Left(sThermostatKey, 14) & MODULE_RELAY & s
                         If SensorDictionary.ContainsKey(sOutputSerial) Then
                             p = SensorDictionary.Item(sOutputSerial)
-                            If p.Value(10) <> "&" & sSensorIn & "L" Or p.Value(11) <> "&" & sSensorIn & "U" Then
+                            If p.Value(CHANNEL_LL_ON) <> "&" & sSensorIn & "L" Or p.Value(CHANNEL_UL_OFF) <> "&" & sSensorIn & "U" Then
                                 CommPort.SetOutputChannel(sOutputSerial)
-                                p.Value(10) = "&" & sSensorIn & "L"
-                                p.Value(11) = "&" & sSensorIn & "U"
+                                p.Value(CHANNEL_LL_ON) = "&" & sSensorIn & "L"
+                                p.Value(CHANNEL_UL_OFF) = "&" & sSensorIn & "U"
                                 CommPort.SetOutputLogic(sOutputSerial, "&" & sSensorIn & "L", "&" & sSensorIn & "U")
                             End If
                         End If
@@ -2128,13 +2128,13 @@ L1:
 
                     s = CStr(Val(Right(oRequest.Form("Output2" & sThermostatKey), 1)))
                     If s > "0" And s < "9" Then
-                        sOutputSerial = Left(sThermostatKey, 14) & "4" & s
+                        sOutputSerial = Left(sThermostatKey, 14) & MODULE_RELAY & s
                         If SensorDictionary.ContainsKey(sOutputSerial) Then
                             p = SensorDictionary.Item(sOutputSerial)
-                            If p.Value(10) <> "&" & sSensorIn & "L" Or p.Value(11) <> "&" & sSensorIn & "U" Then
+                            If p.Value(CHANNEL_LL_ON) <> "&" & sSensorIn & "L" Or p.Value(CHANNEL_UL_OFF) <> "&" & sSensorIn & "U" Then
                                 CommPort.SetOutputChannel(sOutputSerial)
-                                p.Value(10) = "&" & sSensorIn & "L"
-                                p.Value(11) = "&" & sSensorIn & "U"
+                                p.Value(CHANNEL_LL_ON) = "&" & sSensorIn & "L"
+                                p.Value(CHANNEL_UL_OFF) = "&" & sSensorIn & "U"
                                 CommPort.SetOutputLogic(sOutputSerial, "&" & sSensorIn & "L", "&" & sSensorIn & "U")
                             End If
                         End If
@@ -2181,7 +2181,7 @@ L1:
 
 1750:                   If SensorDictionary.ContainsKey(sRowSerial) Then
 1770:                       j = CShort(oSortedRow.Item("Channel"))
-1780:                       If oSortedRow.Item("type") = 12S Then
+1780:                       If oSortedRow.Item("type") = jRelay Then
 1790:                           swon = UCase(sClientValue) = "ON"
 1800:                           CommPort.Relay(sRowSerial, swon)
 1870:                       End If
