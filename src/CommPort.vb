@@ -912,7 +912,7 @@ localerror:
         Dim idx1 As Integer
         Dim s As String
         Dim dTime As Date
-        Dim bElement As Boolean
+        Dim bCelsius As Boolean
         Dim sArray() As String
         Dim sMFR As String = ""
 
@@ -949,7 +949,7 @@ localerror:
         Dim sHumidity As String = ""
         Dim sDiscreteIn As String = ""
         Dim sDiscreteOut As String = ""
-        Dim sHS1 As String = ""
+        Dim sAnalog As String = ""
 
         idx = InStr(sData, "</table>")
         If idx > 0 Then
@@ -1014,7 +1014,7 @@ localerror:
                                             idx = idx + 5
                                             idx1 = InStr(idx, sData, "</p>")
                                             If idx1 > 0 Then
-                                                sHS1 = Trim(Mid(sData, idx, idx1 - idx))
+                                                sAnalog = Trim(Mid(sData, idx, idx1 - idx))
                                                 idx = InStr(idx1, sData, "Current Port State Binary")
                                                 If idx > 0 Then
                                                     idx = InStr(idx, sData, "<td>")
@@ -1044,15 +1044,15 @@ localerror:
             ' Temperatures are Celsius when the row mentions "Cent"; otherwise each is converted
             ' from Fahrenheit.
             idx = InStr(sTemperatures, "Cent")
-            bElement = idx > 0
+            bCelsius = idx > 0
             For idx = 0 To 7
-                If bElement Then s = sArray(idx) Else s = (Val(sArray(idx)) - 32) * (5 / 9)
+                If bCelsius Then s = sArray(idx) Else s = (Val(sArray(idx)) - 32) * (5 / 9)
                 TemperatureSensor(sKey & MODULE_TEMPERATURE & idx + 1, Replace(s, ".", gDecimalCharacter), dTime)
             Next
 
             HumiditySensor(sKey & "11", Val(sHumidity), dTime)
 
-            sArray = Split(sHS1, " &nbsp;")
+            sArray = Split(sAnalog, " &nbsp;")
             ReDim Preserve sArray(2)
             For idx = 0 To 2
                 AnalogSensor(sKey & MODULE_ANALOG & idx + 1, Replace(sArray(idx), ".", gDecimalCharacter), dTime)
@@ -1203,8 +1203,8 @@ LocalError:
     ''' SetHumidityLimit posts. The +7 skips `value="`.
     ''' </summary>
     Private Sub HumidityLimits(ByRef sHost As String, ByRef sData As String)
-        Dim sHumidity As String
-        Dim sHs1 As String
+        Dim sHigh As String
+        Dim sLow As String
         Dim idx As Integer
         Dim idx1 As Integer
 
@@ -1216,7 +1216,7 @@ LocalError:
         idx1 = idx1 + 7
         idx = InStr(idx1, sData, Chr(34))
         If idx = 0 Then Exit Sub
-        sHs1 = Mid(sData, idx1, idx - idx1)
+        sLow = Mid(sData, idx1, idx - idx1)
 
         idx = InStr(sData, "0001W")
         If idx = 0 Then Exit Sub
@@ -1226,13 +1226,13 @@ LocalError:
         idx1 = idx1 + 7
         idx = InStr(idx1, sData, Chr(34))
         If idx = 0 Then Exit Sub
-        sHumidity = Mid(sData, idx1, idx - idx1)
+        sHigh = Mid(sData, idx1, idx - idx1)
 
         Dim sKey As String = KeyFromIP(sHost)
         If SensorDictionary.ContainsKey(sKey & "11") Then
             With SensorDictionary.Item(sKey & "11")
-                .Calibration(CHANNEL_LL_ON) = MakeNumber(sHs1)
-                .Calibration(CHANNEL_UL_OFF) = MakeNumber(sHumidity)
+                .Calibration(CHANNEL_LL_ON) = MakeNumber(sLow)
+                .Calibration(CHANNEL_UL_OFF) = MakeNumber(sHigh)
             End With
         End If
     End Sub

@@ -115,16 +115,12 @@ err_:
 
     Public Sub ReadMessage(ByRef oXapMessage As XapMessage)
         On Error GoTo err_
-        Dim sRead As New FastString
-        Dim i As Short
         Dim iChannel As Short
-        Dim sUID, sName, sKey, sValue, sState, sText, sLevel As String
+        Dim sUID, sState As String
 
 
         With oXapMessage
             sUID = ""
-            sKey = ""
-            sValue = ""
 
             If .CompareClass("xAPBSC.query") Then
                 If .CompareTarget(Common.gXapSource) Then
@@ -153,7 +149,6 @@ err_:
             End If
         End With
 exit_:
-        sRead = Nothing
         Exit Sub
 err_:
         hsWritelog("xapmcsWebControl", "Readmessage")
@@ -562,7 +557,6 @@ err_:
         On Error GoTo err_
         Dim iChannel As Short
         Dim iCount, iUID As Integer
-        Dim sLevel2 As String
         Dim bMatch, bToggle As Boolean
         Dim sPart(2) As String
         Dim sPattern() As String
@@ -594,17 +588,9 @@ err_:
         Else
             Exit Sub
         End If
-        If IsNothing(sLevel) = True Then
-            sLevel2 = "0"
-        ElseIf sLevel = "Unknown" Then
-            sLevel2 = "0"
-        Else
-            sLevel2 = Val(sLevel)
-        End If
         ' search for associated serial number.
         If sUID <> "Unknown" Then
-            iCount = FromHex(sUID)
-            iUID = iCount
+            iUID = FromHex(sUID)
         Else
             iUID = -1
         End If
