@@ -694,8 +694,8 @@ L1:
     ''' Reloads one setting from the WEBCONTROL section of xapmcsWebControl.ini. The key is matched
     ''' after LCase, so any casing works. Keys with no Case, such as "tbd" and "logolink", do
     ''' nothing. String values have every double quote removed. The user label cases also replace
-    ''' DeviceTypeName(jUser0..jUser3), so an empty label blanks that type name. After that, TypeLookupName
-    ''' no longer matches the built-in "User1".."User4".
+    ''' DeviceTypeName(jUser0..jUser3), so an empty label blanks that type name. After that,
+    ''' TypeLookupName no longer matches the built-in "User1".."User4".
     ''' </summary>
     Public Sub SetIniValue(ByRef sKey As String, ByRef sValue As String)
         Dim tmpString, sIndex, sIndex2 As String
