@@ -72,15 +72,15 @@ Public Class BoardTests
     Public Sub Polling_SwitchesTheLimitSwitchAtItsNumericLimits()
         With SensorDictionary(XmlKey & "04")
             .IsOn(0) = False
-            .Calibration(4) = "70"
-            .Calibration(5) = "100"
+            .Calibration(CHANNEL_SWITCH_LL) = "70"
+            .Calibration(CHANNEL_SWITCH_UL) = "100"
             ProgramFixture.SetBoard(XmlHost, "ts4=21")
             Try
                 Poll(XmlHost)
                 Assert.True(.IsOn(0))
             Finally
-                .Calibration(4) = ""
-                .Calibration(5) = ""
+                .Calibration(CHANNEL_SWITCH_LL) = ""
+                .Calibration(CHANNEL_SWITCH_UL) = ""
             End Try
         End With
     End Sub
@@ -146,21 +146,21 @@ Public Class BoardTests
         ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0006W=1&000AW=1&000BW=mail+text&000CW=2.5&Submit=Submit")
         ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0008W=I1&0009W=I2&Submit2=Submit")
         oProgram.Page("\stat", "clientvalue=yes&ModuleQuery=Query")
-        Assert.Equal("41", SensorDictionary(HtmlKey & "03").Calibration(10))
-        Assert.Equal("104", SensorDictionary(HtmlKey & "03").Calibration(11))
+        Assert.Equal("41", SensorDictionary(HtmlKey & "03").Calibration(CHANNEL_LL_ON))
+        Assert.Equal("104", SensorDictionary(HtmlKey & "03").Calibration(CHANNEL_UL_OFF))
         Assert.Equal("280300000003", SensorDictionary(HtmlKey & "03").ROM)
-        Assert.Equal("1", SensorDictionary(HtmlKey & "21").Calibration(10))
-        Assert.Equal("8.99", SensorDictionary(HtmlKey & "21").Calibration(11))
+        Assert.Equal("1", SensorDictionary(HtmlKey & "21").Calibration(CHANNEL_LL_ON))
+        Assert.Equal("8.99", SensorDictionary(HtmlKey & "21").Calibration(CHANNEL_UL_OFF))
         Assert.True(SensorDictionary(HtmlKey & "33").ReversePolarity)
         With SensorDictionary(HtmlKey & "42")
             Assert.True(.ReversePolarity)
             Assert.True(.EmailEnable)
             Assert.Equal("mail text", .Email)
             Assert.Equal("2.5", .Delay)
-            Assert.Equal("I1", .Calibration(10))
-            Assert.Equal("I2", .Calibration(11))
+            Assert.Equal("I1", .Calibration(CHANNEL_LL_ON))
+            Assert.Equal("I2", .Calibration(CHANNEL_UL_OFF))
         End With
-        Assert.Equal("", SensorDictionary(HtmlKey & "43").Calibration(10))
+        Assert.Equal("", SensorDictionary(HtmlKey & "43").Calibration(CHANNEL_LL_ON))
     End Sub
 
     <Fact>
@@ -226,9 +226,9 @@ Public Class BoardTests
         Assert.Equal(sBefore, SensorDictionary(HtmlKey & "07").Value(0))
         ' A temperature settings page missing its last row stores no limit.
         Dim sPage As String = ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0001E=Edit")
-        sBefore = SensorDictionary(HtmlKey & "01").Calibration(11)
+        sBefore = SensorDictionary(HtmlKey & "01").Calibration(CHANNEL_UL_OFF)
         ParseWebControlData(HtmlHost, Replace(Replace(sPage, "U = 30.0", "U = 45.0"), "<td>T8</td><td>U", "<td>T8</td><td>"))
-        Assert.Equal(sBefore, SensorDictionary(HtmlKey & "01").Calibration(11))
+        Assert.Equal(sBefore, SensorDictionary(HtmlKey & "01").Calibration(CHANNEL_UL_OFF))
     End Sub
 
 End Class

@@ -96,7 +96,7 @@ Public Class PageTests
         With SensorDictionary(HtmlKey & "11")
             Assert.Equal("Cellar", .Name)
             Assert.True(.Accept(0))
-            Assert.Equal("0.5", .Calibration(7))
+            Assert.Equal("0.5", .Calibration(CHANNEL_BIAS))
         End With
         Dim sBoard As String = ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0002E=Edit")
         Assert.Contains("value=""25""", sBoard)

@@ -25,13 +25,13 @@ Public Class ThermostatTests
         oStages.Accept(3) = True
         Dim oThermostat As Thermostat = Start(3, 80, 1, 1)
         Try
-            Assert.True(ProgramFixture.WaitUntil(Function() oStages.IsOn(0)))
-            Assert.False(oStages.IsOn(1))
+            Assert.True(ProgramFixture.WaitUntil(Function() oStages.IsOn(STAGE_1)))
+            Assert.False(oStages.IsOn(STAGE_2))
             Assert.NotEqual("", oProgram.Wire.WaitFor("class=xAPBSC.event", "." & XmlKey & "53.Stage1" & vbLf, "State=ON"))
-            Assert.True(ProgramFixture.WaitUntil(Function() oStages.IsOn(1)))
+            Assert.True(ProgramFixture.WaitUntil(Function() oStages.IsOn(STAGE_2)))
             ProgramFixture.SetBoard(XmlHost, "ts3=30")
             Poll(XmlHost)
-            Assert.True(ProgramFixture.WaitUntil(Function() Not oStages.IsOn(0) And Not oStages.IsOn(1)))
+            Assert.True(ProgramFixture.WaitUntil(Function() Not oStages.IsOn(STAGE_1) And Not oStages.IsOn(STAGE_2)))
         Finally
             oThermostat.Input1 = ""
         End Try
@@ -43,16 +43,16 @@ Public Class ThermostatTests
         ' Cooling: a negative delta reverses the band, and 69.8 lies above it.
         Dim oThermostat As Thermostat = Start(4, 60, -1, 3600)
         Try
-            Assert.True(ProgramFixture.WaitUntil(Function() oStages.IsOn(0)))
+            Assert.True(ProgramFixture.WaitUntil(Function() oStages.IsOn(STAGE_1)))
             Threading.Thread.Sleep(1000)
-            Assert.False(oStages.IsOn(1))
+            Assert.False(oStages.IsOn(STAGE_2))
             ' Within the band stage 1 holds; stage 2 on its own is switched off with stage 1.
             oThermostat.Setpoint = 70
-            oStages.IsOn(1) = True
+            oStages.IsOn(STAGE_2) = True
             Threading.Thread.Sleep(1000)
-            Assert.True(oStages.IsOn(0) And oStages.IsOn(1))
+            Assert.True(oStages.IsOn(STAGE_1) And oStages.IsOn(STAGE_2))
             oThermostat.Setpoint = 75
-            Assert.True(ProgramFixture.WaitUntil(Function() Not oStages.IsOn(0) And Not oStages.IsOn(1)))
+            Assert.True(ProgramFixture.WaitUntil(Function() Not oStages.IsOn(STAGE_1) And Not oStages.IsOn(STAGE_2)))
         Finally
             oThermostat.Input1 = ""
         End Try

@@ -11,7 +11,7 @@ Public Class TrayTests
             .Name = "Garage"
             .Accept(0) = True
             .Value(0) = "55.5"
-            .Calibration(7) = "0.3"
+            .Calibration(CHANNEL_BIAS) = "0.3"
         End With
         ' TraySelection(5)'s steps up to End.
         hs.HideTray()
@@ -27,7 +27,7 @@ Public Class TrayTests
                 Assert.Equal("Garage", .Name)
                 Assert.True(.Accept(0))
                 Assert.Equal("55.5", .Value(0))
-                Assert.Equal("0.3", .Calibration(7))
+                Assert.Equal("0.3", .Calibration(CHANNEL_BIAS))
             End With
             Assert.Equal(80, SensorDictionary.Count)
         Finally

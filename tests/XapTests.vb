@@ -78,21 +78,21 @@ Public Class XapTests
         Dim sRelay As String = HtmlKey & "48"
         Dim sInput As String = HtmlKey & "35"
         oProgram.Wire.Send("xAPBSC.cmd", Target & ":>",
-            Block("output.state.1", "ID=" & ID(sTemperature, 7), "State=on", "Text=1.5") &
-            Block("output.state.2", "ID=" & ID(sTemperature, 10), "State=on", "Text=40") &
-            Block("output.state.3", "ID=" & ID(sTemperature, 11), "State=on", "Text=90") &
-            Block("output.state.4", "ID=" & ID(sRelay, 12), "State=on") &
-            Block("output.state.5", "ID=" & ID(sRelay, 14), "State=on") &
-            Block("output.state.6", "ID=" & ID(sRelay, 15), "State=on", "Text=alert me & you") &
-            Block("output.state.7", "ID=" & ID(sInput, 12), "State=on") &
-            Block("output.state.8", "ID=" & ID(sTemperature, 4), "State=on", "Text=65"))
-        oProgram.Wire.Send("xAPBSC.cmd", Target & ":>", Block("output.state", "ID=" & ID(sRelay, 10), "State=on", "Text=I3"))
+            Block("output.state.1", "ID=" & ID(sTemperature, CHANNEL_BIAS), "State=on", "Text=1.5") &
+            Block("output.state.2", "ID=" & ID(sTemperature, CHANNEL_LL_ON), "State=on", "Text=40") &
+            Block("output.state.3", "ID=" & ID(sTemperature, CHANNEL_UL_OFF), "State=on", "Text=90") &
+            Block("output.state.4", "ID=" & ID(sRelay, CHANNEL_INVERT), "State=on") &
+            Block("output.state.5", "ID=" & ID(sRelay, CHANNEL_EMAIL_ENABLE), "State=on") &
+            Block("output.state.6", "ID=" & ID(sRelay, CHANNEL_EMAIL), "State=on", "Text=alert me & you") &
+            Block("output.state.7", "ID=" & ID(sInput, CHANNEL_INVERT), "State=on") &
+            Block("output.state.8", "ID=" & ID(sTemperature, CHANNEL_SWITCH_LL), "State=on", "Text=65"))
+        oProgram.Wire.Send("xAPBSC.cmd", Target & ":>", Block("output.state", "ID=" & ID(sRelay, CHANNEL_LL_ON), "State=on", "Text=I3"))
         Assert.True(ProgramFixture.WaitUntil(Function() SensorDictionary(sInput).ReversePolarity))
         Assert.True(ProgramFixture.WaitUntil(Function() ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0004E=Edit").Contains("name=""000CW"" value=""1"" checked>")))
         Assert.True(ProgramFixture.WaitUntil(Function() gEchoText.Contains("/op_parms.cgi?0008W=I3&0009W=&Submit2=Submit")))
-        Assert.Equal("1.5", SensorDictionary(sTemperature).Calibration(7))
-        Assert.Equal("65", SensorDictionary(sTemperature).Calibration(4))
-        Assert.NotEqual("65", SensorDictionary(sTemperature).Calibration(5))
+        Assert.Equal("1.5", SensorDictionary(sTemperature).Calibration(CHANNEL_BIAS))
+        Assert.Equal("65", SensorDictionary(sTemperature).Calibration(CHANNEL_SWITCH_LL))
+        Assert.NotEqual("65", SensorDictionary(sTemperature).Calibration(CHANNEL_SWITCH_UL))
         Assert.Contains("<td>T7</td><td>U = 32.2 </td><td>L = 4.4 </td>", ProgramFixture.BoardPage(HtmlHost, "/op_parms.cgi?0001E=Edit"))
         With SensorDictionary(sRelay)
             Assert.True(.ReversePolarity And .EmailEnable)
@@ -106,8 +106,8 @@ Public Class XapTests
     Public Sub Command_RelaySettingsReachTheirOwnOutput()
         ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E00=Edit")
         oProgram.Wire.Send("xAPBSC.cmd", Target & ":>",
-            Block("output.state.1", "ID=" & ID(HtmlKey & "45", 10), "State=on", "Text=&T2L") &
-            Block("output.state.2", "ID=" & ID(HtmlKey & "46", 13), "State=on", "Text=4.5"))
+            Block("output.state.1", "ID=" & ID(HtmlKey & "45", CHANNEL_LL_ON), "State=on", "Text=&T2L") &
+            Block("output.state.2", "ID=" & ID(HtmlKey & "46", CHANNEL_DELAY), "State=on", "Text=4.5"))
         Assert.True(ProgramFixture.WaitUntil(Function() gEchoText.Contains("000CW=4.5&Submit=Submit")))
         Assert.Contains("<td id=""0008W"">&T2L</td>", ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E04=Edit"))
         Assert.Contains("id=""000CW"" value=""4.5""", ProgramFixture.BoardPage(HtmlHost, "/opscfg.cgi?0000E05=Edit"))
@@ -119,12 +119,12 @@ Public Class XapTests
     <Fact>
     Public Sub Command_ByNameAndTypeReachesALaterChannelOfTheSensor()
         Dim oSensor As Sensor = SensorDictionary(XmlKey & "01")
-        Dim sBias As String = oSensor.Calibration(7)
+        Dim sBias As String = oSensor.Calibration(CHANNEL_BIAS)
         Try
             oProgram.Wire.Send("xAPBSC.cmd", Target & ":Outside.*.Bias", Block("output.state.1", "State=on", "Text=0.5"))
-            Assert.True(ProgramFixture.WaitUntil(Function() oSensor.Calibration(7) = "0.5"))
+            Assert.True(ProgramFixture.WaitUntil(Function() oSensor.Calibration(CHANNEL_BIAS) = "0.5"))
         Finally
-            oSensor.Calibration(7) = sBias
+            oSensor.Calibration(CHANNEL_BIAS) = sBias
         End Try
     End Sub
 
